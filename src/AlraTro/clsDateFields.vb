@@ -1,0 +1,10 @@
+Imports LanmeLin.AlraTroClass
+
+
+Namespace AlraTro
+Public Class clsDateFields
+    Inherits clsSettingDoc
+    Private xDateFile As clsSettingDoc
+
+End Class
+End Namespace

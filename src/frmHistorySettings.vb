@@ -1,0 +1,187 @@
+Imports System.IO
+Public Class frmHistorySettings
+    Private FormLockPassword As String
+
+    Private Sub frmHistorySettings_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
+        ' Combos are filled first because setting SelectedItem in LoadSettings only selects a
+        ' value already in the list.
+        LoadCombos()
+        LoadSettings()
+    End Sub
+
+    Private Sub LoadCombos()
+        cmbFrequency.Items.Clear()
+        cmbFrequency.Items.Add("Daily")
+        cmbFrequency.Items.Add("Weekly")
+        cmbFrequency.Items.Add("Monthly")
+
+        cmbAction.Items.Clear()
+        cmbAction.Items.Add("Delete")
+        cmbAction.Items.Add("Move")
+        cmbAction.Items.Add("Merge")
+    End Sub
+
+    Private Sub LoadFileList(ByVal StartMessage As String)
+        Dim sThis As New System.Text.StringBuilder
+
+        sThis.Append(StartMessage & vbCrLf)
+
+        sThis.Append("History Files Present [" & AlraTro.AlraTroShared.SharedFolder & "]" & vbCrLf)
+        ' Only ViewerHistory*.xml is matched by pattern; the other history files are checked by
+        ' exact name below.
+        For Each sFile As String In Directory.EnumerateFiles(AlraTro.AlraTroShared.SharedFolder, "ViewerHistory*.xml")
+            sThis.Append(vbCrLf & Path.GetFileName(sFile))
+        Next
+        ' SharedFolder is joined to file names with no separator added, so it must already end
+        ' with a path separator.
+        If File.Exists(AlraTro.AlraTroShared.SharedFolder & "BurstHistory.xml") Then
+            sThis.Append(vbCrLf & "BurstHistory.xml")
+        End If
+        If File.Exists(AlraTro.AlraTroShared.SharedFolder & "ScheduleHistory.xml") Then
+            sThis.Append(vbCrLf & "ScheduleHistory.xml")
+        End If
+        If File.Exists(AlraTro.AlraTroShared.SharedFolder & "EngineHistory.xml") Then
+            sThis.Append(vbCrLf & "EngineHistory.xml")
+        End If
+        If File.Exists(AlraTro.AlraTroShared.SharedFolder & "History.xml") Then
+            sThis.Append(vbCrLf & "History.xml")
+        End If
+        lLogFiles.Text = sThis.ToString
+    End Sub
+
+    Private Sub LoadSettings()
+        Dim LoadIt As AlraTro.clsHistoryProcessing = New AlraTro.clsHistoryProcessing
+        Dim sThis As New System.Text.StringBuilder
+
+        LoadIt.LoadSettings(AlraTro.AlraTroShared.SharedFolder & "HistorySettings.xml")
+        ' An empty password means unlocked. Keeping it in FormLockPassword lets SaveSettings write
+        ' it back.
+        If LoadIt.LockPassword <> "" Then
+            FormLockPassword = LoadIt.LockPassword
+            Dim sPass As String = InputBox("Enter the Password for the History Settings", "History Settings Security")
+
+            If sPass <> LoadIt.LockPassword Then
+                MsgBox("Invalid Password")
+                Me.Close()
+            End If
+        End If
+        ' The cut-off for removal defaults to 1 January of the current year, whatever today's date
+        ' is.
+        dtRemove.Value = DateSerial(Today.Year, 1, 1)
+        dtNext.Value = LoadIt.NextRun
+        ' Only exact list text such as "Weekly" or "Move" gets selected; any other stored value
+        ' leaves the combo empty.
+        cmbFrequency.SelectedItem = LoadIt.Frequency
+        cmbAction.SelectedItem = LoadIt.Action
+        txtEmail.Text = LoadIt.EmailTo
+        txtArchive.Text = LoadIt.ArchiveFile
+        txtMerge.Text = LoadIt.MergeFile
+        CheckServer()
+        ' A LastRun dated in a later year than today is shown as never processed.
+        If LoadIt.LastRun.Year > Today.Year Then
+            sThis.Append("No Previous Processing of History Files" & vbCrLf)
+        Else
+            sThis.Append("Previous Processing of History Files: " & LoadIt.LastRun.ToString("dd-MMM-yyyy HH:mm") & vbCrLf)
+        End If
+
+        LoadFileList(sThis.ToString)
+
+        lUser.Text = "Current User: " & Environment.UserName
+    End Sub
+
+    ''' <summary>
+    ''' Move shows only the archive fields, Merge shows archive and merge, and Delete or a blank
+    ''' action hides both.
+    ''' </summary>
+    Private Sub CheckServer()
+        If cmbAction.Text = "Move" Then
+            lArchive.Visible = True
+            txtArchive.Visible = True
+            btnBrowse.Visible = True
+            txtMerge.Visible = False
+            lMerge.Visible = False
+            btnBrowseMerge.Visible = False
+        ElseIf cmbAction.Text = "Merge" Then
+            lArchive.Visible = True
+            txtArchive.Visible = True
+            btnBrowse.Visible = True
+
+            txtMerge.Visible = True
+            lMerge.Visible = True
+            btnBrowseMerge.Visible = True
+        Else
+            lArchive.Visible = False
+            txtArchive.Visible = False
+            btnBrowse.Visible = False
+
+            txtMerge.Visible = False
+            lMerge.Visible = False
+            btnBrowseMerge.Visible = False
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' A new object is filled from the screen, so only the fields set here are saved.
+    ''' </summary>
+    Private Sub SaveSettings()
+        Dim SoThis As AlraTro.clsHistoryProcessing = New AlraTro.clsHistoryProcessing
+
+        If FormLockPassword <> "" Then
+            SoThis.LockPassword = FormLockPassword
+        End If
+        SoThis.Action = cmbAction.Text
+        SoThis.NextRun = dtNext.Value
+        SoThis.Frequency = cmbFrequency.Text
+        SoThis.EmailTo = txtEmail.Text
+        SoThis.ArchiveFile = txtArchive.Text
+        SoThis.MergeFile = txtMerge.Text
+        SoThis.SaveSettings()
+
+    End Sub
+    Private Sub btnClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClose.Click
+        Me.Close()
+    End Sub
+
+    Private Sub btnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSave.Click
+        SaveSettings()
+        Me.Close()
+    End Sub
+
+    Private Sub btnBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBrowse.Click
+        Dim fd As New SaveFileDialog()
+
+        If txtArchive.Text <> "" Then
+            fd.InitialDirectory = Path.GetDirectoryName(txtArchive.Text)
+        Else
+            fd.InitialDirectory = AlraTro.AlraTroShared.SharedFolder
+        End If
+        fd.Filter = "Archive Files|*.xml|All Files|*.*"
+
+        If fd.ShowDialog() = Windows.Forms.DialogResult.OK Then
+            txtArchive.Text = fd.FileName
+        End If
+    End Sub
+
+    Private Sub btnProcess_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnProcess.Click
+        Dim Hist As AlraTro.clsHistoryProcessing = New AlraTro.clsHistoryProcessing
+
+        Me.Cursor = Cursors.WaitCursor
+        ' Saving and then reloading from the file makes processing use exactly what was just
+        ' stored.
+        SaveSettings()
+        Hist.LoadSettings(AlraTro.AlraTroShared.SharedFolder & "HistorySettings.xml")
+        Hist.ProcessHistory(False)
+        Me.Cursor = Cursors.Default
+    End Sub
+
+    Private Sub btnLock_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLock.Click
+        ' A blank entry, including Cancel, leaves FormLockPassword empty, so SaveSettings writes
+        ' no lock password.
+        FormLockPassword = InputBox("Enter the new password", "Settings Security")
+        SaveSettings()
+    End Sub
+
+    Private Sub cmbAction_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbAction.SelectedIndexChanged
+        CheckServer()
+    End Sub
+End Class

@@ -429,6 +429,9 @@ Public Class clsScheduleDoc
         Dim EMailHTMLFiles As String
         Dim EMailHTML As String
         Dim EMailisHTML As Boolean
+        Dim ModifyRecordSelection As String
+        Dim ModifyGroupSelection As String
+        Dim ModifyDataSelection As String
 
         ' Bursting
         Dim BurstOn As String

@@ -1,0 +1,113 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Each test runs on its own temporary shared folder, named by AlraTro_SharedFolder in the
+''' Windows manner (backslashes, which MONO_IOMAP=all maps), as the program expects.
+''' </summary>
+Public MustInherit Class SharedFolderTest
+    Implements IDisposable
+
+    Protected ReadOnly Folder As String
+
+    Protected Sub New()
+        Folder = (Path.GetTempPath() & "AlraTroTest" & Guid.NewGuid.ToString("N") & "/").Replace("/", "\")
+        Directory.CreateDirectory(Folder)
+        Environment.SetEnvironmentVariable("AlraTro_SharedFolder", Folder)
+        AlraTroShared.CheckPublicFolder()
+    End Sub
+
+    Protected Function WriteFile(ByVal name As String, ByVal text As String) As String
+        File.WriteAllText(Folder & name, text)
+        Return Folder & name
+    End Function
+
+    Protected Function HistoryRecords(ByVal name As String) As List(Of XElement)
+        Return XDocument.Load(Folder & name).Descendants("HistoryRecord").ToList
+    End Function
+
+    ''' <summary>A report definition for the report-engine stand-in.</summary>
+    Protected Function WriteReport(ByVal name As String, Optional ByVal records As Integer = 2) As String
+        Return WriteFile(name, "<Report><Table Name=""Orders"" Server=""SRV1"" Database=""Sales""/>" &
+            "<Parameter Name=""Region"" Type=""String""/><Parameter Name=""Period"" Type=""Date"" Range=""Yes""/>" &
+            "<Parameter Name=""Inner"" Type=""Number"" Report=""Detail""/><Formula Name=""Title"">""Sales""</Formula>" &
+            String.Concat(Enumerable.Range(1, records).Select(Function(i) "<Record>Row" & i & "</Record>")) &
+            "<Subreport Name=""Detail""><Table Name=""Lines"" Server=""SRV1"" Database=""Sales""/></Subreport></Report>")
+    End Function
+
+    Protected Sub WriteSmtpSettings(ByVal port As Integer, Optional ByVal extra As String = "")
+        WriteFile("SMTPSetting.xml", "<SMTPSettingsDoc><Processing>SMTP Server</Processing><SMTPServer>127.0.0.1</SMTPServer>" &
+                  "<SMTPFrom>engine@example.com</SMTPFrom><SMTPPort>" & port & "</SMTPPort><MessagePause>0</MessagePause>" & extra & "</SMTPSettingsDoc>")
+    End Sub
+
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
+        Environment.SetEnvironmentVariable("AlraTro_SharedFolder", Nothing)
+        Directory.Delete(Folder, True)
+    End Sub
+End Class
+
+''' <summary>A local SMTP listener on 127.0.0.1 that keeps each message it is given.</summary>
+Public Class SmtpListener
+    Implements IDisposable
+
+    Public ReadOnly Messages As New List(Of String)
+    Private ReadOnly Listener As New TcpListener(IPAddress.Loopback, 0)
+
+    Public Sub New()
+        Listener.Start()
+        Dim t As New Thread(AddressOf Serve) With {.IsBackground = True}
+        t.Start()
+    End Sub
+
+    Public ReadOnly Property Port As Integer
+        Get
+            Return CType(Listener.LocalEndpoint, IPEndPoint).Port
+        End Get
+    End Property
+
+    ''' <summary>The envelope recipients and the data of each message, in one text.</summary>
+    Private Sub Serve()
+        Try
+            Do
+                Using client = Listener.AcceptTcpClient(), stream = client.GetStream(),
+                      reader As New StreamReader(stream), writer As New StreamWriter(stream) With {.AutoFlush = True, .NewLine = vbCrLf}
+                    writer.WriteLine("220 localhost")
+                    Dim message As New Text.StringBuilder
+                    Do
+                        Dim line = reader.ReadLine()
+                        If line Is Nothing Then Exit Do
+                        Dim verb = line.Split(" "c)(0).ToUpper
+                        If verb = "DATA" Then
+                            writer.WriteLine("354 go on")
+                            Do
+                                line = reader.ReadLine()
+                                If line Is Nothing OrElse line = "." Then Exit Do
+                                message.AppendLine(line)
+                            Loop
+                            SyncLock Messages
+                                Messages.Add(message.ToString)
+                            End SyncLock
+                            message.Clear()
+                            writer.WriteLine("250 kept")
+                        ElseIf verb = "QUIT" Then
+                            writer.WriteLine("221 bye")
+                            Exit Do
+                        Else
+                            If verb = "RCPT" Then message.AppendLine(line)
+                            writer.WriteLine("250 ok")
+                        End If
+                    Loop
+                End Using
+            Loop
+        Catch ex As Exception
+            ' the listener was stopped
+        End Try
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Listener.Stop()
+    End Sub
+End Class

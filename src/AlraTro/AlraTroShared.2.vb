@@ -274,7 +274,7 @@ Partial Public Class AlraTroShared
         Dim Imconfig As New clsSMTPSettings()
         ' Settings are read from the file again on every call, so changes apply to the next
         ' message.
-        Imconfig.LoadFile(SharedFolder() & "smtpsetting.xml")
+        Imconfig.LoadFile(SharedFolder() & "SMTPSetting.xml")
 
         If Not Imconfig.Processing = "Suspended" Then
             'Get the SMTP server address
@@ -330,6 +330,9 @@ Partial Public Class AlraTroShared
             'make a new instance of the SMTP class and connect to the Smtp mail server
             Dim smtp As New SmtpClient
             smtp.Host = SmtpServer
+            If Not Imconfig.SMTPPort = 25 Then
+                smtp.Port = Imconfig.SMTPPort
+            End If
             If Imconfig.SSL = True Then
                 smtp.EnableSsl = True
             Else

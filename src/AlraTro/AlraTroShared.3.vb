@@ -521,7 +521,7 @@ Partial Public Class AlraTroShared
         ' An empty ID returns before Schedule.xml is read. Otherwise the file is loaded again on
         ' every call.
         If ItemID = "" Then Exit Sub
-        d.LoadDoc(SharedFolder() & "Schedule.xml", "Schedule")
+        d.LoadDoc(SharedFolder() & "schedule.xml", "Schedule")
         d.ProcessItem(crDoc, ItemID, "")
     End Sub
 

@@ -181,7 +181,7 @@ Namespace AlraTro
             Dim StartTime As DateTime = Now
             Dim myDatabases As New clsSMTPSettings
             Dim LogEmail As String = ""
-            Dim HistoryFile As String = SharedFolder() & "viewerhistory-" & Environment.UserName & ".xml"
+            Dim HistoryFile As String = SharedFolder() & "ViewerHistory-" & Environment.UserName & ".xml"
             Dim myParameters As clsReportParameters
             LogString = New Text.StringBuilder(2000)
             LogString.AppendLine(Now.ToString("dd-MMM-yyyy HH:mm") & " Batch Processing started with " & Me.BatchFile)

@@ -91,8 +91,8 @@ Public Class clsBurstDoc
         LineCounter = 0
         BurstTrace = New System.Text.StringBuilder
         EmptyBurstFolder()
-        BurstParam = SharedFolder() + "bursthistory.xml"
-        BurstDetail = SharedFolder() + "burstdetail.xml"
+        BurstParam = SharedFolder() + "BurstHistory.xml"
+        BurstDetail = SharedFolder() + "BurstDetail.xml"
         ' Count of burst lines in the range. For example, SelectFrom 3 and SelectTo 7 gives 5
         ' items.
         RunCount = (SelectTo - SelectFrom) + 1

@@ -222,7 +222,7 @@ Public Class clsRemoteDoc : Inherits clsSettingDoc
         Dim SourceDoc As New LanmeLin.AlraTro.clsScheduleDoc
         SourceDoc.LoadDoc(SharedFolder() & "schedule.xml", "Schedule")
         SourceDoc.SaveField("Schedule", "ScheduleRecord", "ScheduleID", RecordKey, FieldName, FieldValue)
-        SourceDoc.SaveDoc(xmlFile)
+        SourceDoc.SaveDoc(SharedFolder() & "schedule.xml")
     End Sub
 
     Private Function SaveParameterValue(ByVal myID As String, ByVal myName As String, ByVal myValue As String) As String

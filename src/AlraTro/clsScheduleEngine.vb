@@ -134,6 +134,7 @@ Public Class clsScheduleEngine
         If TraceCommon = "Service" Then
             TraceSave("Next Run Date Refreshed")
         End If
+        crDoc = New ReportDocument
         ProcessEvent("Scheduler Start")
         SaveHistoryWebPage()
         If TraceCommon = "Service" Then
@@ -155,7 +156,6 @@ Public Class clsScheduleEngine
         SaveHistory(HistoryFile, GetConfigTag("Platform", ""), "Engine", "", "", Now, Now, "Started", "", "")
         Timer.Enabled = True
         Timer.AutoReset = True
-        crDoc = New ReportDocument
         If TraceCommon = "Service" Then
             TraceSave("Crystal Document Created")
             SaveWebPage("ServiceTrace.html", "Service Trace Run", TraceString.ToString, False)
@@ -332,7 +332,7 @@ Public Class clsScheduleEngine
     Private Sub ProcessBackup()
         Dim tDir As String = SharedFolder() & "Backup\"
         Dim SourceFile, TargetFile, SourceSettings, TargetSettings As String
-        SourceFile = SharedFolder() & "Schedule.xml"
+        SourceFile = SharedFolder() & "schedule.xml"
         SourceSettings = SharedFolder() & "parameters.xml"
 
         ' Names carry only the day of the month, so there are at most 31 of each. An existing file
@@ -349,14 +349,14 @@ Public Class clsScheduleEngine
         LastBackupDate = Now
         If Directory.Exists(tDir) = False Then
             Directory.CreateDirectory(tDir)
-            SaveHistory(SharedFolder() & "history.xml", "AlraTro Engine", "Backup", "Directory", tDir, Now, Now, "Backup Folder Created", "", "")
+            SaveHistory(SharedFolder() & "History.xml", "AlraTro Engine", "Backup", "Directory", tDir, Now, Now, "Backup Folder Created", "", "")
         End If
         If File.Exists(TargetFile) Then
             Exit Sub
         End If
         If File.Exists(SourceFile) Then
             File.Copy(SourceFile, TargetFile)
-            SaveHistory(SharedFolder() & "history.xml", "AlraTro Engine", "Backup", "Save Schedule", TargetFile, Now, Now, "Backup of Schedule.xml Completed", "", "")
+            SaveHistory(SharedFolder() & "History.xml", "AlraTro Engine", "Backup", "Save Schedule", TargetFile, Now, Now, "Backup of Schedule.xml Completed", "", "")
         End If
 
         If File.Exists(TargetSettings) Then
@@ -364,7 +364,7 @@ Public Class clsScheduleEngine
         End If
         If File.Exists(SourceSettings) Then
             File.Copy(SourceSettings, TargetSettings)
-            SaveHistory(SharedFolder() & "history.xml", "AlraTro Engine", "Backup", "Save Parameters", TargetSettings, Now, Now, "Backup of Parameter.xml Completed", "", "")
+            SaveHistory(SharedFolder() & "History.xml", "AlraTro Engine", "Backup", "Save Parameters", TargetSettings, Now, Now, "Backup of Parameter.xml Completed", "", "")
         End If
         If TraceCommon = "Service" Then
             TraceSave("Processing Backup Completed")

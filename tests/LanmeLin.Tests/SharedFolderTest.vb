@@ -5,8 +5,8 @@ Imports System.Threading
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Each test runs on its own temporary shared folder, named by AlraTro_SharedFolder in the
-''' Windows manner (backslashes, which MONO_IOMAP=all maps), as the program expects.
+''' Each test runs on its own temporary shared folder, named by AlraTro_SharedFolder as the
+''' README says: a Unix path that ends in a backslash, which MONO_IOMAP=all maps.
 ''' </summary>
 Public MustInherit Class SharedFolderTest
     Implements IDisposable
@@ -14,7 +14,7 @@ Public MustInherit Class SharedFolderTest
     Protected ReadOnly Folder As String
 
     Protected Sub New()
-        Folder = (Path.GetTempPath() & "AlraTroTest" & Guid.NewGuid.ToString("N") & "/").Replace("/", "\")
+        Folder = Path.GetTempPath() & "AlraTroTest" & Guid.NewGuid.ToString("N") & "\"
         Directory.CreateDirectory(Folder)
         Environment.SetEnvironmentVariable("AlraTro_SharedFolder", Folder)
         AlraTroShared.CheckPublicFolder()
@@ -43,9 +43,23 @@ Public MustInherit Class SharedFolderTest
                   "<SMTPFrom>engine@example.com</SMTPFrom><SMTPPort>" & port & "</SMTPPort><MessagePause>0</MessagePause>" & extra & "</SMTPSettingsDoc>")
     End Sub
 
+    Protected Sub WriteSchedule(ByVal ParamArray records() As XElement)
+        Call New XDocument(New XElement("Schedule", records)).Save(Folder & "schedule.xml")
+    End Sub
+
+    Protected Function ScheduleField(ByVal id As String, ByVal field As String) As String
+        Return XDocument.Load(Folder & "schedule.xml").Descendants("ScheduleRecord").
+            First(Function(r) r.Element("ScheduleID").Value = id).Element(field)?.Value
+    End Function
+
+    ''' <summary>One tick of the engine's timer.</summary>
+    Protected Shared Sub Tick(ByVal engine As clsScheduleEngine)
+        GetType(clsScheduleEngine).GetMethod("ProcessTrigger", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(engine, Nothing)
+    End Sub
+
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
         Environment.SetEnvironmentVariable("AlraTro_SharedFolder", Nothing)
-        Directory.Delete(Folder, True)
+        If Environment.GetEnvironmentVariable("KEEP") = "" Then Directory.Delete(Folder, True)
     End Sub
 End Class
 

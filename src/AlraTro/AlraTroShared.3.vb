@@ -274,8 +274,9 @@ Partial Public Class AlraTroShared
         Next
 
         Array.Sort(d)
-        ' Only a date in dtVal's own calendar year is returned. Anything later gives the sentinel.
-        If d(0).Year < dtVal.Year + 1 Then
+        ' Dates up to the end of the year after dtVal's are returned. Anything later gives the
+        ' sentinel.
+        If d(0).Year <= dtVal.Year + 1 Then
             Return d(0)
         Else
             Return DateSerial(1500, 1, 1)

@@ -144,6 +144,7 @@ Partial Public Class AlraTroShared
         myParameters = New ParameterValues
 
         For iCount = 0 To CrystalDoc.DataDefinition.ParameterFields.Count - 1
+            myParameters.Clear()
 
             myparamname = CrystalDoc.DataDefinition.ParameterFields(iCount).Name
             msg.Append("Processing Parameter " & iCount.ToString & " (" & myparamname & ") in Report" & "</br>")

@@ -201,7 +201,7 @@ Namespace AlraTro
                 LoginToDatabase(newDoc, SharedFolder() & "database.xml")
                 LogString.AppendLine(Now.ToString("dd-MMM-yyyy HH:mm") & " Database Login Completed")
                 myParameters = New clsReportParameters()
-                myParameters.LoadNamesFromReportFile(newDoc, Me.ReportFile)
+                myParameters.LoadNamesFromDoc(newDoc)
                 If Me.xParameterFields.ParameterCount > 0 Then
                     LoadParameter(newDoc, "", Me.xParameterFields, "", "")
                 End If

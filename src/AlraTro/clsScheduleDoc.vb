@@ -510,7 +510,7 @@ Public Class clsScheduleDoc
                 End If
 
                 '   2b. Set report parameters
-                oItInfo.LoadNamesFromReportFile(crDoc, ScheduleFile)
+                oItInfo.LoadNamesFromDoc(crDoc)
                 oItInfo.LoadValuesFromXML(SharedFolder() & "parameters.xml", "ScheduleParameterDoc", ItemID)
                 LoadParameter(crDoc, ItemID, oItInfo, XTagFile, Timezone)
 

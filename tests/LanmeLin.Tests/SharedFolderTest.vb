@@ -38,8 +38,8 @@ Public MustInherit Class SharedFolderTest
             "<Subreport Name=""Detail""><Table Name=""Lines"" Server=""SRV1"" Database=""Sales""/></Subreport></Report>")
     End Function
 
-    Protected Sub WriteSmtpSettings(ByVal port As Integer, Optional ByVal extra As String = "")
-        WriteFile("SMTPSetting.xml", "<SMTPSettingsDoc><Processing>SMTP Server</Processing><SMTPServer>127.0.0.1</SMTPServer>" &
+    Protected Sub WriteSmtpSettings(ByVal port As Integer, Optional ByVal extra As String = "", Optional ByVal processing As String = "SMTP Server")
+        WriteFile("SMTPSetting.xml", "<SMTPSettingsDoc><Processing>" & processing & "</Processing><SMTPServer>127.0.0.1</SMTPServer>" &
                   "<SMTPFrom>engine@example.com</SMTPFrom><SMTPPort>" & port & "</SMTPPort><MessagePause>0</MessagePause>" & extra & "</SMTPSettingsDoc>")
     End Sub
 

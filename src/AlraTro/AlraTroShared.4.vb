@@ -518,8 +518,8 @@ Partial Public Class AlraTroShared
         End If
 
         Dim xCount = From x2 In xdoc.Descendants("ScheduleRecord") _
-                    Where x2.Element("WorkGroup").Value() = GroupName _
-                    Select New With {.ID = x2.Attribute("ID").Value()}
+                    Where x2.Elements("WorkGroup").Value() = GroupName _
+                    Select New With {.ID = x2.Element("ScheduleID").Value()}
 
         If xCount.Count < 1 Then
             Dim myArray(0) As String
@@ -530,7 +530,7 @@ Partial Public Class AlraTroShared
         Dim dayArray(xCount.Count - 1) As String
 
         For iCount = 0 To xCount.Count - 1
-            ' Each entry is the ID attribute of a schedule record whose WorkGroup element equals
+            ' Each entry is the ScheduleID of a schedule record whose WorkGroup element equals
             ' the group name exactly.
             dayArray(iCount) = xCount.ElementAtOrDefault(iCount).ID
         Next

@@ -36,13 +36,10 @@ Public Class clsHistoryProcessing
 
     ''' <summary>
     ''' Writes to the file LoadSettings read, or to HistorySettings.xml in the shared folder for a
-    ''' fresh object.
+    ''' fresh object. A LastRun never set (the settings window's fresh object) keeps the stored one.
     ''' </summary>
     Public Sub SaveSettings()
-        If xmlDoc Is Nothing Then
-            xmlFile = SharedFolder() & "HistorySettings.xml"
-            ClearXML("HistorySettingsDoc")
-        End If
+        If xmlDoc Is Nothing Then LoadDoc(SharedFolder() & "HistorySettings.xml", "HistorySettingsDoc")
         SaveSettingNode("Frequency", Frequency)
         SaveSettingNode("Action", Action)
         SaveSettingNode("EmailTo", EmailTo)
@@ -50,7 +47,7 @@ Public Class clsHistoryProcessing
         SaveSettingNode("MergeFile", MergeFile)
         SaveSettingNode("LockPassword", LockPassword)
         SaveSettingNode("NextRun", InternalDateTimeFormat(NextRun))
-        SaveSettingNode("LastRun", InternalDateTimeFormat(LastRun))
+        If LastRun.Year <= Today.Year Then SaveSettingNode("LastRun", InternalDateTimeFormat(LastRun))
         SaveFile(xmlFile)
     End Sub
 

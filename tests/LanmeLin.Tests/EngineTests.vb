@@ -2,18 +2,7 @@ Imports CrystalDecisions.CrystalReports.Engine
 
 ''' <summary>The scheduler engine as the service runs it: start, ticks and stop.</summary>
 Public Class EngineTests
-    Inherits SharedFolderTest
-
-    Private ReadOnly Smtp As New SmtpListener
-
-    Public Sub New()
-        WriteSmtpSettings(Smtp.Port)
-    End Sub
-
-    Public Overrides Sub Dispose()
-        Smtp.Dispose()
-        MyBase.Dispose()
-    End Sub
+    Inherits MailedTest
 
     Private Function NewEngine() As clsScheduleEngine
         Return New clsScheduleEngine With {.HistoryFile = Folder & "EngineHistory.xml"}
@@ -59,18 +48,7 @@ End Class
 
 ''' <summary>Ticks of the engine: backup, refresh requests, suspension, due items and remote commands.</summary>
 Public Class EngineTickTests
-    Inherits SharedFolderTest
-
-    Private ReadOnly Smtp As New SmtpListener
-
-    Public Sub New()
-        WriteSmtpSettings(Smtp.Port)
-    End Sub
-
-    Public Overrides Sub Dispose()
-        Smtp.Dispose()
-        MyBase.Dispose()
-    End Sub
+    Inherits MailedTest
 
     Private Function MailItem(ByVal id As String, ByVal mailTo As String, ByVal nextRun As Date) As XElement
         Return <ScheduleRecord>

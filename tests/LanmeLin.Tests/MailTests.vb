@@ -1,17 +1,9 @@
 ''' <summary>Mail through the server and the processing mode saved in SMTPSetting.xml.</summary>
 Public Class MailTests
-    Inherits SharedFolderTest
-
-    Private ReadOnly Smtp As New SmtpListener
-
-    Public Overrides Sub Dispose()
-        Smtp.Dispose()
-        MyBase.Dispose()
-    End Sub
+    Inherits MailedTest
 
     <Fact>
     Public Sub MessageGoesToTheSavedServerAndPort()
-        WriteSmtpSettings(Smtp.Port)
         SendMessage("", "a@example.com", "c@example.com", "", "Monthly sales", "See attached", "", False)
         Dim message = Smtp.Messages.Single
         Assert.Contains("RCPT TO:<a@example.com>", message)

@@ -2,33 +2,8 @@ Imports CrystalDecisions.CrystalReports.Engine
 
 ''' <summary>Schedule items as the engine runs them, through ProcessScheduleItem.</summary>
 Public Class ScheduleItemTests
-    Inherits SharedFolderTest
+    Inherits MailedTest
 
-    Private ReadOnly Smtp As New SmtpListener
-
-    Public Sub New()
-        WriteSmtpSettings(Smtp.Port)
-    End Sub
-
-    Public Overrides Sub Dispose()
-        Smtp.Dispose()
-        MyBase.Dispose()
-    End Sub
-
-    Private Function Item(ByVal id As String, ByVal application As String, ByVal ParamArray fields() As XElement) As XElement
-        Return <ScheduleRecord>
-                   <ScheduleID><%= id %></ScheduleID>
-                   <ScheduleName>Item <%= id %></ScheduleName>
-                   <Application><%= application %></Application>
-                   <ScheduleFrequency>Not Scheduled</ScheduleFrequency>
-                   <%= fields %>
-               </ScheduleRecord>
-    End Function
-
-    Private Function Run(ByVal id As String) As String
-        ProcessScheduleItem(New ReportDocument, id)
-        Return ScheduleField(id, "LastRunMsg")
-    End Function
 
     <Fact>
     Public Sub ReportToDiskTakesParametersTagsLogonAndSelection()
@@ -121,32 +96,8 @@ End Class
 
 ''' <summary>Mail message, disk command, cluster and process items, and the next run of each frequency.</summary>
 Public Class OtherItemTests
-    Inherits SharedFolderTest
+    Inherits MailedTest
 
-    Private ReadOnly Smtp As New SmtpListener
-
-    Public Sub New()
-        WriteSmtpSettings(Smtp.Port)
-    End Sub
-
-    Public Overrides Sub Dispose()
-        Smtp.Dispose()
-        MyBase.Dispose()
-    End Sub
-
-    Private Function Item(ByVal id As String, ByVal application As String, ByVal ParamArray fields() As XElement) As XElement
-        Return <ScheduleRecord>
-                   <ScheduleID><%= id %></ScheduleID>
-                   <ScheduleName>Item <%= id %></ScheduleName>
-                   <Application><%= application %></Application>
-                   <%= fields %>
-               </ScheduleRecord>
-    End Function
-
-    Private Function Run(ByVal id As String) As String
-        ProcessScheduleItem(New ReportDocument, id)
-        Return ScheduleField(id, "LastRunMsg")
-    End Function
 
     ''' <summary>The folder as the system gives paths back, with forward slashes.</summary>
     Private ReadOnly Property UnixFolder As String

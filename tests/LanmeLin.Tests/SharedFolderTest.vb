@@ -63,6 +63,37 @@ Public MustInherit Class SharedFolderTest
     End Sub
 End Class
 
+''' <summary>A shared folder whose SMTPSetting.xml points at a local SMTP listener, and schedule items.</summary>
+Public MustInherit Class MailedTest
+    Inherits SharedFolderTest
+
+    Protected ReadOnly Smtp As New SmtpListener
+
+    Protected Sub New()
+        WriteSmtpSettings(Smtp.Port)
+    End Sub
+
+    Public Overrides Sub Dispose()
+        Smtp.Dispose()
+        MyBase.Dispose()
+    End Sub
+
+    Protected Function Item(ByVal id As String, ByVal application As String, ByVal ParamArray fields() As XElement) As XElement
+        Return <ScheduleRecord>
+                   <ScheduleID><%= id %></ScheduleID>
+                   <ScheduleName>Item <%= id %></ScheduleName>
+                   <Application><%= application %></Application>
+                   <%= fields %>
+               </ScheduleRecord>
+    End Function
+
+    ''' <summary>Runs a schedule item as the engine does and gives its LastRunMsg.</summary>
+    Protected Function Run(ByVal id As String) As String
+        ProcessScheduleItem(New CrystalDecisions.CrystalReports.Engine.ReportDocument, id)
+        Return ScheduleField(id, "LastRunMsg")
+    End Function
+End Class
+
 ''' <summary>A local SMTP listener on 127.0.0.1 that keeps each message it is given.</summary>
 Public Class SmtpListener
     Implements IDisposable

@@ -5,13 +5,11 @@ Public Class StartTests
     Inherits SharedFolderTest
 
     <Fact>
-    Public Sub BatchFileExportsTheReportWithItsParametersAndFormulasAndLogs()
+    Public Sub StartWithABatchFileExportsTheReportWithItsParametersAndFormulasAndLogs()
         Dim report = WriteReport("sales.xml")
         Dim batch = WriteFile("north.bat", String.Join(vbLf, {"report=" & report, "{?Region}=North",
             "{@Title}=""Northern Sales""", "disk=" & Folder & "north.txt", "format=Text File"}))
-        Dim job As New clsBatchFile
-        job.LoadFile(batch)
-        job.ProcessCommand()
+        LanmeLin.Program.Main({batch})
 
         Dim export = File.ReadAllText(Folder & "north.txt")
         Assert.Contains("Format: Text", export)

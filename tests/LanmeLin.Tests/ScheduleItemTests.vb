@@ -169,7 +169,7 @@ Public Class OtherItemTests
         Dim start = Today.AddDays(3).AddHours(8)
         Dim calendar = WriteFile("calendar.txt", InternalDateTimeFormat(start.AddDays(10)))
         Dim frequencies = {"Day(s)", "Hour(s)", "Week(s)", "Month(s)", "Days of Week", "Days of Month", "Last Day of Month",
-                           "Business Day", "Custom Calendar", "Once"}
+                           "Business Day", "Custom Calendar", "Once", "Working Days of Month"}
         WriteSchedule(frequencies.Select(Function(f, i) Item(CStr(i), "Mail Message", <ScheduleFrequency><%= f %></ScheduleFrequency>,
             <FrequencyMultiplier>2</FrequencyMultiplier>, <NextRun><%= InternalDateTimeFormat(start) %></NextRun>,
             <DaysOfWeek>Sun;</DaysOfWeek>, <DaysOfMonth>1;</DaysOfMonth>, <CustomCalendar><%= calendar %></CustomCalendar>)).ToArray)
@@ -193,5 +193,7 @@ Public Class OtherItemTests
         Assert.Equal(InternalDateTimeFormat(start.AddDays(10)), nextRun(8))
         Assert.Equal("", nextRun(9))
         Assert.Equal("Not Scheduled", ScheduleField("9", "ScheduleFrequency"))
+        Dim workingDay = DateTimeExtract(nextRun(10))
+        Assert.True(workingDay > start And workingDay.Day <= 3 And workingDay.DayOfWeek <> DayOfWeek.Saturday And workingDay.DayOfWeek <> DayOfWeek.Sunday)
     End Sub
 End Class

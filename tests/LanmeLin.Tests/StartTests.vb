@@ -8,7 +8,7 @@ Public Class StartTests
     Public Sub StartWithABatchFileExportsTheReportWithItsParametersAndFormulasAndLogs()
         Dim report = WriteReport("sales.xml")
         Dim batch = WriteFile("north.bat", String.Join(vbLf, {"report=" & report, "{?Region}=North",
-            "{@Title}=""Northern Sales""", "disk=" & Folder & "north.txt", "format=Text File"}))
+            "{@Title}=""Northern Sales""", "{:srv1}=SRV2", "disk=" & Folder & "north.txt", "format=Text File"}))
         LanmeLin.Program.Main({batch})
 
         Dim export = File.ReadAllText(Folder & "north.txt")
@@ -16,6 +16,7 @@ Public Class StartTests
         Assert.Contains("Parameter Region: North", export)
         Assert.Contains("Formula Title: ""Northern Sales""", export)
         Assert.Contains("Record: Row2", export)
+        Assert.Contains("Table Orders: Server=SRV2 Database=Sales", export)
         Dim log = File.ReadAllText(Folder & "north.log")
         Assert.Contains("Command Save to Disk=" & Folder & "north.txt (2 records)", log)
         Assert.Contains("1 formulas modified", log)

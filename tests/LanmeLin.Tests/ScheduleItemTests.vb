@@ -86,6 +86,8 @@ Public Class ScheduleItemTests
         Assert.Contains("Parameter Region: North" & Environment.NewLine, File.ReadAllText(Folder & "Output/North.txt"))
         Assert.Contains(Smtp.Messages, Function(m) m.Contains("<south@example.com>") And m.Contains("South report"))
         Assert.Contains("Parameter Region: East" & Environment.NewLine, File.ReadAllText(Folder & "East Printer.txt"))
+        Assert.Contains("BurstHistory.xml", StoredNames())
+        Assert.Contains("BurstDetail.xml", StoredNames())
         Assert.Contains("Report Bursting Run Started (1 to 4)", HistoryRecords("BurstHistory.xml").First.Element("Comment").Value)
         Dim details = HistoryRecords("BurstDetail.xml").Select(Function(r) r.Element("Comment").Value).ToList
         Assert.Equal(4, details.Count)

@@ -25,6 +25,11 @@ Public MustInherit Class SharedFolderTest
         Return Folder & name
     End Function
 
+    ''' <summary>The file names in the shared folder as stored (MONO_IOMAP=all would find another case too).</summary>
+    Protected Function StoredNames() As List(Of String)
+        Return Directory.GetFiles(Folder).Select(Function(f) Path.GetFileName(f)).ToList
+    End Function
+
     Protected Function HistoryRecords(ByVal name As String) As List(Of XElement)
         Return XDocument.Load(Folder & name).Descendants("HistoryRecord").ToList
     End Function
@@ -59,7 +64,7 @@ Public MustInherit Class SharedFolderTest
 
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
         Environment.SetEnvironmentVariable("AlraTro_SharedFolder", Nothing)
-        If Environment.GetEnvironmentVariable("KEEP") = "" Then Directory.Delete(Folder, True)
+        Directory.Delete(Folder, True)
     End Sub
 End Class
 

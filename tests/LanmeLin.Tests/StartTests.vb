@@ -20,6 +20,7 @@ Public Class StartTests
         Dim log = File.ReadAllText(Folder & "north.log")
         Assert.Contains("Command Save to Disk=" & Folder & "north.txt (2 records)", log)
         Assert.Contains("1 formulas modified", log)
+        Assert.Contains("ViewerHistory-" & Environment.UserName & ".xml", StoredNames())
         Assert.Equal("Processed Report via command line=" & batch, HistoryRecords("ViewerHistory-" & Environment.UserName & ".xml").Single.Element("Comment").Value)
     End Sub
 

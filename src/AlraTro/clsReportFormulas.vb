@@ -7,8 +7,8 @@ Public Class clsReportFormulas
     Dim Formulas(200, 1) As String
     Public FormulaCount As Integer = 0
     ''' <summary>
-    ''' Names are kept as given, in the "{@Name}" form. Re-adding a name (in any case) replaces its
-    ''' text and does not use a new row.
+    ''' Names are kept lower-cased in the "{@Name}" form the batch line gives. Re-adding a name (in
+    ''' any case) replaces its text and does not use a new row.
     ''' </summary>
     Public Sub NewEntry(ByVal FormulaName As String, ByVal FormulaText As String)
         For i = 0 To FormulaCount - 1

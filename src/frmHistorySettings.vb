@@ -147,22 +147,24 @@ Public Class frmHistorySettings
         Me.Close()
     End Sub
 
-    Private Sub btnBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBrowse.Click
+    Private Sub btnBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBrowse.Click, btnBrowseMerge.Click
         Dim fd As New SaveFileDialog()
+        Dim txtFile As TextBox = If(sender Is btnBrowseMerge, txtMerge, txtArchive)
 
-        If txtArchive.Text <> "" Then
-            fd.InitialDirectory = Path.GetDirectoryName(txtArchive.Text)
+        If txtFile.Text <> "" Then
+            fd.InitialDirectory = Path.GetDirectoryName(txtFile.Text)
         Else
             fd.InitialDirectory = AlraTro.AlraTroShared.SharedFolder
         End If
         fd.Filter = "Archive Files|*.xml|All Files|*.*"
 
         If fd.ShowDialog() = Windows.Forms.DialogResult.OK Then
-            txtArchive.Text = fd.FileName
+            txtFile.Text = fd.FileName
         End If
     End Sub
 
-    Private Sub btnProcess_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnProcess.Click
+    ''' <summary>Remove Entries Before processes as Process Now does, up to the date beside it.</summary>
+    Private Sub btnProcess_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnProcess.Click, btnRemove.Click
         Dim Hist As AlraTro.clsHistoryProcessing = New AlraTro.clsHistoryProcessing
 
         Me.Cursor = Cursors.WaitCursor
@@ -170,6 +172,7 @@ Public Class frmHistorySettings
         ' stored.
         SaveSettings()
         Hist.LoadSettings(AlraTro.AlraTroShared.SharedFolder & "HistorySettings.xml")
+        If sender Is btnRemove Then Hist.RemoveBefore = dtRemove.Value.Date
         Hist.ProcessHistory(False)
         Me.Cursor = Cursors.Default
     End Sub

@@ -163,8 +163,8 @@ Public Class frmParameters
         Next
         Me.Cursor = Cursors.Default
         If lbParameters.Items.Count > 0 Then
-            lbParameters.SelectedIndex = 0
             CurrentMulti = -1
+            lbParameters.SelectedIndex = 0
         Else
             MsgBox("No Active Parameters in that report")
         End If

@@ -78,7 +78,7 @@ Partial Public Class AlraTroShared
                 'if not full month period then we need to do some different calcs here
                 If ocalendar.AccountingPeriod = "Full Month" Then
                     dSerial = DateSerial((Today).Year, (Today).Month, 1)
-                    dThisMonth = dSerial.AddDays(iDateValue)
+                    dThisMonth = dSerial
                     ' A MonthStart of 0 means plain calendar months. Any other value takes the
                     ' month boundaries from ThisMonthStart and ThisMonthEnd of the calendar.
                     If ocalendar.MonthStart = 0 Then
@@ -101,7 +101,7 @@ Partial Public Class AlraTroShared
                         If Today <= ocalendar.PeriodOne Then
                             'last year
                             dFirstDay = ocalendar.YearStart
-                            oDate = dFirstDay.AddDays(iDateValue).AddDays(iDateValue)
+                            oDate = dFirstDay.AddDays(iDateValue)
                         Else
                             'start from period one
                             FirstPeriodDate = ocalendar.PeriodOne
@@ -128,7 +128,7 @@ Partial Public Class AlraTroShared
                                     dSerial = dSerial.AddDays(28)
                                 End If
                             Loop
-                            oDate = sPerDate.AddDays(iDateValue)
+                            oDate = sPerDate
                             oDate = oDate.AddDays(iDateValue)
 
                         End If
@@ -160,7 +160,7 @@ Partial Public Class AlraTroShared
                         If Today <= ocalendar.PeriodOne Then
                             'last year
                             dSerial = ocalendar.YearStart
-                            dFirstDay = dSerial.AddDays(iDateValue)
+                            dFirstDay = dSerial
                             oDate = dFirstDay.AddYears(-1).AddDays(iDateValue)
                         Else
                             'start from period one
@@ -178,7 +178,7 @@ Partial Public Class AlraTroShared
                                     dSerial = dSerial.AddDays(28)
                                 End If
                             Loop
-                            oDate = sPerDate.AddDays(iDateValue)
+                            oDate = sPerDate
                             oDate = oDate.AddYears(-1).AddDays(iDateValue)
 
                         End If
@@ -211,7 +211,7 @@ Partial Public Class AlraTroShared
                         If Today <= ocalendar.PeriodOne Then
                             'last year
                             dSerial = ocalendar.YearStart
-                            dFirstDay = dSerial.AddDays(iDateValue)
+                            dFirstDay = dSerial
                             oDate = dFirstDay.AddYears(1).AddDays(iDateValue)
                         Else
                             'start from period one
@@ -229,7 +229,7 @@ Partial Public Class AlraTroShared
                                     dSerial = dSerial.AddDays(28)
                                 End If
                             Loop
-                            oDate = sPerDate.AddDays(iDateValue)
+                            oDate = sPerDate
                             oDate = oDate.AddYears(1).AddDays(iDateValue)
 
                         End If
@@ -247,7 +247,7 @@ Partial Public Class AlraTroShared
                     dSerial = DateSerial((Today).Year, (Today).Month, 1)
                     dSerial = dSerial.AddMonths(1)
                     If ocalendar.MonthStart = 0 Then
-                        dThisMonth = dSerial.AddDays(iDateValue - 1)
+                        dThisMonth = dSerial.AddDays(-1)
                         oDate = dThisMonth.AddDays(iDateValue)
                     Else
                         'first day of month
@@ -294,7 +294,7 @@ Partial Public Class AlraTroShared
                 If ocalendar.AccountingPeriod = "Full Month" Then
                     dSerial = DateSerial((Today).Year, (Today).Month, 1) 'find today's month
                     dSerial = dSerial.AddMonths(1)        'add one more month
-                    dSerial = dSerial.AddDays(iDateValue - 1) 'this is a full month of today's selection
+                    dSerial = dSerial.AddDays(-1) 'this is a full month of today's selection
                     If ocalendar.MonthStart = 0 Then
                         dThisMonth = dSerial.AddYears(-1)        'give us the matching day last year
                         oDate = dThisMonth.AddDays(iDateValue)    'add our final one to it and return
@@ -346,7 +346,7 @@ Partial Public Class AlraTroShared
                 If ocalendar.AccountingPeriod = "Full Month" Then
                     dSerial = DateSerial((Today).Year, (Today).Month, 1)
                     dSerial = dSerial.AddMonths(1)
-                    dSerial = dSerial.AddDays(iDateValue - 1)
+                    dSerial = dSerial.AddDays(-1)
                     If ocalendar.MonthStart = 0 Then
                         dThisMonth = dSerial.AddYears(1)
                         oDate = dThisMonth.AddDays(iDateValue)

@@ -75,12 +75,12 @@ Public Class clsBurstDoc
         Dim TimeStarted As Date
         Dim TimeWaited As Date
 
-        ' get extra options for schedule from schedule xml file
+        ' get extra options for the item from schedule.xml; the file given holds its parameter values
         Dim schedDoc As New clsScheduleDoc
-        ' With no schedule file, the defaults above stay in force. This means empty reports are
+        ' With no file given, the defaults above stay in force. This means empty reports are
         ' still sent and nobody is notified about them.
         If Not xmlScheduleFile = "" Then
-            schedDoc.LoadDoc(xmlScheduleFile, "Schedule")
+            schedDoc.LoadDoc(SharedFolder() & "schedule.xml", "Schedule")
             EmptyOptions = schedDoc.GetField("ScheduleID", ItemID, "NoRecords", "Send Empty Report")
             NoRecordsNotifyTo = schedDoc.GetField("ScheduleID", ItemID, "NoRecordsNotifyTo", "")
             NoRecordsNotifyMessage = schedDoc.GetField("ScheduleID", ItemID, "NoRecordsNotifyMessage", "")
@@ -257,17 +257,17 @@ Public Class clsBurstDoc
                                     ' instead of being attached.
                                     SendEmptyReport = ApplyInBody(InBody, ExportType)
                                     If SendEmptyReport Then
-                                        BurstBody = File.ReadAllText(ExportFile)
+                                        BurstBody = File.ReadAllText(AttachFile)
                                         If ExportType.IndexOf("HTML") >= 0 Then
                                             IsHTML = True
-                                            appPath = System.IO.Path.GetDirectoryName(ExportFile)
+                                            appPath = System.IO.Path.GetDirectoryName(AttachFile)
                                             ' The exported file goes first in the attachment list,
                                             ' followed by the images the HTML refers to.
-                                            ImageList = ExportFile & GetHTMLImages(BurstBody, appPath)
+                                            ImageList = AttachFile & GetHTMLImages(BurstBody, appPath)
                                             BurstBody = ModHTMLFile(BurstBody)
                                             ' The changed HTML is written back so the file on disk
                                             ' matches the body that is sent.
-                                            File.WriteAllText(ExportFile, BurstBody)
+                                            File.WriteAllText(AttachFile, BurstBody)
                                         Else
                                             IsHTML = False
                                         End If

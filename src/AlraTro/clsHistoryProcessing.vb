@@ -4,8 +4,9 @@ Imports System.Text
 Namespace AlraTro
 ''' <summary>
 ''' The history settings (HistorySettings.xml, root HistorySettingsDoc) and the processing of the
-''' history files of the shared folder: records from before 1 January of the current year are
-''' deleted, moved to the archive file, or moved and the rest merged into one combined file.
+''' history files of the shared folder: records from before RemoveBefore (1 January of the current
+''' year unless set) are deleted, moved to the archive file, or moved and the rest merged into one
+''' combined file.
 ''' </summary>
 Public Class clsHistoryProcessing
     Inherits clsSettingDoc
@@ -19,6 +20,8 @@ Public Class clsHistoryProcessing
     Public NextRun As Date = Now
     ''' <summary>A later year than today means the files were never processed.</summary>
     Public LastRun As Date = DateSerial(Today.Year + 1, 1, 1)
+    ''' <summary>The cut-off of processing; it is not saved.</summary>
+    Public RemoveBefore As Date = DateSerial(Today.Year, 1, 1)
     Public HistoryMessage As New StringBuilder
 
     ''' <summary>A missing file leaves the defaults.</summary>
@@ -53,12 +56,13 @@ Public Class clsHistoryProcessing
 
     ''' <summary>
     ''' Scheduled processing waits for NextRun and then moves it on by the frequency. A blank
-    ''' action changes no file.
+    ''' action changes no file. The archive and the merged file are written before any log, so
+    ''' that a failure leaves every log whole.
     ''' </summary>
     Public Sub ProcessHistory(ByVal Scheduled As Boolean)
         If Scheduled And NextRun > Now Then Exit Sub
 
-        Dim CutOff As String = InternalDateTimeFormat(DateSerial(Today.Year, 1, 1))
+        Dim CutOff As String = InternalDateTimeFormat(RemoveBefore)
         Dim HistoryFiles As New List(Of String)(Directory.GetFiles(SharedFolder(), "ViewerHistory*.xml"))
         For Each sName As String In {"BurstHistory.xml", "ScheduleHistory.xml", "EngineHistory.xml", "History.xml"}
             If File.Exists(SharedFolder() & sName) Then HistoryFiles.Add(SharedFolder() & sName)
@@ -67,6 +71,7 @@ Public Class clsHistoryProcessing
         If File.Exists(ArchiveFile) Then Archive = XDocument.Load(ArchiveFile)
         Dim Merged As New XDocument(New XElement("HistoryDoc"))
         Dim Summary As New StringBuilder
+        Dim ChangedLogs As New Dictionary(Of String, XDocument)
         Summary.AppendLine("History Processing (" & Action & ") of records before " & PresentDateTime(CutOff))
 
         For Each sFile As String In HistoryFiles
@@ -75,13 +80,16 @@ Public Class clsHistoryProcessing
             If Action = "Delete" Or Action = "Move" Or Action = "Merge" Then
                 If Not Action = "Delete" Then Archive.Root.Add(OldRecords)
                 OldRecords.Remove()
-                xLog.Save(sFile)
+                ChangedLogs.Add(sFile, xLog)
             End If
             If Action = "Merge" Then Merged.Root.Add(xLog.Descendants("HistoryRecord"))
             Summary.AppendLine(Path.GetFileName(sFile) & ": " & OldRecords.Count.ToString & " records processed")
         Next
         If Action = "Move" Or Action = "Merge" Then Archive.Save(ArchiveFile)
         If Action = "Merge" Then Merged.Save(MergeFile)
+        For Each Log In ChangedLogs
+            Log.Value.Save(Log.Key)
+        Next
 
         LastRun = Now
         If Scheduled Then

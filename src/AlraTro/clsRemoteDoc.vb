@@ -27,6 +27,7 @@ Public Class clsRemoteDoc : Inherits clsSettingDoc
             ProcessRemoteFile(crDoc, myFileName)
             DocChanged = True
         Next
+        SaveRemoteWebPage(remoteFiles)
         'delete the files
         For i As Integer = 0 To UBound(remoteFiles)
             File.Delete(remoteFiles(i))
@@ -51,7 +52,7 @@ Public Class clsRemoteDoc : Inherits clsSettingDoc
                             Case "RunNowID"
                                 RemoteLog.Append("Run Item Now on Server.  ScheduleID= " & yNode.InnerText & "</br>")
                                 ProcessScheduleItem(crDoc, yNode.InnerText)
-                                SaveHistory(SharedFolder() & "RemoteHistory.xml", "Remote", FileName, ScheduleID, "", CommandTime, Now, "Remote Request to Run Report", "", "")
+                                SaveHistory(SharedFolder() & "RemoteHistory.xml", "Remote", FileName, yNode.InnerText, "", CommandTime, Now, "Remote Request to Run Report", "", "")
                             Case "GetRpt"
                                 RemoteLog.Append("Select an item for changes.  ScheduleID= " & yNode.InnerText & "</br>")
                                 ScheduleID = yNode.InnerText

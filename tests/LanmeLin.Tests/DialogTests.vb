@@ -136,6 +136,23 @@ Public Class DialogTests
     End Sub
 
     <Fact>
+    Public Sub FirstMultiValueParameterKeepsItsEdit()
+        Dim report = WriteFile("stock.xml", "<Report><Parameter Name=""Warehouses"" Type=""String"" Multi=""Yes""/><Parameter Name=""Region"" Type=""String""/></Report>")
+        WriteSchedule(<ScheduleRecord><ScheduleID>9</ScheduleID><ScheduleFile><%= report %></ScheduleFile></ScheduleRecord>)
+        WriteFile("parameters.xml", "<ScheduleParameterDoc><ParameterRecord ParameterName=""Warehouses"" ScheduleID=""9""><ParameterValue>W1|W2</ParameterValue></ParameterRecord></ScheduleParameterDoc>")
+        Dim frm As New frmParameters
+        frm.LoadScheduleFile(New ReportDocument, "9")
+        frm.Show()
+        Assert.Equal("W1", frm.txtParameter.Text)
+        frm.txtParameter.Text = "W1-edited"
+        frm.btnSave.PerformClick()
+        frm.Close()
+        Dim values As New clsReportParameters
+        values.LoadDoc(Folder & "parameters.xml", "ScheduleParameterDoc")
+        Assert.Equal("W1-edited|W2", values.GetParameterValue("Warehouses", "9"))
+    End Sub
+
+    <Fact>
     Public Sub HistoryViewerListsTheLogsAndFiltersByStart()
         For Each start In {Now, Today.AddDays(-1).AddHours(9), Today.AddDays(-3), Today.AddDays(-30)}
             SaveHistory(Folder & "History.xml", "App", "Task", "", "file", start, start, "run", "", "")
@@ -180,6 +197,20 @@ Public Class DialogTests
         saved.LoadSettings(Folder & "HistorySettings.xml")
         Assert.Equal("Delete", saved.Action)
         Assert.Equal(Today.Year, saved.LastRun.Year)
+    End Sub
+
+    <Fact>
+    Public Sub RemoveEntriesBeforeDeletesUpToTheChosenDate()
+        Dim chosen = Today.AddDays(-5)
+        SaveHistory(Folder & "History.xml", "App", "Task", "", "file", chosen.AddHours(-1), Now, "before", "", "")
+        SaveHistory(Folder & "History.xml", "App", "Task", "", "file", chosen.AddHours(1), Now, "after", "", "")
+        Call New clsHistoryProcessing With {.Action = "Delete"}.SaveSettings()
+        Dim frm As New frmHistorySettings
+        frm.Show()
+        frm.dtRemove.Value = chosen
+        frm.btnRemove.PerformClick()
+        frm.Close()
+        Assert.Equal({"after"}, HistoryRecords("History.xml").Select(Function(r) r.Element("Comment").Value))
     End Sub
 
     <Fact>

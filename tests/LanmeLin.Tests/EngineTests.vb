@@ -136,7 +136,8 @@ Public Class EngineTickTests
         Assert.Equal("c@example.com", ScheduleField("2", "EMailTo"))
         Assert.Contains("<ParameterValue>South</ParameterValue>", File.ReadAllText(Folder & "parameters.xml"))
         Dim comments = HistoryRecords("RemoteHistory.xml").Select(Function(r) r.Element("Comment").Value).ToList
-        Assert.Contains("Remote Request to Run Report", comments)
+        Assert.Equal("1", HistoryRecords("RemoteHistory.xml").Single(Function(r) r.Element("Comment").Value = "Remote Request to Run Report").Element("ID").Value)
+        Assert.Contains("Run Item Now on Server.  ScheduleID= 1", File.ReadAllText(Folder & "Web/Remote.html"))
         Assert.Contains("Remote Request to Modify EMailTo", comments)
         Assert.Contains("Checked by hand", comments)
         Assert.Contains(Smtp.Messages, Function(m) m.Contains("<d@example.com>") And m.Contains("Dear Ann") And m.Contains("attach.txt"))

@@ -41,6 +41,16 @@ Public Class HistoryTests
     End Sub
 
     <Fact>
+    Public Sub MoveWithABlankArchiveLeavesEveryLogWhole()
+        WriteHistory("ScheduleHistory.xml", CutOff.AddDays(-3), CutOff.AddHours(1))
+        WriteHistory("History.xml", CutOff.AddDays(-2))
+        Dim logs = Function() {"ScheduleHistory.xml", "History.xml"}.Select(Function(n) File.ReadAllText(Folder & n)).ToList
+        Dim before = logs()
+        Assert.ThrowsAny(Of Exception)(Sub() Call New clsHistoryProcessing With {.Action = "Move"}.ProcessHistory(False))
+        Assert.Equal(before, logs())
+    End Sub
+
+    <Fact>
     Public Sub ScheduledProcessingWaitsForNextRunThenMovesItOnAndSaves()
         WriteHistory("EngineHistory.xml", CutOff.AddDays(-1))
         Dim waiting As New clsHistoryProcessing With {.Action = "Delete", .NextRun = Now.AddHours(1)}

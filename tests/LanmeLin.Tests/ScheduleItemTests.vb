@@ -94,6 +94,39 @@ Public Class ScheduleItemTests
         Assert.Contains("ERROR: Report Burst Invalid Destination=Nowhere", details(3))
         Assert.True(File.Exists(Folder & "Web/Bursting.html"))
     End Sub
+
+    <Fact>
+    Public Sub BurstingTakesTheItemsInBodyAndNoRecordsOptions()
+        Dim control = WriteFile("burst.txt", "Region,South,EMail,Text File,south@example.com,South report")
+        Dim burst = Function(id As String, report As String, options As XElement()) Item(id, "Crystal Report", {<ScheduleFile><%= report %></ScheduleFile>,
+            <Destination>Bursting</Destination>, <BurstFile><%= control %></BurstFile>, <BurstSelect>Select Range</BurstSelect>,
+            <BurstSelectFrom>0</BurstSelectFrom>, <BurstSelectTo>0</BurstSelectTo>, <BurstParameter>Region</BurstParameter>,
+            <BurstExportFile><%= Folder %>Output\burst.txt</BurstExportFile>, <BurstMessage>Your report</BurstMessage>}.Concat(options).ToArray)
+        WriteSchedule(burst("1", WriteReport("sales.xml"), {<InBody>In Body</InBody>}),
+                      burst("2", WriteReport("empty.xml", 0), {<NoRecords>Send Notify Message</NoRecords>,
+                            <NoRecordsNotifyTo>ops@example.com</NoRecordsNotifyTo>, <NoRecordsNotifyMessage>Nothing today</NoRecordsNotifyMessage>}))
+        Run("1")
+        Run("2")
+        Assert.Equal(2, Smtp.Messages.Count)
+        Assert.Contains("Record: Row1", Smtp.Messages(0))
+        Assert.Contains("<ops@example.com>", Smtp.Messages(1))
+        Assert.Contains("Nothing today", Smtp.Messages(1))
+    End Sub
+
+    <Fact>
+    Public Sub DateKeywordsAddTheirDayOffsetOnceOnEveryCalendar()
+        Dim keywords = From k In {"Today", "Week Start", "Month Start", "Month End", "PreviousMonth Start", "PreviousMonth End", "NextMonth Start", "NextMonth End", "Quarter End"}
+                       From y In {"", " LastYear", " NextYear"} Select k & y
+        Dim monthStart = DateSerial(Today.Year, Today.Month, 1)
+        Dim periods = Function(yearStart As Date, periodOne As Date) "<CalendarDoc><AccountingPeriod>4-4-5 Weeks</AccountingPeriod><FinancialYearStart>" &
+            InternalDateFormat(yearStart) & "</FinancialYearStart><PeriodOneTY>" & InternalDateFormat(periodOne) & "</PeriodOneTY></CalendarDoc>"
+        Dim wrong As New List(Of String)
+        For Each calendar In {"<CalendarDoc/>", periods(monthStart, monthStart.AddDays(34)), periods(monthStart.AddMonths(-6), monthStart.AddMonths(-6).AddDays(27))}
+            WriteFile("businesscalendar.xml", calendar)
+            wrong.AddRange(From k In keywords Where GetDateValueField(k & "-2") <> GetDateValueField(k).AddDays(-2) Select k & " in " & calendar)
+        Next
+        Assert.Empty(wrong)
+    End Sub
 End Class
 
 ''' <summary>Mail message, disk command, cluster and process items, and the next run of each frequency.</summary>

@@ -27,25 +27,9 @@ Public Class frmHistorySettings
         sThis.Append(StartMessage & vbCrLf)
 
         sThis.Append("History Files Present [" & AlraTro.AlraTroShared.SharedFolder & "]" & vbCrLf)
-        ' Only ViewerHistory*.xml is matched by pattern; the other history files are checked by
-        ' exact name below.
-        For Each sFile As String In Directory.EnumerateFiles(AlraTro.AlraTroShared.SharedFolder, "ViewerHistory*.xml")
+        For Each sFile As String In AlraTro.clsHistoryProcessing.HistoryFiles()
             sThis.Append(vbCrLf & Path.GetFileName(sFile))
         Next
-        ' SharedFolder is joined to file names with no separator added, so it must already end
-        ' with a path separator.
-        If File.Exists(AlraTro.AlraTroShared.SharedFolder & "BurstHistory.xml") Then
-            sThis.Append(vbCrLf & "BurstHistory.xml")
-        End If
-        If File.Exists(AlraTro.AlraTroShared.SharedFolder & "ScheduleHistory.xml") Then
-            sThis.Append(vbCrLf & "ScheduleHistory.xml")
-        End If
-        If File.Exists(AlraTro.AlraTroShared.SharedFolder & "EngineHistory.xml") Then
-            sThis.Append(vbCrLf & "EngineHistory.xml")
-        End If
-        If File.Exists(AlraTro.AlraTroShared.SharedFolder & "History.xml") Then
-            sThis.Append(vbCrLf & "History.xml")
-        End If
         lLogFiles.Text = sThis.ToString
     End Sub
 

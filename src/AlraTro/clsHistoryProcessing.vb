@@ -24,6 +24,18 @@ Public Class clsHistoryProcessing
     Public RemoveBefore As Date = DateSerial(Today.Year, 1, 1)
     Public HistoryMessage As New StringBuilder
 
+    ''' <summary>
+    ''' The history files present in the shared folder: ViewerHistory*.xml by pattern, then the
+    ''' others by exact name.
+    ''' </summary>
+    Public Shared Function HistoryFiles() As List(Of String)
+        Dim Files As New List(Of String)(Directory.GetFiles(SharedFolder(), "ViewerHistory*.xml"))
+        For Each sName As String In {"BurstHistory.xml", "ScheduleHistory.xml", "EngineHistory.xml", "History.xml"}
+            If File.Exists(SharedFolder() & sName) Then Files.Add(SharedFolder() & sName)
+        Next
+        Return Files
+    End Function
+
     ''' <summary>A missing file leaves the defaults.</summary>
     Public Sub LoadSettings(ByVal FileName As String)
         LoadDoc(FileName, "HistorySettingsDoc")
@@ -63,10 +75,6 @@ Public Class clsHistoryProcessing
         If Scheduled And NextRun > Now Then Exit Sub
 
         Dim CutOff As String = InternalDateTimeFormat(RemoveBefore)
-        Dim HistoryFiles As New List(Of String)(Directory.GetFiles(SharedFolder(), "ViewerHistory*.xml"))
-        For Each sName As String In {"BurstHistory.xml", "ScheduleHistory.xml", "EngineHistory.xml", "History.xml"}
-            If File.Exists(SharedFolder() & sName) Then HistoryFiles.Add(SharedFolder() & sName)
-        Next
         Dim Archive As New XDocument(New XElement("HistoryDoc"))
         If File.Exists(ArchiveFile) Then Archive = XDocument.Load(ArchiveFile)
         Dim Merged As New XDocument(New XElement("HistoryDoc"))
@@ -74,7 +82,7 @@ Public Class clsHistoryProcessing
         Dim ChangedLogs As New Dictionary(Of String, XDocument)
         Summary.AppendLine("History Processing (" & Action & ") of records before " & PresentDateTime(CutOff))
 
-        For Each sFile As String In HistoryFiles
+        For Each sFile As String In HistoryFiles()
             Dim xLog As XDocument = XDocument.Load(sFile)
             Dim OldRecords = (From hr In xLog.Descendants("HistoryRecord") Where hr.Elements("Start").Value < CutOff).ToList
             If Action = "Delete" Or Action = "Move" Or Action = "Merge" Then

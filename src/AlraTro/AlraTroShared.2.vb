@@ -363,10 +363,11 @@ Partial Public Class AlraTroShared
             'send the message
             Try
                 smtp.Send(mail)
-                mail.Dispose()
             Catch ex As System.Exception
                 ' A failed send is only logged. The caller is not told.
                 WriteEventError("AlraTro Explorer", "Error Sending Email: " & ex.Message & " when sending message to " & MsgTo)
+            Finally
+                mail.Dispose()
             End Try
 
             'Shadow copy email
@@ -388,6 +389,7 @@ Partial Public Class AlraTroShared
                 If Not Imconfig.SMTPPort = 25 Then
                     smtp.Port = Imconfig.SMTPPort
                 End If
+                smtp.EnableSsl = Imconfig.SSL
 
                 mail.Attachments.Clear()
                 'Add the attachment
@@ -403,6 +405,7 @@ Partial Public Class AlraTroShared
                 End If
                 'send the message
                 smtp.Send(mail)
+                mail.Dispose()
             End If
         End If
 
@@ -440,7 +443,7 @@ Partial Public Class AlraTroShared
         Dim sMailServer As String = ""
         ' line of output from 'nslookup.exe'
         Dim sLine As String = ""
-        Do While sr.Peek() > -1
+        Do While Not sr.EndOfStream
             sLine = sr.ReadLine()
             'Check for a match within the current line of output
             Dim matchResult As Match = regexObj.Match(sLine)
@@ -662,9 +665,8 @@ Partial Public Class AlraTroShared
         sReg = "HKEY_CURRENT_USER\Software\AlraTro\" & ApplicationName() & "\" & Node
         Try
             ' Registry.GetValue returns Nothing when the key path does not exist, and returns
-            ' sDefault only when the key exists but the value does not. A missing node therefore
-            ' ends in the Catch, which logs an error and returns "".
-            Return Registry.GetValue(sReg, Key, sDefault).ToString
+            ' sDefault only when the key exists but the value does not. Both give sDefault.
+            Return If(Registry.GetValue(sReg, Key, sDefault), sDefault).ToString
         Catch ex As Exception
             WriteEventError(ApplicationName(), "Error Retrieving from Node='HKEY_CURRENT" & _
                             "USER\Software\AlraTro\" & ApplicationName() & "\" & Node & "', Key=" & Key)
@@ -722,10 +724,10 @@ Partial Public Class AlraTroShared
         ValueLen = Len(FixValue)
         iCount = 1
         While iCount <= ValueLen
-            PrepValue = Asc(Mid$(FixValue, iCount, 1))
+            PrepValue = AscW(Mid$(FixValue, iCount, 1))
             If PrepValue > 126 Then
-                ' A character above code 126 becomes a four-digit numeric reference, e.g. code 233
-                ' becomes "&#0233;". The string grows, so the length is read again. The scan then
+                ' A character above code 126 becomes a numeric reference to its Unicode code point,
+                ' at least four digits, e.g. code 233 becomes "&#0233;". The string grows, so the length is read again. The scan then
                 ' passes over the inserted digits, which are all 126 or below.
                 FixValue = Left(FixValue, iCount - 1) + "&#" + Format(PrepValue, "0000") + ";" + Mid$(FixValue, iCount + 1)
                 ValueLen = Len(FixValue)

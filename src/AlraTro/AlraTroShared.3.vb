@@ -26,11 +26,12 @@ Partial Public Class AlraTroShared
         Do Until j < 0
             j2 = sTmp.IndexOf(";", j)
             If j2 > 0 Then
-                ' The text between "&#" and ";" is read as a decimal character code, so "&#0065;"
-                ' becomes "A". The search restarts from the front after each replacement.
-                sTmp = sTmp.Substring(0, j) & Chr(sTmp.Substring(j + 2, j2 - j - 2)) & sTmp.Substring(j2 + 1)
+                ' The text between "&#" and ";" is read as a decimal Unicode code point, so
+                ' "&#0065;" becomes "A". The search goes on after the decoded character, and past
+                ' an "&#" with no ";" after it.
+                sTmp = sTmp.Substring(0, j) & ChrW(sTmp.Substring(j + 2, j2 - j - 2)) & sTmp.Substring(j2 + 1)
             End If
-            j = sTmp.IndexOf("&#")
+            j = sTmp.IndexOf("&#", j + 1)
         Loop
         If sTmp.IndexOf("&gt;") >= 0 Then
             sTmp = sTmp.Replace("&gt;", ">")
@@ -448,11 +449,11 @@ Partial Public Class AlraTroShared
     Public Shared Function SortDateField(ByVal DateString As String) As Date
         ' A blank or unreadable value sorts after every real date as 1 January 3000.
         If DateString = "" Then Return DateSerial(3000, 1, 1)
-        If IsInternalDateFormat(DateString) Then
-            Return DateExtract(DateString)
-        End If
         If IsInternalDateTimeFormat(DateString) Then
             Return DateTimeExtract(DateString)
+        End If
+        If IsInternalDateFormat(DateString) Then
+            Return DateExtract(DateString)
         End If
         If IsDate(DateString) Then
             Return CDate(DateString)

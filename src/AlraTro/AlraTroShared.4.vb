@@ -317,6 +317,8 @@ Partial Public Class AlraTroShared
                     CrystalDoc.ExportToDisk(ExportFormatType.WordForWindows, FileName)
                 Case "xml"
                     CrystalDoc.ExportToDisk(ExportFormatType.Xml, FileName)
+                Case Else
+                    Throw New ArgumentException("Unknown export format")
             End Select
             Return "Disk Export to " & FileName
         Catch ex As Exception
@@ -331,6 +333,9 @@ Partial Public Class AlraTroShared
         Try
 
             CrystalDoc.PrintOptions.PrinterName = PrinterName
+            ' A blank or other orientation keeps the report's own.
+            If Orientation = "Landscape" Then CrystalDoc.PrintOptions.PaperOrientation = PaperOrientation.Landscape
+            If Orientation = "Portrait" Then CrystalDoc.PrintOptions.PaperOrientation = PaperOrientation.Portrait
             ' One collated copy is printed, covering pages 1 to 9999.
             CrystalDoc.PrintToPrinter(1, True, 1, 9999)
 

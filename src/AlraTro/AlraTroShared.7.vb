@@ -475,7 +475,8 @@ Public Class clsRecordDoc
         xKeyList = xmlDoc.GetElementsByTagName(IDTag)
         If xKeyList.Count < 1 Then Exit Sub
 
-        For Each xKey In xKeyList
+        ' The list is live, so the walk goes over a copy of it.
+        For Each xKey In xKeyList.Cast(Of XmlNode).ToList
             If xKey.InnerText = IDValue Then
                 xParent = xKey.ParentNode
                 xSubParent = xParent.ParentNode
@@ -681,6 +682,7 @@ Public Class clsListDoc
         If xNodeList.Count = 0 Then
             ReDim InternalList(0)
             InternalList(0) = ""
+            Me.Count = 1
             Exit Sub
         End If
         ReDim InternalList(xNodeList.Count - 1)

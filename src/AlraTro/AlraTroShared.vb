@@ -229,15 +229,16 @@ Partial Public Class AlraTroShared
         WebFolder = SharedFolder() & "Web\"
     End Function
     Public Shared Sub SaveWebPage(ByVal PageFile As String, ByVal PageHeading As String, ByVal PageContents As String, ByVal WithoutLinks As Boolean)
-        Dim WebFile As StreamWriter
+        Dim WebFile As StreamWriter = Nothing
         Try
             WebFile = New StreamWriter(WebFolder() & PageFile)
             WebFile.WriteLine(WebHeading(PageHeading, WithoutLinks))
             WebFile.WriteLine(PageContents)
             WebFile.WriteLine(WebTail())
-            WebFile.Close()
         Catch ex As Exception
             WriteEventError("AlraTro Explorer", "Could not write to web file=" & PageFile & " Error=" & ex.Message)
+        Finally
+            If WebFile IsNot Nothing Then WebFile.Close()
         End Try
     End Sub
 
@@ -610,9 +611,8 @@ Partial Public Class AlraTroShared
                 If FileWildCardNames = "" Then
                     FileWildCardNames = Join(aryFiles, Seperator)
                 Else
-                    ' Matches within one part are joined with Seperator, but separate parts are
-                    ' joined with ";".
-                    FileWildCardNames = FileWildCardNames & ";" & Join(aryFiles, Seperator)
+                    ' Matches within one part and separate parts are both joined with Seperator.
+                    FileWildCardNames = FileWildCardNames & Seperator & Join(aryFiles, Seperator)
                 End If
             End If
         Next sWindCardPart

@@ -227,6 +227,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
 
     Public Class PrintOptions
         Public Property PrinterName As String = ""
+        Public Property PaperOrientation As PaperOrientation
     End Class
 
 End Namespace

@@ -47,6 +47,12 @@ Namespace CrystalDecisions.Shared
         DiscreteAndRangeValue
     End Enum
 
+    Public Enum PaperOrientation
+        DefaultPaperOrientation
+        Portrait
+        Landscape
+    End Enum
+
     Public Enum ReportObjectKind
         FieldObject
         TextObject

@@ -35,6 +35,13 @@ Public Class MailTests
     End Sub
 
     <Fact>
+    Public Sub ShadowCopyAsksForSslToo()
+        WriteSmtpSettings(Smtp.Port, "<ShadowCopy>shadow@example.com</ShadowCopy><SSL>True</SSL>")
+        Assert.ThrowsAny(Of Exception)(Sub() SendMessage("", "a@example.com", "", "", "Secure", "Body", "", False))
+        Assert.Equal({"STARTTLS", "STARTTLS"}, Smtp.Messages)
+    End Sub
+
+    <Fact>
     Public Sub AddressCheckRefusesMalformedAddresses()
         Assert.False(InvalidEmail("ann.lee@example.com", False))
         Assert.False(InvalidEmail("", True))

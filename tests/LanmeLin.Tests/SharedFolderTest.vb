@@ -142,6 +142,11 @@ Public Class SmtpListener
                             End SyncLock
                             message.Clear()
                             writer.WriteLine("250 kept")
+                        ElseIf verb = "STARTTLS" Then
+                            SyncLock Messages
+                                Messages.Add("STARTTLS")
+                            End SyncLock
+                            writer.WriteLine("454 no TLS here")
                         ElseIf verb = "QUIT" Then
                             writer.WriteLine("221 bye")
                             Exit Do

@@ -68,6 +68,8 @@ Namespace AlraTro
             EmailMessage = ""
             DiskFile = ""
             BurstFile = ""
+            LogTo = ""
+            ViewerSettings = False
             xParameterFields = New clsReportParameters
             xFormulas = New clsReportFormulas
             xMapping = New clsReMap
@@ -84,11 +86,11 @@ Namespace AlraTro
                 Else
                     aKey = MyLine.Substring(0, AtPosition)
                     aValue = MyLine.Substring(AtPosition + 1)
-                    If aKey.Substring(0, 2) = "{?" Then
+                    If Left(aKey, 2) = "{?" Then
                         Me.xParameterFields.LoadValueByName(aKey, aValue)
-                    ElseIf aKey.Substring(0, 2) = "{@" Then
+                    ElseIf Left(aKey, 2) = "{@" Then
                         Me.xFormulas.NewEntry(aKey, aValue)
-                    ElseIf aKey.Substring(0, 2) = "{:" Then
+                    ElseIf Left(aKey, 2) = "{:" Then
                         Me.xMapping.NewEntry(aKey.Substring(2, aKey.Length - 3), aValue)
                     Else
                         ParseLine(aKey, aValue)
@@ -238,12 +240,12 @@ Namespace AlraTro
                 Else
                     SendMessage("", Me.LogTo, "", "", "Log File from Command Line Processing", LogString.ToString, "", False)
                 End If
-                If Me.LogFile = "" Then
-                    Me.LogFile = IO.Path.ChangeExtension(Me.BatchFile, "log")
-                End If
-                IO.File.AppendAllText(Me.LogFile, LogString.ToString)
                 SaveHistory(HistoryFile, "AlraTro Explorer", "View Report", "", ReportFile, StartTime, Now, "Processed Report via command line=" & Me.BatchFile, newDoc.Rows.Count.ToString, "Records")
             End If
+            If Me.LogFile = "" Then
+                Me.LogFile = IO.Path.ChangeExtension(Me.BatchFile, "log")
+            End If
+            IO.File.AppendAllText(Me.LogFile, LogString.ToString)
         End Sub
         Public Function GetFormula() As clsReportFormulas
             Return xFormulas

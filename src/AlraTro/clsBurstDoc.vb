@@ -152,7 +152,11 @@ Public Class clsBurstDoc
                 End If
                 'Get the Burst Parameter values
                 BurstFields = Split(sFileLines(i), ",")
-                CurrentMessage = i.ToString & ": " & StripQuotes(BurstFields(1)) & " - " & StripQuotes(BurstFields(4))
+                If BurstFields.Count > 4 Then
+                    CurrentMessage = i.ToString & ": " & StripQuotes(BurstFields(1)) & " - " & StripQuotes(BurstFields(4))
+                Else
+                    CurrentMessage = i.ToString & ": " & sFileLines(i)
+                End If
                 ' Expected fields are: 0 parameter name or *ALL*, 1 parameter value, 2
                 ' destination, 3 export type, 4 file name, address or printer, 5 e-mail subject.
                 If BurstFields.Count = 6 Then
@@ -270,8 +274,9 @@ Public Class clsBurstDoc
                                             File.WriteAllText(AttachFile, BurstBody)
                                         Else
                                             IsHTML = False
+                                            ImageList = ""
                                         End If
-                                        SendMessage(EMailFrom, EMailTo, "", "", EmailBurst, BurstBody, ImageList, False)
+                                        SendMessage(EMailFrom, EMailTo, "", "", EmailBurst, BurstBody, ImageList, IsHTML)
                                         BurstTrace.AppendLine("Message sent to EMail=" & EMailTo & "</br>")
                                         SaveHistory(BurstDetail, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
                                             TimeWaited, Now, sMessage & " as message " & AttachFile, _
@@ -296,7 +301,7 @@ Public Class clsBurstDoc
                                             EmailMessage = ProcessFields(NoRecordsNotifyMessage, ItemID, xReportParameters, TagFile, "")
                                             ' The notify message is sent with no attachment, using
                                             ' the subject from field 5.
-                                            SendMessage(EMailFrom, EMailTo, "", "", EmailBurst, ProcessFields(EmailMessage, ItemID, xReportParameters, TagFile, ""), "", False)
+                                            SendMessage(EMailFrom, EMailTo, "", "", EmailBurst, EmailMessage, "", False)
                                             SaveHistory(BurstDetail, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
                                                 TimeWaited, Now, sMessage & ". NO RECORDS-send notify message to " & EMailTo, _
                                                 "", "")

@@ -44,7 +44,8 @@ Public Class clsBurstParameter
         Next
     End Sub
     Public Function BurstList() As String
-        Return Join(myParameterValue, ". ")
+        ' Slots that no pair filled are left out.
+        Return Join(myParameterValue.Where(Function(v) v IsNot Nothing).ToArray, ". ")
     End Function
     Public Function ParameterName(ByVal Index As Integer) As String
         Return myParameterName(Index)

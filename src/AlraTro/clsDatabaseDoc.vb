@@ -53,7 +53,7 @@ Namespace AlraTro
             AlraTroShared.AddXMLElement(xmlDoc, xCurrent, "RecID", (MaxNode + 1).ToString)
             AlraTroShared.AddXMLElement(xmlDoc, xCurrent, "Server", TestServer)
             AlraTroShared.AddXMLElement(xmlDoc, xCurrent, "Database", TestDatabase)
-            If UseTrusted Then
+            If myConnectionInfo.IntegratedSecurity Then
                 AlraTroShared.AddXMLElement(xmlDoc, xCurrent, "UseTrusted", "Yes")
             Else
                 AlraTroShared.AddXMLElement(xmlDoc, xCurrent, "UseTrusted", "No")

@@ -198,6 +198,8 @@ Public Class clsLocalClipboard
                 WhereSubject = GetNodeValue("LocalClipboardDoc", "WhereSubject", "")
                 WhereMessage = GetNodeValue("LocalClipboardDoc", "WhereMessage", "")
             End If
+        Else
+            SaveWhereClipboard = False
         End If
     End Sub
     Public Sub SaveNodes(ByVal FileName As String)
@@ -210,8 +212,7 @@ Public Class clsLocalClipboard
             SetNodeValue("LocalClipboardDoc", "SaveBurst", SaveBurst)
             SetNodeValue("LocalClipboardDoc", "SaveBurstMsg", SaveBurstMsg)
         Else
-            ' Notification is the only section that writes an explicit "No". A When or Where
-            ' section that is off writes nothing.
+            ' A section that is off writes an explicit "No", so it stays off when loaded again.
             SetNodeValue("LocalClipboardDoc", "SaveNotifyClipboard", "No")
         End If
 
@@ -225,6 +226,8 @@ Public Class clsLocalClipboard
             If WhenFrequency = "Days Of Week" Then SetNodeValue("LocalClipboardDoc", "WhenDaysOfWeek", WhenDaysOfWeek)
             If WhenFrequency = "Days Of Month" Then SetNodeValue("LocalClipboardDoc", "WhenDaysOfMonth", WhenDaysOfMonth)
             If WhenFrequency = "Custom Calendar" Then SetNodeValue("LocalClipboardDoc", "WhenCustomCalendar", WhenCustomCalendar)
+        Else
+            SetNodeValue("LocalClipboardDoc", "SaveWhenClipboard", "No")
         End If
 
         If SaveWhereClipboard Then
@@ -239,6 +242,8 @@ Public Class clsLocalClipboard
                 SetNodeValue("LocalClipboardDoc", "WhereSubject", WhereSubject)
                 SetNodeValue("LocalClipboardDoc", "WhereMessage", WhereMessage)
             End If
+        Else
+            SetNodeValue("LocalClipboardDoc", "SaveWhereClipboard", "No")
         End If
         ' All nodes are set before the single write, so the file on disk changes only at this
         ' step.

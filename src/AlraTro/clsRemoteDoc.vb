@@ -26,12 +26,10 @@ Public Class clsRemoteDoc : Inherits clsSettingDoc
             RemoteLog.Append("Processing File " & myFileName & "</br>")
             ProcessRemoteFile(crDoc, myFileName)
             DocChanged = True
+            'delete each file once processed, so a later failure does not run it again
+            File.Delete(myFileName)
         Next
         SaveRemoteWebPage(remoteFiles)
-        'delete the files
-        For i As Integer = 0 To UBound(remoteFiles)
-            File.Delete(remoteFiles(i))
-        Next
 
     End Sub
 

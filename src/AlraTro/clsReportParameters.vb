@@ -141,13 +141,15 @@ Public Class clsReportParameters
             Dim sValue As String
 
             For i = 0 To ParameterCount - 1
-                currentValues = crDoc.ParameterFields(i).CurrentValues
-                If isRange(i) = "RangeValue" Then
+                ' Slot i holds the i-th main-report field; subreport fields are not packed.
+                currentValues = crDoc.ParameterFields.Cast(Of CrystalDecisions.Shared.ParameterField).Where(Function(f) f.ReportName = "").ElementAt(i).CurrentValues
+                ' A discrete-and-range field goes through both loops, ranges first.
+                If isRange(i) <> "DiscreteValue" Then
                     ' Values are appended to what ParameterValue(i) already holds. Nothing
                     ' compares equal to "" in VB, so the first value starts the string. Two ranges
                     ' 1-5 and 10-20 give "1~5|10~20". Calling this twice without resetting doubles
                     ' the list.
-                    For Each rangeParameters In currentValues
+                    For Each rangeParameters In currentValues.OfType(Of CrystalDecisions.Shared.ParameterRangeValue)
                         If ParameterType(i) = "DateField" Or ParameterType(i) = "DateTimeField" Then
                             StartValue = InternalDateTimeFormat(CDate(rangeParameters.StartValue))
                             EndValue = InternalDateTimeFormat(CDate(rangeParameters.EndValue))
@@ -162,10 +164,11 @@ Public Class clsReportParameters
                             ParameterValue(i) = ParameterValue(i) & "|" & sValue
                         End If
                     Next
-                Else
-                    ' Any kind other than "RangeValue" goes through this discrete branch. Discrete
+                End If
+                If isRange(i) <> "RangeValue" Then
+                    ' Any kind other than "RangeValue" goes through this discrete loop. Discrete
                     ' values 1, 2, 3 give "1|2|3".
-                    For Each discreteParameters In currentValues
+                    For Each discreteParameters In currentValues.OfType(Of CrystalDecisions.Shared.ParameterDiscreteValue)
                         If ParameterType(i) = "DateField" Or ParameterType(i) = "DateTimeField" Then
                             StartValue = InternalDateTimeFormat(CDate(discreteParameters.Value.ToString))
                         Else

@@ -121,7 +121,7 @@ Public Class clsScheduleDoc
         'Fetch the parameters for this schedule item 
         Dim xNodes As XmlNodeList
         Dim xNode As XmlNode
-        xNodes = xmlDoc.GetElementsByTagName("ParameterID")
+        xNodes = xParms.xmlDoc.GetElementsByTagName("ParameterID")
 
         ' Check if there are no values and force empty list
         If xNodes.Count = 0 Then Return Split(ParameterString, "|")
@@ -695,14 +695,15 @@ Public Class clsScheduleDoc
 
         Catch ex1 As Exception
 
-            ' An exception here is recorded only in the two diagnostics files. Execution then
-            ' falls through to the "Processing Completed" return below.
+            ' An exception here is recorded in the two diagnostics files and returned as a failure.
             Dim StackMsg As String = ex1.StackTrace.ToString
             IO.File.WriteAllText(SharedFolder() & "Diagnostics\CrystalStack.txt", StackMsg)
             IO.File.WriteAllText(SharedFolder() & "Diagnostics\CrystalDetail.txt", "Error Processing Crystal Report=" & ScheduleFile)
+            Return "ERROR:" & ex1.Message
         End Try
-        ' Every path that does not return early gets this prefix, so ProcessNotify treats it as
-        ' success. Early "ERROR:" returns skip the prefix and count as failures.
+        ' Every other path gets this prefix, so ProcessNotify treats it as success. "ERROR:"
+        ' returns, including a failed export or print, skip the prefix and count as failures.
+        If Left(Msg, 6) = "ERROR:" Then Return Msg
         Return "Processing Completed: " & Msg
     End Function
 
@@ -822,9 +823,7 @@ Public Class clsScheduleDoc
             End If
         Next
 
-        ' The count shown is the number of lines in the file, not the number of messages that
-        ' succeeded.
-        Return "Message Sent using file= " & EMailTo & " (" & EMailAddress.Count.ToString & " Messages Sent, " & CountFailure.ToString & " Errors)"
+        Return "Message Sent using file= " & EMailTo & " (" & CountSuccess.ToString & " Messages Sent, " & CountFailure.ToString & " Errors)"
 
     End Function
 

@@ -25,6 +25,10 @@ Public Class clsScheduleEngine
     ''' </summary>
     Private NextBackupDate As DateTime = Now.AddDays(-1)
     Private LastBackupDate As DateTime = Now.AddDays(-1)
+    ''' <summary>
+    ''' Held by a tick and by StopTimer, so the Stop event never runs beside a tick.
+    ''' </summary>
+    Private ReadOnly TickLock As New Object
 
     Public Sub RefreshRunDate()
         Dim SD As New clsScheduleDoc
@@ -40,13 +44,13 @@ Public Class clsScheduleEngine
         LastRefresh = Now
         SD.LoadDoc(SharedFolder() & "schedule.xml", "Schedule")
         ScheduleItemCount = SD.RecordCount("ScheduleID")
+        ' Three years ahead stands in for "nothing found", also when the schedule is empty. The
+        ' strict comparison below keeps the first item in document order when several share the
+        ' earliest time. NextRun values that are not in the internal date format are ignored.
+        NextScheduleRun = Now.AddYears(3)    ' initial values
+        NextRunID = ""
         If ScheduleItemCount > 0 Then
             xList = SD.xmlDoc.GetElementsByTagName("NextRun")
-            ' Three years ahead stands in for "nothing found". The strict comparison below keeps
-            ' the first item in document order when several share the earliest time. NextRun
-            ' values that are not in the internal date format are ignored.
-            NextScheduleRun = Now.AddYears(3)    ' initial values
-            NextRunID = ""
             If xList.Count > 0 Then
                 For Each xItem In xList
                     If xItem.InnerText <> "" Then
@@ -164,20 +168,22 @@ Public Class clsScheduleEngine
 
     Public Sub StopTimer()
         Try
-            If TraceCommon = "Service" Then
-                TraceSave("Stopping Timer")
-            End If
-            Stopped = Now
-            ' Stopped before the Stop event runs, so no tick can process the schedule at the same
-            ' time.
-            Timer.Enabled = False
-            ProcessEvent("Scheduler Stop")
-            SaveScheduleWebPage("Stopping Schedule")
-            If TraceCommon = "Service" Then
-                TraceSave("Schedule Web Page Saved")
-            End If
+            SyncLock TickLock
+                If TraceCommon = "Service" Then
+                    TraceSave("Stopping Timer")
+                End If
+                Stopped = Now
+                ' Stopped before the Stop event runs, and a running tick is waited for, so no tick can
+                ' process the schedule at the same time.
+                Timer.Enabled = False
+                ProcessEvent("Scheduler Stop")
+                SaveScheduleWebPage("Stopping Schedule")
+                If TraceCommon = "Service" Then
+                    TraceSave("Schedule Web Page Saved")
+                End If
 
-            SaveHistory(HistoryFile, GetConfigTag("Platform", ""), "Engine", "", "", Now, Now, "Stopped", "", "")
+                SaveHistory(HistoryFile, GetConfigTag("Platform", ""), "Engine", "", "", Now, Now, "Stopped", "", "")
+            End SyncLock
 
         Catch ex As Exception
             ' Errors go to the event log and are not thrown back to the caller.
@@ -188,10 +194,17 @@ Public Class clsScheduleEngine
 
     Private Sub TimerTick(ByVal sender As Object, ByVal e As System.EventArgs)
         ' Processing can take longer than the 60 second interval. Disabling the timer keeps a
-        ' second Elapsed call from starting while this one is still running.
+        ' second Elapsed call from starting while this one is still running. A failed tick turns
+        ' it on again; a tick after StopTimer leaves it off and does nothing.
         Timer.Enabled = False
-        ProcessTrigger()
-        Timer.Enabled = True
+        SyncLock TickLock
+            If Stopped >= Started Then Exit Sub
+            Try
+                ProcessTrigger()
+            Finally
+                Timer.Enabled = True
+            End Try
+        End SyncLock
     End Sub
 
     Private Sub ProcessTrigger()
@@ -335,8 +348,8 @@ Public Class clsScheduleEngine
         SourceFile = SharedFolder() & "schedule.xml"
         SourceSettings = SharedFolder() & "parameters.xml"
 
-        ' Names carry only the day of the month, so there are at most 31 of each. An existing file
-        ' for that day is left as it is and the method returns.
+        ' Names carry only the day of the month, so there are at most 31 of each. A file for that
+        ' day written today is left as it is and the method returns; an older one is replaced.
         TargetFile = tDir & "schedule" & Today.ToString("dd") & ".xml"
         TargetSettings = tDir & "parameters" & Today.ToString("dd") & ".xml"
         If TraceCommon = "Service" Then
@@ -351,19 +364,19 @@ Public Class clsScheduleEngine
             Directory.CreateDirectory(tDir)
             SaveHistory(SharedFolder() & "History.xml", "AlraTro Engine", "Backup", "Directory", tDir, Now, Now, "Backup Folder Created", "", "")
         End If
-        If File.Exists(TargetFile) Then
+        If File.Exists(TargetFile) AndAlso File.GetLastWriteTime(TargetFile).Date = Today Then
             Exit Sub
         End If
         If File.Exists(SourceFile) Then
-            File.Copy(SourceFile, TargetFile)
+            File.Copy(SourceFile, TargetFile, True)
             SaveHistory(SharedFolder() & "History.xml", "AlraTro Engine", "Backup", "Save Schedule", TargetFile, Now, Now, "Backup of Schedule.xml Completed", "", "")
         End If
 
-        If File.Exists(TargetSettings) Then
+        If File.Exists(TargetSettings) AndAlso File.GetLastWriteTime(TargetSettings).Date = Today Then
             Exit Sub
         End If
         If File.Exists(SourceSettings) Then
-            File.Copy(SourceSettings, TargetSettings)
+            File.Copy(SourceSettings, TargetSettings, True)
             SaveHistory(SharedFolder() & "History.xml", "AlraTro Engine", "Backup", "Save Parameters", TargetSettings, Now, Now, "Backup of Parameter.xml Completed", "", "")
         End If
         If TraceCommon = "Service" Then

@@ -40,9 +40,17 @@ Public Class EngineTests
         Assert.False(File.Exists(Folder & "Busy.xml"))
         Assert.False(File.Exists(Folder & "Output/stop.txt"))
 
+        Dim timer = CType(GetType(clsScheduleEngine).GetField("Timer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(engine), Timers.Timer)
+        Dim timerTick = Sub() GetType(clsScheduleEngine).GetMethod("TimerTick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(engine, {Nothing, Nothing})
+        WriteFile("Backup", "a file where the backup folder goes")
+        Assert.ThrowsAny(Of Exception)(timerTick)
+        Assert.True(timer.Enabled)
+
         engine.StopTimer()
         Assert.True(File.Exists(Folder & "Output/stop.txt"))
         Assert.Equal({"Started", "Stopped"}, HistoryRecords("EngineHistory.xml").Select(Function(r) r.Element("Comment").Value))
+        timerTick()
+        Assert.False(timer.Enabled)
     End Sub
 End Class
 
@@ -74,6 +82,10 @@ Public Class EngineTickTests
         WriteSchedule(MailItem("1", "a@example.com", Now.AddDays(2)))
         WriteFile("parameters.xml", "<ScheduleParameterDoc/>")
         File.WriteAllText(Folder & "Busy.xml", "<BusyDoc/>")
+        Dim day = Today.ToString("dd")
+        Directory.CreateDirectory(Folder & "Backup")
+        WriteFile("Backup\schedule" & day & ".xml", "<Schedule/>")
+        File.SetLastWriteTime(Folder & "Backup/schedule" & day & ".xml", Today.AddMonths(-1))
         Dim engine As New clsScheduleEngine With {.HistoryFile = Folder & "EngineHistory.xml"}
         engine.StartTimer()
         Assert.False(File.Exists(Folder & "Busy.xml"))
@@ -82,14 +94,17 @@ Public Class EngineTickTests
         SetSuspended()
         SetEngineRefresh("New item")
         Tick(engine)
-        engine.StopTimer()
-        Dim day = Today.ToString("dd")
-        Assert.True(File.Exists(Folder & "Backup/schedule" & day & ".xml"))
+        Assert.Contains("<ScheduleID>1</ScheduleID>", File.ReadAllText(Folder & "Backup/schedule" & day & ".xml"))
         Assert.True(File.Exists(Folder & "Backup/parameters" & day & ".xml"))
         Assert.Contains("Backup of Schedule.xml Completed", HistoryRecords("History.xml").Select(Function(r) r.Element("Comment").Value))
         Assert.Equal("2", engine.NextRunID)
         Assert.Null(ScheduleField("2", "LastRun"))
         Assert.Empty(Smtp.Messages)
+
+        WriteSchedule()
+        engine.RefreshRunDate()
+        engine.StopTimer()
+        Assert.Equal("", engine.NextRunID)
     End Sub
 
     <Fact>
@@ -141,5 +156,13 @@ Public Class EngineTickTests
         Assert.Contains("Remote Request to Modify EMailTo", comments)
         Assert.Contains("Checked by hand", comments)
         Assert.Contains(Smtp.Messages, Function(m) m.Contains("<d@example.com>") And m.Contains("Dear Ann") And m.Contains("attach.txt"))
+
+        WriteFile("Remote\a.xml", "")
+        WriteFile("Remote\b.xml", "")
+        Dim files = Directory.GetFiles(Folder & "Remote")
+        File.WriteAllText(files(0), "<NewLogEntry><LogReportID>2</LogReportID><LogText>Done once</LogText></NewLogEntry>")
+        File.WriteAllText(files(1), "<cViewMAILDoc><To>d@example.com</To><HTML-File>" & Folder & "missing.html</HTML-File></cViewMAILDoc>")
+        Assert.ThrowsAny(Of Exception)(Sub() Call New clsRemoteDoc().ProcessFolder(Nothing, Folder & "Remote"))
+        Assert.Equal({files(1)}, Directory.GetFiles(Folder & "Remote"))
     End Sub
 End Class

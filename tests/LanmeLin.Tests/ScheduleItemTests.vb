@@ -31,6 +31,20 @@ Public Class ScheduleItemTests
     End Sub
 
     <Fact>
+    Public Sub FailedReportLoadOrExportIsAnErrorAndANewLogonRecordIsTheConnections()
+        WriteFile("database.xml", "<DatabaseDoc><DatabaseRecord><RecID>0</RecID><Server>SRV9</Server><Database>Other</Database>" &
+                  "<UseTrusted>Yes</UseTrusted></DatabaseRecord></DatabaseDoc>")
+        WriteSchedule(Item("1", "Crystal Report", <ScheduleFile><%= WriteFile("broken.xml", "not a report") %></ScheduleFile>,
+                           <Destination>Disk</Destination>, <OutputFormat>Text File</OutputFormat>, <OutputFile><%= Folder %>a.txt</OutputFile>),
+                      Item("2", "Crystal Report", <ScheduleFile><%= WriteReport("sales.xml") %></ScheduleFile>,
+                           <Destination>Disk</Destination>, <OutputFormat>Paper Tape</OutputFormat>, <OutputFile><%= Folder %>b.txt</OutputFile>))
+        Assert.StartsWith("ERROR:", Run("1"))
+        Assert.StartsWith("ERROR:Unknown export format", Run("2"))
+        Dim added = XDocument.Load(Folder & "database.xml").Descendants("DatabaseRecord").Single(Function(r) r.Element("Server").Value = "SRV1")
+        Assert.Equal("No", added.Element("UseTrusted").Value)
+    End Sub
+
+    <Fact>
     Public Sub ReportByMailIsAttachedOrInTheBodyAndNoRecordsNotifies()
         Dim report = WriteReport("sales.xml")
         Dim empty = WriteReport("empty.xml", 0)
@@ -97,20 +111,24 @@ Public Class ScheduleItemTests
 
     <Fact>
     Public Sub BurstingTakesTheItemsInBodyAndNoRecordsOptions()
-        Dim control = WriteFile("burst.txt", "Region,South,EMail,Text File,south@example.com,South report")
-        Dim burst = Function(id As String, report As String, options As XElement()) Item(id, "Crystal Report", {<ScheduleFile><%= report %></ScheduleFile>,
+        Dim control = WriteFile("burst.txt", String.Join(vbLf, {"Region,North,EMail,HTML Document,north@example.com,North report",
+            "Region,South,EMail,Text File,south@example.com,South report", "Region,Short"}))
+        Dim burst = Function(id As String, report As String, last As Integer, options As XElement()) Item(id, "Crystal Report", {<ScheduleFile><%= report %></ScheduleFile>,
             <Destination>Bursting</Destination>, <BurstFile><%= control %></BurstFile>, <BurstSelect>Select Range</BurstSelect>,
-            <BurstSelectFrom>0</BurstSelectFrom>, <BurstSelectTo>0</BurstSelectTo>, <BurstParameter>Region</BurstParameter>,
+            <BurstSelectFrom>0</BurstSelectFrom>, <BurstSelectTo><%= last %></BurstSelectTo>, <BurstParameter>Region</BurstParameter>,
             <BurstExportFile><%= Folder %>Output\burst.txt</BurstExportFile>, <BurstMessage>Your report</BurstMessage>}.Concat(options).ToArray)
-        WriteSchedule(burst("1", WriteReport("sales.xml"), {<InBody>In Body</InBody>}),
-                      burst("2", WriteReport("empty.xml", 0), {<NoRecords>Send Notify Message</NoRecords>,
+        WriteSchedule(burst("1", WriteReport("sales.xml"), 2, {<InBody>In Body</InBody>}),
+                      burst("2", WriteReport("empty.xml", 0), 0, {<NoRecords>Send Notify Message</NoRecords>,
                             <NoRecordsNotifyTo>ops@example.com</NoRecordsNotifyTo>, <NoRecordsNotifyMessage>Nothing today</NoRecordsNotifyMessage>}))
         Run("1")
         Run("2")
-        Assert.Equal(2, Smtp.Messages.Count)
-        Assert.Contains("Record: Row1", Smtp.Messages(0))
-        Assert.Contains("<ops@example.com>", Smtp.Messages(1))
-        Assert.Contains("Nothing today", Smtp.Messages(1))
+        Assert.Equal(3, Smtp.Messages.Count)
+        Assert.Contains("<south@example.com>", Smtp.Messages(1))
+        Assert.Contains("Record: Row1", Smtp.Messages(1))
+        Assert.DoesNotContain("attachment", Smtp.Messages(1))
+        Assert.Contains(HistoryRecords("BurstDetail.xml"), Function(r) r.Element("Comment").Value = "ERROR: Line is incorrect format")
+        Assert.Contains("<ops@example.com>", Smtp.Messages(2))
+        Assert.Contains("Nothing today", Smtp.Messages(2))
     End Sub
 
     <Fact>
@@ -146,7 +164,7 @@ Public Class OtherItemTests
         Dim addresses = WriteFile("addresses.txt", "a@example.com" & vbLf & "not valid" & vbLf & "b@example.com")
         WriteSchedule(Item("1", "Mail Message", <EMailAddressType>Address File</EMailAddressType>, <EMailTo><%= addresses %></EMailTo>,
                            <EMailSubject>News</EMailSubject>, <EMailMessage>Hello</EMailMessage>))
-        Assert.Equal("Message Sent using file= " & addresses & " (3 Messages Sent, 0 Errors)", Run("1"))
+        Assert.Equal("Message Sent using file= " & addresses & " (2 Messages Sent, 0 Errors)", Run("1"))
         Assert.Equal(2, Smtp.Messages.Count)
         Dim comments = HistoryRecords("ScheduleHistory.xml").Select(Function(r) r.Element("Comment").Value).ToList
         Assert.Contains("Error Sending Message to  not valid", comments)

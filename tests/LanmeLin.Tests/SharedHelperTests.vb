@@ -52,3 +52,39 @@ Public Class SharedHelperTests
         Assert.Equal(PaperOrientation.Landscape, doc.PrintOptions.PaperOrientation)
     End Sub
 End Class
+
+''' <summary>Parameter values read back from a loaded report, and the local clipboard's sections.</summary>
+Public Class ReportDocumentTests
+    Inherits SharedFolderTest
+
+    <Fact>
+    Public Sub ValuesAreReadFromTheMainReportFieldsOfEachKind()
+        Dim doc As New ReportDocument
+        doc.Load(WriteFile("r.xml", "<Report><Parameter Name=""Inner"" Type=""String"" Report=""Detail""/>" &
+                           "<Parameter Name=""Region"" Type=""String""/><Parameter Name=""Lines"" Type=""Number""/></Report>"))
+        Dim fields = doc.DataDefinition.ParameterFields
+        fields(0).CurrentValues.Add(New ParameterDiscreteValue With {.Value = "inner"})
+        fields(1).CurrentValues.Add(New ParameterDiscreteValue With {.Value = "North"})
+        fields(2).DiscreteOrRangeKind = DiscreteOrRangeKind.DiscreteAndRangeValue
+        fields(2).CurrentValues.Add(New ParameterDiscreteValue With {.Value = 7})
+        fields(2).CurrentValues.Add(New ParameterRangeValue With {.StartValue = 1, .EndValue = 5})
+        Dim values As New clsReportParameters
+        values.LoadNamesFromDoc(doc)
+        values.LoadValuesFromDoc(doc)
+        Assert.Equal("North", values.GetValuebyName("Region"))
+        Assert.Equal("1~5|7", values.GetValuebyName("Lines"))
+    End Sub
+
+    <Fact>
+    Public Sub ClipboardSectionsTurnedOffStayOff()
+        Dim file = WriteFile("clip.xml", "<LocalClipboardDoc><SaveWhenClipboard>Yes</SaveWhenClipboard><SaveWhereClipboard>Yes</SaveWhereClipboard></LocalClipboardDoc>")
+        Dim clip As New clsLocalClipboard
+        clip.LoadFile(file)
+        clip.SaveWhenClipboard = False
+        clip.SaveWhereClipboard = False
+        clip.SaveNodes(file)
+        clip.LoadFile(file)
+        Assert.False(clip.SaveWhenClipboard)
+        Assert.False(clip.SaveWhereClipboard)
+    End Sub
+End Class

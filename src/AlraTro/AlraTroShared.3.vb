@@ -289,20 +289,26 @@ Partial Public Class AlraTroShared
         Dim StartDate As Date
         Dim j As Integer
         'Calculates the nth working day of a month, given options of saturday handling and a list of holidays to be skipped
+        Dim LastDate As Date
         StartDate = DateSerial(myYear, myMonth, 1).AddDays(-1)
         For j = 0 To DayNo - 1
             StartDate = StartDate.AddDays(1)
-            ' Saturday is tested before Sunday, so a Saturday steps through Sunday to Monday when
-            ' Saturdays are off.
-            If (StartDate.DayOfWeek = DayOfWeek.Saturday) And (SaturdayOff = True) Then StartDate = StartDate.AddDays(1)
-            If StartDate.DayOfWeek = DayOfWeek.Sunday Then StartDate = StartDate.AddDays(1)
-            If HolidayList.Count > 0 Then
-                For Each d As Date In HolidayList
-                    ' The holiday test is exact equality, so a holiday carrying a time of day
-                    ' never matches a midnight StartDate.
-                    If StartDate = d Then StartDate = StartDate.AddDays(1)
-                Next
-            End If
+            ' The checks repeat until none moves the date, so a holiday on a Friday steps over the
+            ' weekend too.
+            Do
+                LastDate = StartDate
+                ' Saturday is tested before Sunday, so a Saturday steps through Sunday to Monday when
+                ' Saturdays are off.
+                If (StartDate.DayOfWeek = DayOfWeek.Saturday) And (SaturdayOff = True) Then StartDate = StartDate.AddDays(1)
+                If StartDate.DayOfWeek = DayOfWeek.Sunday Then StartDate = StartDate.AddDays(1)
+                If HolidayList.Count > 0 Then
+                    For Each d As Date In HolidayList
+                        ' The holiday test is exact equality, so a holiday carrying a time of day
+                        ' never matches a midnight StartDate.
+                        If StartDate = d Then StartDate = StartDate.AddDays(1)
+                    Next
+                End If
+            Loop Until StartDate = LastDate
         Next
         Return StartDate
     End Function

@@ -149,7 +149,7 @@ Partial Public Class AlraTroShared
                     Else
                         'first day of month
                         dSerial = ocalendar.ThisMonthStart(Today)
-                        dFirstDayMonth = DateSerial(dSerial.Year - 1, dSerial.Month, 1)
+                        dFirstDayMonth = dSerial.AddYears(-1)
                         oDate = dFirstDayMonth.AddDays(iDateValue)
                     End If
                 Else
@@ -200,7 +200,7 @@ Partial Public Class AlraTroShared
                     Else
                         'first day of month
                         dSerial = ocalendar.ThisMonthStart(Today)
-                        dFirstDayMonth = DateSerial((dSerial.Year + 1), dSerial.Month, 1)
+                        dFirstDayMonth = dSerial.AddYears(1)
                         oDate = dFirstDayMonth.AddDays(iDateValue)
                     End If
                 Else
@@ -854,8 +854,9 @@ Partial Public Class AlraTroShared
                         Dim lPerCount = 2
 
                         If Today <= ocalendar.PeriodOne Then
+                            ' The next period is period two, four weeks from PeriodOne.
                             dFirstDay = ocalendar.PeriodOne
-                            oDate = dFirstDay.AddDays(iDateValue)
+                            oDate = dFirstDay.AddDays(28 + iDateValue)
                         Else
                             'start from period one
                             FirstPeriodDate = ocalendar.PeriodOne
@@ -911,7 +912,7 @@ Partial Public Class AlraTroShared
                         If Today.AddYears(-1) <= ocalendar.PeriodOneLY Then
                             'last year
                             dFirstDay = ocalendar.PeriodOneLY
-                            oDate = dFirstDay.AddDays(iDateValue)
+                            oDate = dFirstDay.AddDays(28 + iDateValue)
                         Else
                             'start from period one
                             FirstPeriodDate = ocalendar.PeriodOneLY
@@ -959,15 +960,15 @@ Partial Public Class AlraTroShared
 
                         'check for period one next year
                         If Today.AddYears(1) <= ocalendar.PeriodOneNY Then
-                            dFirstDay = ocalendar.PeriodOneLY
-                            oDate = dFirstDay.AddDays(iDateValue)
+                            dFirstDay = ocalendar.PeriodOneNY
+                            oDate = dFirstDay.AddDays(28 + iDateValue)
                         Else
                             'start from period one
 
                             FirstPeriodDate = ocalendar.PeriodOneNY
                             dSerial = FirstPeriodDate.AddDays(1)
                             Dim sPerDate As Date = dSerial
-                            Do While sPerDate <= Today.AddYears(-1)
+                            Do While sPerDate <= Today.AddYears(1)
                                 'increment the offset and initiate the loop again
                                 lPerCount = lPerCount + 1
                                 sPerDate = dSerial
@@ -1025,7 +1026,7 @@ Partial Public Class AlraTroShared
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3  '0=1,2,3; 1=4,5,6; 2=7,8,9; 3=10,11,12
                 If iOffset = 0 Then
-                    oDate = DateSerial(Year(Today) - 1, 9, 1).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today) - 1, 10, 1).AddDays(iDateValue)
                 Else
                     ' iOffset * 3 - 2 is the first month of the previous quarter within the same
                     ' year. Example: May gives iOffset 1, so month 1. iOffset 2 gives month 4.
@@ -1047,7 +1048,7 @@ Partial Public Class AlraTroShared
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3  '0=1,2,3; 1=4,5,6; 2=7,8,9; 3=10,11,12
                 If iOffset = 0 Then
-                    oDate = (DateSerial(Year(Today) - 2, 9, 1)).AddDays(iDateValue)
+                    oDate = (DateSerial(Year(Today) - 2, 10, 1)).AddDays(iDateValue)
                 Else
                     oDate = (DateSerial(Year(Today) - 1, iOffset * 3 - 2, 1)).AddDays(iDateValue)
                 End If
@@ -1064,17 +1065,17 @@ Partial Public Class AlraTroShared
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3  '0=1,2,3; 1=4,5,6; 2=7,8,9; 3=10,11,12
                 If iOffset = 0 Then
-                    oDate = (DateSerial(Year(Today), 9, 1)).AddDays(iDateValue)
+                    oDate = (DateSerial(Year(Today), 10, 1)).AddDays(iDateValue)
                 Else
-                    oDate = (DateSerial(Year(Today), iOffset * 3 - 2, 1)).AddDays(iDateValue)
+                    oDate = (DateSerial(Year(Today) + 1, iOffset * 3 - 2, 1)).AddDays(iDateValue)
                 End If
             Case "previousquarter end nextyear"
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3 '0=1,2,3; 1=4,5,6; 2=7,8,9; 3=10,11,12
                 If iOffset = 0 Then
-                    oDate = (DateSerial(Year(Today), 12, 31)).AddDays(iDateValue - 1)
+                    oDate = (DateSerial(Year(Today), 12, 31)).AddDays(iDateValue)
                 Else
-                    oDate = (DateSerial(Year(Today), iOffset * 3 + 1, 1)).AddDays(iDateValue - 1)
+                    oDate = (DateSerial(Year(Today) + 1, iOffset * 3 + 1, 1)).AddDays(iDateValue - 1)
                 End If
 
 

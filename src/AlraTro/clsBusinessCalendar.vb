@@ -64,17 +64,18 @@ Public Class clsBusinessCalendar
                 Case "MonthStartOption" : MonthStartOption = xNode.InnerText
                 Case "HolidayListFile"
                     HolidayListFile = xNode.InnerText
-                    If Not IO.File.Exists(HolidayListFile) Then HolidayListFile = "" 'the file not found
+                    ' A bare file name is looked for in the shared List folder, as LoadHolidays reads it.
+                    If Not IO.File.Exists(HolidayListFile) And Not IO.File.Exists(SharedFolder() & "List\" & HolidayListFile) Then HolidayListFile = "" 'the file not found
                 Case "FinancialYearStart"
                     YearStart = DateExtract(xNode.InnerText)
                     Dim OldDate = YearStart.AddYears(1).AddDays(-1)
                     If Today < YearStart Or Today > OldDate Then
-                        If Today.Month < YearStart.Month Then
+                        If DateSerial(Today.Year, YearStart.Month, YearStart.Day) > Today Then
                             'Get today to within start of year
-                            YearStart = DateSerial(Today.Year, YearStart.Month, YearStart.Day)
+                            YearStart = DateSerial(Today.Year - 1, YearStart.Month, YearStart.Day)
                         Else
                             'Get today to within start of year
-                            YearStart = DateSerial(Today.Year + 1, YearStart.Month, YearStart.Day)
+                            YearStart = DateSerial(Today.Year, YearStart.Month, YearStart.Day)
                         End If
                     End If
                 ' PeriodOne is checked against YearStart, so FinancialYearStart must be read
@@ -129,8 +130,7 @@ Public Class clsBusinessCalendar
         HolidayList = ""
         If HolidayListFile = "" Then Exit Sub
         Dim sFile As String = HolidayListFile
-        ' A bare file name is looked up under the shared List folder. The existence test in
-        ' ParseFields uses the name as stored.
+        ' A bare file name is looked up under the shared List folder.
         If InStr(sFile, "\") = 0 Then sFile = SharedFolder() & "List\" & sFile
         If Not File.Exists(sFile) Then Exit Sub
         'Get the holidays - delimited by ctrl ^M;
@@ -284,9 +284,10 @@ Public Class clsBusinessCalendar
         Else
             iCount = 0
             dtTemp = DateSerial(dtTemp.Year, dtTemp.Month, 1)
-            ' This counts MonthStart + 1 weekdays from the 1st and returns the day after the last
-            ' one counted. With MonthStart 2 and the 1st on a Monday, it returns Thursday the 4th.
-            ' Holidays and BusinessWeek are not consulted, and Saturday is always skipped.
+            ' This counts MonthStart + 1 weekdays from the 1st and returns the next weekday after the
+            ' last one counted. With MonthStart 2 and the 1st on a Monday, it returns Thursday the
+            ' 4th. Holidays and BusinessWeek are not consulted, and Saturday is always skipped. A
+            ' source date before that start belongs to the previous month's.
             While iCount <= MonthStart
                 If dtTemp.DayOfWeek = DayOfWeek.Saturday Or dtTemp.DayOfWeek = DayOfWeek.Sunday Then
                     dtTemp = dtTemp.AddDays(1)
@@ -295,14 +296,19 @@ Public Class clsBusinessCalendar
                     iCount += 1
                 End If
             End While
+            While dtTemp.DayOfWeek = DayOfWeek.Saturday Or dtTemp.DayOfWeek = DayOfWeek.Sunday
+                dtTemp = dtTemp.AddDays(1)
+            End While
+            If dtTemp > SourceDate And dtTemp.Month = SourceDate.Month Then Return ThisMonthStart(DateSerial(SourceDate.Year, SourceDate.Month, 1).AddDays(-1))
             Return dtTemp
         End If
     End Function
 
     Public Function ThisMonthEnd(SourceDate As Date) As Date
-        ' Only the month of the start date is used. For "Business Days" the end is therefore the
-        ' last day of the calendar month the start falls in.
+        ' Only the month of the start date is used. For "Business Days" the end is the day before
+        ' the next month's start, found from the last day of the following calendar month.
         Dim dtTemp As Date = ThisMonthStart(SourceDate)
+        If MonthStart <> 0 And MonthStartOption = "Business Days" Then Return ThisMonthStart(DateSerial(dtTemp.Year, dtTemp.Month, 1).AddMonths(2).AddDays(-1)).AddDays(-1)
         Return DateSerial(dtTemp.Year, dtTemp.Month, 1).AddMonths(1).AddDays(-1)
     End Function
 

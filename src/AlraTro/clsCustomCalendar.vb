@@ -27,7 +27,7 @@ Public Class clsCustomCalendar
         it = s.IndexOf(sDay)
         If it >= 0 Then
             ' Expects the day name, one separator, then "HH:MM", as in "monday 09:30".
-            If s.Substring(it + sDay.Length + 3, 1) = ":" Then
+            If Mid(s, it + sDay.Length + 4, 1) = ":" Then
 
                 ' we may have to add a time!
                 sHour = s.Substring(it + sDay.Length + 1, 2)
@@ -36,7 +36,7 @@ Public Class clsCustomCalendar
                 Else
                     iHour = 0
                 End If
-                sMinute = s.Substring(it + sDay.Length + 4, 2)
+                sMinute = Mid(s, it + sDay.Length + 5, 2)
                 If IsNumeric(sMinute) Then
                     iMinute = CInt(sMinute)
                 Else
@@ -185,6 +185,7 @@ Public Class clsCustomCalendar
 
             sr = New IO.StreamReader(sCustomFile)
             sFile = sr.ReadToEnd
+            sr.Close()
             ' Only CRLF splits lines; a file with bare LF line ends reads as a single entry.
             sCustom = Split(sFile, vbCrLf)
             ReDim dtList(UBound(sCustom))

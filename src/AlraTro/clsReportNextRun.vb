@@ -210,9 +210,10 @@ Public Class clsReportNextRun
 
                     Case "last working day of month"
 
-                        ' move to the last day of next month
+                        ' move to the last day of next month; a date more than three days before its
+                        ' month's end is mid-month, so a run moved back to Friday counts as the end
 
-                        If dt.Day < 28 Then
+                        If dt.AddDays(3).Month = dt.Month Then
                             dtp = DateSerial(dt.Year, dt.Month, 1).AddDays(-1)
                         Else
                             dtp = dt
@@ -286,9 +287,9 @@ Public Class clsReportNextRun
 
 
         Catch ex As Exception
-            ' Errors are swallowed; dt keeps the last value reached and still goes through the
-            ' FinalRun check.
+            ' An error gives the 1500 sentinel, so no stale date is taken as the next run.
             Debug.Print(ex.Message)
+            dt = DateSerial(1500, 1, 1)
 
         End Try
 

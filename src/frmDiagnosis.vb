@@ -19,7 +19,8 @@ Public Class frmDiagnosis
         ' Save User Settings
         SetUserReg("Software\AlraTro\Explorer\Forms\Diagnosis", "State", Me.WindowState.ToString)
         ' Position and size are saved even when the form is maximized, but LoadFormSettings reads
-        ' them only when it is not.
+        ' them only when it is not. A minimized form keeps the last ones saved.
+        If Me.WindowState = FormWindowState.Minimized Then Exit Sub
         SetUserReg("Software\AlraTro\Explorer\Forms\Diagnosis", "Top", Me.Top.ToString)
         SetUserReg("Software\AlraTro\Explorer\Forms\Diagnosis", "Left", Me.Left.ToString)
         SetUserReg("Software\AlraTro\Explorer\Forms\Diagnosis", "Height", Me.Height.ToString)

@@ -198,6 +198,8 @@ Public Class frmParameters
             SaveFields()
         End If
         CurrentIndex = lbParameters.SelectedIndex
+        ' A cleared list raises this with nothing selected.
+        If CurrentIndex < 0 Then Exit Sub
         ShowFields()
     End Sub
 
@@ -210,7 +212,7 @@ Public Class frmParameters
         Dim type As String
         Dim i As Integer
         Dim pName As String
-        If CurrentIndex > lbParameters.Items.Count Then Exit Sub
+        If CurrentIndex >= lbParameters.Items.Count Then Exit Sub
         ' The list shows only some of the report's parameters, so the list position is mapped back
         ' to the parameter by name.
         pName = lbParameters.Items(CurrentIndex).ToString
@@ -314,6 +316,8 @@ Public Class frmParameters
             udMulti.Visible = True
             txtMulti.Text = xParm.GetValuebyIndex(i)
             txtMulti.Visible = True
+            ' No element of the new list is being edited until ShowMultiValue picks one.
+            CurrentMulti = -1
             udMulti.Value = 0
             udDate.Visible = False
             udDateTo.Visible = False
@@ -574,7 +578,9 @@ Public Class frmParameters
                     (cmbParameterValuesTo.Text = "RunningQuarter") Then
                 LoadDateCombo(cmbParameterValuesTo, cmbParameterValuesTo.Text, "")
             Else
-                dtpParameterTo.Value = AlraTro.AlraTroShared.GetDateValueField(cmbParameterValuesTo.Text)
+                dtpParameterTo.Value = AlraTro.AlraTroShared.GetDateValueField _
+                        (AlraTro.AlraTroShared.BuildDateField(cmbParameterValuesTo.Text, _
+                         Now, udDateTo.Value, True))
             End If
         End If
     End Sub

@@ -60,25 +60,26 @@ Public Class frmSMTPSettings
         End If
     End Sub
 
-    Private Sub SaveForm(ByVal CloseAfterSave As Boolean)
+    Private Function SaveForm(ByVal CloseAfterSave As Boolean) As Boolean
+        ' False when an address is refused and nothing is saved.
         Dim skk As New AlraTro.clsSMTPSettings
         If AlraTroShared.InvalidEmail(txtFrom.Text, False) Then
             MsgBox("Invalid From Address", , "From Address")
-            Exit Sub
+            Return False
         End If
         If AlraTroShared.InvalidEmail(txtTestMessage.Text, True) Then
             MsgBox("Invalid Test Address", , "Test Address")
-            Exit Sub
+            Return False
         End If
         If AlraTroShared.InvalidEmail(txtShadowCopy.Text, True) Then
             MsgBox("Invalid Shadow Copy Address", , "Shadow Copy Address")
-            Exit Sub
+            Return False
         End If
 
         ' In "Use Test Address" mode, an empty test address is refused.
         If cmbProcessing.Text = "Use Test Address" And txtTestMessage.Text = "" Then
             MsgBox("Test Address not specified", , "Test Address Required")
-            Exit Sub
+            Return False
         End If
 
         ' The file is read again here rather than reusing the copy read at load. Fields are only
@@ -146,8 +147,9 @@ Public Class frmSMTPSettings
         End If
 
         If CloseAfterSave Then Me.Close()
+        Return True
    
-    End Sub
+    End Function
 
     Private Sub LoadSettings()
         Dim NewState As String = AlraTroShared.GetUserReg("Software\AlraTro\Explorer\Forms\SMTP", "State")
@@ -191,8 +193,8 @@ Public Class frmSMTPSettings
     Private Sub btnTest_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnTest.Click
         Try
             ' Saves first without closing, so the test runs with the settings on screen and the
-            ' window stays open.
-            SaveForm(False)
+            ' window stays open. A refused save sends nothing.
+            If Not SaveForm(False) Then Exit Sub
             AlraTroShared.SendMessage(txtFrom.Text, txtTestMessage.Text, "", "", "Test Message from " & My.Application.Info.AssemblyName & "  on " & My.Computer.Name, "This is a test message sent from the SMTP Settings Test option inside " & My.Application.Info.AssemblyName, "", False)
             MsgBox("Test Message Sent to " + txtTestMessage.Text)
         Catch ex As Exception

@@ -183,8 +183,9 @@ Public Class frmViewHistory
         Dim OutLine As String
         Dim nx As Integer
 
+        Dim sw As StreamWriter = Nothing
         Try
-            Dim sw As New StreamWriter(FileName)
+            sw = New StreamWriter(FileName)
             ' AllowUserToAddRows is False, so every row is data and there is no placeholder new
             ' row to skip. No header line is written.
             For ny As Integer = 0 To dgHistory.Rows.Count - 1
@@ -205,10 +206,11 @@ Public Class frmViewHistory
                         s = d.ToString("dd-MMM-yyyy HH:mm")
                     End If
 
-                    ' Only values that contain a comma are wrapped in quotes.
-                    If s.IndexOf(",") >= 0 Then
+                    ' Values that contain a comma, a quote or a line break are wrapped in quotes, and
+                    ' their quotes are doubled.
+                    If s.IndexOfAny({","c, Chr(34), vbCr(0), vbLf(0)}) >= 0 Then
                         'if quotes are needed then add them
-                        s = Chr(34) & s & Chr(34)
+                        s = Chr(34) & s.Replace(Chr(34), Chr(34) & Chr(34)) & Chr(34)
                     End If
 
 
@@ -221,10 +223,13 @@ Public Class frmViewHistory
                 sw.WriteLine(OutLine)
             Next
             sw.Close()
+            MsgBox("Export Completed to " & FileName, vbOKOnly, "History Export")
         Catch ex As Exception
             WriteEventError("AlraTro Explorer", "Error writing file=" & FileName & " Error=" & ex.Message)
+            MsgBox("Export to " & FileName & " failed: " & ex.Message, vbOKOnly, "History Export Failed")
+        Finally
+            If sw IsNot Nothing Then sw.Close()
         End Try
-        MsgBox("Export Completed to " & FileName, vbOKOnly, "History Export")
     End Sub
 
     Private Sub btnSend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSend.Click
@@ -247,10 +252,13 @@ Public Class frmViewHistory
 
     Private Sub SaveFormSettings()
         SetUserReg("Software\AlraTro\Explorer\Forms\History", "State", Me.WindowState.ToString)
-        SetUserReg("Software\AlraTro\Explorer\Forms\History", "Top", Me.Top.ToString)
-        SetUserReg("Software\AlraTro\Explorer\Forms\History", "Left", Me.Left.ToString)
-        SetUserReg("Software\AlraTro\Explorer\Forms\History", "Height", Me.Height.ToString)
-        SetUserReg("Software\AlraTro\Explorer\Forms\History", "Width", Me.Width.ToString)
+        ' A minimized window keeps the last position and size saved.
+        If Me.WindowState <> FormWindowState.Minimized Then
+            SetUserReg("Software\AlraTro\Explorer\Forms\History", "Top", Me.Top.ToString)
+            SetUserReg("Software\AlraTro\Explorer\Forms\History", "Left", Me.Left.ToString)
+            SetUserReg("Software\AlraTro\Explorer\Forms\History", "Height", Me.Height.ToString)
+            SetUserReg("Software\AlraTro\Explorer\Forms\History", "Width", Me.Width.ToString)
+        End If
         'Column widths
         For ncol As Integer = 0 To dgHistory.ColumnCount - 1
             ' Widths are keyed by column index (Col000, Col001, and so on), not by name, so adding

@@ -5,7 +5,7 @@ Namespace AlraTro
         Public Function ResellerName(ByVal ResellerFile As String) As String
             Dim bProperty As New clsSettingDoc
             bProperty.LoadDoc(ResellerFile, "ResellerDoc")
-            Return bProperty.GetSettingNode("ResellerSite", "AlraTro")
+            Return bProperty.GetSettingNode("ResellerName", "AlraTro")
         End Function
 
         Public Function ResellerSite(ByVal ResellerFile As String) As String

@@ -17,7 +17,9 @@ Public Class DialogTests
         Assert.True(check.FailCheckDigits("KS-1234"))
         Assert.True(check.FailCheckDigits("KS12345678-123456789-12345"))
         Assert.Equal("www.alratro.com", New clsReseller().ResellerSite(Folder & "Reseller.xml"))
-        Assert.Equal("reports.example.com", New clsReseller().ResellerSite(WriteFile("Reseller.xml", "<ResellerDoc><ResellerSite>reports.example.com</ResellerSite></ResellerDoc>")))
+        Dim reseller = WriteFile("Reseller.xml", "<ResellerDoc><ResellerSite>reports.example.com</ResellerSite><ResellerName>Reports Ltd</ResellerName></ResellerDoc>")
+        Assert.Equal("reports.example.com", New clsReseller().ResellerSite(reseller))
+        Assert.Equal("Reports Ltd", New clsReseller().ResellerName(reseller))
         frm.btnExit.PerformClick()
         Assert.True(frm.IsDisposed)
     End Sub
@@ -153,6 +155,22 @@ Public Class DialogTests
     End Sub
 
     <Fact>
+    Public Sub MovingBetweenMultiValueListsKeepsEachList()
+        Dim report = WriteFile("stock.xml", "<Report><Parameter Name=""Warehouses"" Type=""String"" Multi=""Yes""/><Parameter Name=""Lines"" Type=""String"" Multi=""Yes""/></Report>")
+        WriteSchedule(<ScheduleRecord><ScheduleID>9</ScheduleID><ScheduleFile><%= report %></ScheduleFile></ScheduleRecord>)
+        WriteFile("parameters.xml", "<ScheduleParameterDoc><ParameterRecord ParameterName=""Warehouses"" ScheduleID=""9""><ParameterValue>W1|W2|W3</ParameterValue></ParameterRecord>" &
+                  "<ParameterRecord ParameterName=""Lines"" ScheduleID=""9""><ParameterValue>A</ParameterValue></ParameterRecord></ScheduleParameterDoc>")
+        Dim frm As New frmParameters
+        frm.LoadScheduleFile(New ReportDocument, "9")
+        frm.Show()
+        frm.udMulti.Value = 2
+        Assert.Equal("W3", frm.txtParameter.Text)
+        frm.lbParameters.SelectedIndex = 1
+        Assert.Equal("A", frm.txtMulti.Text)
+        frm.Close()
+    End Sub
+
+    <Fact>
     Public Sub HistoryViewerListsTheLogsAndFiltersByStart()
         For Each start In {Now, Today.AddDays(-1).AddHours(9), Today.AddDays(-3), Today.AddDays(-30)}
             SaveHistory(Folder & "History.xml", "App", "Task", "", "file", start, start, "run", "", "")
@@ -211,6 +229,25 @@ Public Class DialogTests
         frm.btnRemove.PerformClick()
         frm.Close()
         Assert.Equal({"after"}, HistoryRecords("History.xml").Select(Function(r) r.Element("Comment").Value))
+    End Sub
+
+    <Fact>
+    Public Sub HistoryExportThatCannotWriteSaysItFailed()
+        Dim frm As New frmViewHistory
+        frm.Show()
+        Dim captions As New List(Of String)
+        Dim closer As New Timer With {.Interval = 200}
+        AddHandler closer.Tick, Sub()
+                                    For Each box In Application.OpenForms.Cast(Of Form).Where(Function(f) TypeOf f IsNot frmViewHistory).ToList
+                                        captions.Add(box.Text)
+                                        box.Close()
+                                    Next
+                                End Sub
+        closer.Start()
+        GetType(frmViewHistory).GetMethod("ExportFile", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm, {Folder & "missing\history.csv"})
+        closer.Stop()
+        frm.Close()
+        Assert.Equal({"History Export Failed"}, captions)
     End Sub
 
     <Fact>

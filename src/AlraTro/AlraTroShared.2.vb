@@ -396,11 +396,10 @@ Partial Public Class AlraTroShared
                 If Not Attachments = "" Then
                     Dim strAttachments() = Split(Attachments, ";")
                     For Each sAtch In strAttachments
-                        Dim attachment As Attachment
-                        ' Here each entry is used as a literal file path, so wildcard entries are
-                        ' not expanded.
-                        attachment = New Attachment(sAtch)
-                        mail.Attachments.Add(attachment)
+                        ' Wildcards are expanded as for the main message.
+                        For Each sFileName As String In Directory.EnumerateFiles(Path.GetDirectoryName(sAtch), Path.GetFileName(sAtch))
+                            mail.Attachments.Add(New Attachment(sFileName))
+                        Next
                     Next
                 End If
                 'send the message

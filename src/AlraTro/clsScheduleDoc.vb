@@ -553,6 +553,8 @@ Public Class clsScheduleDoc
                     ' invalid address still leaves the exported file in place.
                     res = ExportReportToDisk(crDoc, OutputFile, OutputFormat)
                     Msg = res
+                    ' A failed export is not mailed.
+                    If Left(Msg, 6) = "ERROR:" Then Return Msg
 
 
                     LastDestination = OutputFile

@@ -35,7 +35,14 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub ShadowCopyAsksForSslToo()
+    Public Sub ShadowCopyTakesEachWildcardFileAndAsksForSslToo()
+        WriteFile("north.txt", "North")
+        WriteSmtpSettings(Smtp.Port, "<ShadowCopy>shadow@example.com</ShadowCopy>")
+        SendMessage("", "a@example.com", "", "", "Files", "Body", Folder & "*.txt", False)
+        Assert.Equal(2, Smtp.Messages.Count)
+        Assert.Contains("filename=north.txt", Smtp.Messages(1))
+
+        Smtp.Messages.Clear()
         WriteSmtpSettings(Smtp.Port, "<ShadowCopy>shadow@example.com</ShadowCopy><SSL>True</SSL>")
         Assert.ThrowsAny(Of Exception)(Sub() SendMessage("", "a@example.com", "", "", "Secure", "Body", "", False))
         Assert.Equal({"STARTTLS", "STARTTLS"}, Smtp.Messages)

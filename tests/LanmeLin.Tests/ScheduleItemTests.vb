@@ -37,9 +37,13 @@ Public Class ScheduleItemTests
         WriteSchedule(Item("1", "Crystal Report", <ScheduleFile><%= WriteFile("broken.xml", "not a report") %></ScheduleFile>,
                            <Destination>Disk</Destination>, <OutputFormat>Text File</OutputFormat>, <OutputFile><%= Folder %>a.txt</OutputFile>),
                       Item("2", "Crystal Report", <ScheduleFile><%= WriteReport("sales.xml") %></ScheduleFile>,
-                           <Destination>Disk</Destination>, <OutputFormat>Paper Tape</OutputFormat>, <OutputFile><%= Folder %>b.txt</OutputFile>))
+                           <Destination>Disk</Destination>, <OutputFormat>Paper Tape</OutputFormat>, <OutputFile><%= Folder %>b.txt</OutputFile>),
+                      Item("3", "Crystal Report", <ScheduleFile><%= WriteReport("sales.xml") %></ScheduleFile>, <Destination>EMail</Destination>,
+                           <OutputFormat>Paper Tape</OutputFormat>, <OutputFile><%= Folder %>c.txt</OutputFile>, <EMailTo>a@example.com</EMailTo>))
         Assert.StartsWith("ERROR:", Run("1"))
         Assert.StartsWith("ERROR:Unknown export format", Run("2"))
+        Assert.StartsWith("ERROR:Unknown export format", Run("3"))
+        Assert.Empty(Smtp.Messages)
         Dim added = XDocument.Load(Folder & "database.xml").Descendants("DatabaseRecord").Single(Function(r) r.Element("Server").Value = "SRV1")
         Assert.Equal("No", added.Element("UseTrusted").Value)
     End Sub

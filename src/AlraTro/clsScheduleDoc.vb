@@ -704,7 +704,7 @@ Public Class clsScheduleDoc
             Return "ERROR:" & ex1.Message
         End Try
         ' Every other path gets this prefix, so ProcessNotify treats it as success. "ERROR:"
-        ' returns, including a failed export or print, skip the prefix and count as failures.
+        ' returns, including a failed print, skip the prefix and count as failures.
         If Left(Msg, 6) = "ERROR:" Then Return Msg
         Return "Processing Completed: " & Msg
     End Function

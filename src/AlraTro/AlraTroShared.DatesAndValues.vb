@@ -2,11 +2,6 @@ Imports System.Xml
 Imports System.Collections.Generic
 Imports System.Linq
 Imports System.IO
-Imports LanmeLin.AlraTro.SecurityDataSet
-Imports LanmeLin.AlraTro.SecurityDataSetTableAdapters
-Imports LanmeLin.AlraTro.PeriodSelectionDataSet
-Imports LanmeLin.AlraTro.PeriodSelectionDataSetTableAdapters
-
 
 Namespace AlraTro
 Partial Public Class AlraTroShared

@@ -6,9 +6,6 @@ Imports CrystalDecisions.CrystalReports.Engine
 Imports CrystalDecisions.Shared
 Imports System.Security
 
-
-Imports LanmeLin.AlraTro
-
 Namespace AlraTro
 Partial Public Class AlraTroShared
 

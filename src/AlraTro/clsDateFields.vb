@@ -1,6 +1,3 @@
-Imports LanmeLin.AlraTroClass
-
-
 Namespace AlraTro
 Public Class clsDateFields
     Inherits clsSettingDoc

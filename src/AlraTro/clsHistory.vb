@@ -1,6 +1,4 @@
 Imports System.Xml
-Imports LanmeLin.AlraTroClass
-Imports LanmeLin.IO
 
 Namespace AlraTro
 Public Class clsHistory
@@ -15,7 +13,6 @@ Public Class clsHistory
         'Load the doc if needed
         If xmlDoc Is Nothing Then
             LoadDoc(FileName, "HistoryDoc")
-            'Tag: settingdoc
         End If
         xRoot = xmlDoc.SelectSingleNode("HistoryDoc")
         xNode = AddXMLElement(xmlDoc, xRoot, "HistoryRecord", "")

@@ -1,5 +1,4 @@
 Imports System.Xml
-Imports LanmeLin.Crypt3Des
 
 Namespace AlraTro
 ''' <summary>
@@ -11,7 +10,6 @@ Namespace AlraTro
 ''' </remarks>
 Public Class clsSMTPSettings
     Inherits AlraTroClass
-    'Tag: settingdoc
     Public Processing As String = "SMTP Server"
     Public SMTPServer As String = ""
     Public SMTPFrom As String = ""
@@ -52,7 +50,6 @@ Public Class clsSMTPSettings
     Private Sub ParseNodes()
         Dim Val As String, PortVal As String, SSLVal As String
 
-        'Tag: settingdoc
         Processing = GetNodeValue("SMTPSettingsDoc", "Processing", "SMTP Server")
         SMTPServer = GetNodeValue("SMTPSettingsDoc", "SMTPServer", "")
         SMTPFrom = GetNodeValue("SMTPSettingsDoc", "SMTPFrom", "")
@@ -109,7 +106,6 @@ Public Class clsSMTPSettings
 #Region "Save Nodes"
     Public Sub SaveNodes(ByVal FileName As String)
 
-        'Tag: settingdoc
         SetNodeValue("SMTPSettingsDoc", "Processing", Processing)
         SetNodeValue("SMTPSettingsDoc", "SMTPServer", SMTPServer)
         SetNodeValue("SMTPSettingsDoc", "SMTPFrom", SMTPFrom)

@@ -186,11 +186,9 @@ Public Class clsSettingDoc
         Dim xElement As XmlNode = xmlDoc.SelectSingleNode(RootNode)
         Dim xNode As XmlNode
         Dim xChild As XmlElement
-        Dim ex As clsKiwiError
 
         If xElement Is Nothing Then
-            ex = New clsKiwiError("Missing Base Document=" + RootNode)
-            Throw ex
+            Throw New clsKiwiError("Missing Base Document=" + RootNode)
         End If
         For Each xNode In xElement.ChildNodes
             If xNode.Name = sElement Then
@@ -231,10 +229,8 @@ Public Class clsSettingDoc
         Dim xatt As XmlAttribute
         Dim xChild As XmlElement
         Dim xsai As XmlAttribute
-        Dim ex As clsKiwiError
         If xElement Is Nothing Then
-            ex = New clsKiwiError("Missing Base Document=" + RootNode)
-            Throw ex
+            Throw New clsKiwiError("Missing Base Document=" + RootNode)
         End If
         For Each xNode In xElement.ChildNodes
             If xNode.Name = sElement Then
@@ -349,7 +345,6 @@ Public Class clsRecordDoc
             xChild = xmlDoc.CreateElement(sElement)
             xChild.InnerText = sValue
             xKeys.AppendChild(xChild)
-            bAllocate = False
         End If
     End Sub
 
@@ -362,7 +357,6 @@ Public Class clsRecordDoc
         Dim xKey As XmlNode
         Dim xParent As XmlNode
         Dim xSubParent As XmlNode
-        Dim xRemoved As XmlNode
 
         xKeyList = xmlDoc.GetElementsByTagName(IDTag)
         If xKeyList.Count < 1 Then Exit Sub
@@ -372,7 +366,7 @@ Public Class clsRecordDoc
             If xKey.InnerText = IDValue Then
                 xParent = xKey.ParentNode
                 xSubParent = xParent.ParentNode
-                xRemoved = xSubParent.RemoveChild(xParent)
+                xSubParent.RemoveChild(xParent)
                 SaveDoc(xmlFile)
             End If
         Next

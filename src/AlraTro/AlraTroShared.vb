@@ -262,8 +262,7 @@ Partial Public Class AlraTroShared
             newstring.Append("<a href=""" & Path.GetFileName(sFile) & """>" & Path.GetFileNameWithoutExtension(sFile) & "</a> ")
         Next sFile
         newstring.Append("</p>")
-        Dim x As Integer = newstring.Length
-        System.Diagnostics.Debug.Print(x.ToString)
+        System.Diagnostics.Debug.Print(newstring.Length.ToString)
         Return newstring.ToString
     End Function
 

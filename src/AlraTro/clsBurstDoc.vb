@@ -66,7 +66,6 @@ Public Class clsBurstDoc
         Dim IsHTML As Boolean
         Dim EmailBurst As String
         Dim BurstBody As String = ""
-        Dim xSettings As New clsSettingDoc
         Dim EmptyOptions As String = "Send Empty Report"
         Dim HTMLOptions As String = "One Page"
         Dim InBody As String = ""

@@ -125,7 +125,6 @@ Public Class clsCustomCalendar
     Public Function NextCustomDate(ByVal dtVal As Date, ByVal sCustomFile As String) As Date
         ' given a modified file date and a custom calendar file, see if we have any valid dates
         Dim dt As Date = DateSerial(1500, 1, 1)
-        Dim iUpper As Integer
         Dim i As Integer
         Dim sb As New System.Text.StringBuilder
         sb.Append(Now.ToString("dd-MMM-yyyy") & " Trace of next CustomDate" & vbCrLf & "Using Custom Calendar File=" & sCustomFile & vbCrLf & "For the next custom date after " & dtVal.ToString("dd-MMM-yyyy HH:mm"))

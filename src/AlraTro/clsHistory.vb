@@ -7,7 +7,6 @@ Public Class clsHistory
     Public Sub AddItem(ByVal FileName As String, ByVal Machine As String, ByVal App As String, _
         ByVal Task As String, ByVal ID As String, ByVal User As String, _
             ByVal FileRef As String, ByVal dtStart As Date, ByVal dtEnd As Date, ByVal Comment As String, ByVal Stat As String, ByVal StatField As String)
-        Dim dc As New clsRecordDoc
         Dim xNode As XmlNode
         Dim xRoot As XmlNode
         'Load the doc if needed

@@ -149,7 +149,6 @@ Public Class clsRemoteDoc : Inherits clsSettingDoc
         Dim mySubject As String = ""
         Dim myBody As String = ""
         Dim myAttach As String = ""
-        Dim myComment As String = ""
         Dim IsHTML As Boolean = False
 
         Dim FindStr As String = ""

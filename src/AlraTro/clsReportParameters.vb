@@ -64,7 +64,7 @@ Public Class clsReportParameters
         TraceString.Append("LoadNamesFromDoc</br>")
         'Only get primary parameters (those not in sub reports with no use count
 
-        ParameterCount = (crDoc.DataDefinition.ParameterFields.Count)
+        ParameterCount = crDoc.DataDefinition.ParameterFields.Count
         TraceString.Append("Parameter Count=" & ParameterCount.ToString & "</br>")
 
         ' With no parameters ParameterCount stays 0, but the arrays still get two slots so they
@@ -96,7 +96,7 @@ Public Class clsReportParameters
             Dim i As Integer
             For i = 0 To ParameterCount - 1
                 TraceString.Append("Parameter (" & i.ToString & ")</br>")
-                sReportName = CType(crDoc.DataDefinition.ParameterFields(i), ParameterFieldDefinition).ReportName
+                sReportName = crDoc.DataDefinition.ParameterFields(i).ReportName
                 TraceString.Append("Parameter Name=" & crDoc.DataDefinition.ParameterFields(i).Name & "</br>")
                 TraceString.Append("Report Name=" & sReportName & "</br>")
                 ' Main-report parameters have an empty ReportName; subreport ones are skipped.
@@ -413,7 +413,6 @@ Public Class clsReportParameters
 
         Dim ScheduleMatch As Boolean
         Dim ParameterNameMatch As Boolean
-        Dim DoScheduleIDCheck As Boolean = True
         Dim xBaseNode As System.Xml.XmlNode = xmlDoc.SelectSingleNode(RootNode)
         If xBaseNode Is Nothing Then
             Throw New clsKiwiError("Missing Base Document=" & RootNode)
@@ -550,7 +549,6 @@ Public Class clsReportParameters
         'Removes the record
 
         Dim recNo As Integer = 0
-        Dim xRemovedNode As System.Xml.XmlNode
 
         Dim moreNodes As Boolean = True
         Dim xReport As System.Xml.XmlNode
@@ -563,7 +561,7 @@ Public Class clsReportParameters
                 For Each xAttribute As System.Xml.XmlAttribute In xElement.Attributes
                     If xAttribute.Name = "ScheduleID" And _
                         xAttribute.Value = ScheduleID Then
-                        xRemovedNode = xReport.RemoveChild(xElement)
+                        xReport.RemoveChild(xElement)
                         recNo = recNo + 1
                         GoTo nextLoop
                     End If
@@ -585,8 +583,6 @@ nextLoop:
         Dim sGroupMembers() As String = GetWorkGroupMembers(WorkGroup)
 
         If ParameterCount = 0 Then Exit Sub
-        Dim ScheduleMatch As Boolean
-        Dim ParameterNameMatch As Boolean
 
         Dim sScheduleID As String
         Dim ParmName As String

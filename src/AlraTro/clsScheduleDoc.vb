@@ -548,11 +548,9 @@ Public Class clsScheduleDoc
                     ' An images subfolder is created beside the output for HTML exports.
                     CreateEmptyFolder(BaseDir2 & "\images\", "*.*")
 
-                    Dim res As String = ""
                     ' The report is exported to disk before any address is validated, so an
                     ' invalid address still leaves the exported file in place.
-                    res = ExportReportToDisk(crDoc, OutputFile, OutputFormat)
-                    Msg = res
+                    Msg = ExportReportToDisk(crDoc, OutputFile, OutputFormat)
                     ' A failed export is not mailed.
                     If Left(Msg, 6) = "ERROR:" Then Return Msg
 
@@ -637,9 +635,8 @@ Public Class clsScheduleDoc
                     End If
 
                 Case "Printer"
-                    Dim res As String = PrintReport(crDoc, OutputPrinter, "")
-                    Msg = res
-                    LastDestination = res
+                    Msg = PrintReport(crDoc, OutputPrinter, "")
+                    LastDestination = Msg
 
                 Case "Bursting"
 
@@ -733,7 +730,6 @@ Public Class clsScheduleDoc
         Dim EMailAttach As String
         Dim XTagFile As String
         Dim Timezone As String
-        Dim oITValue As New clsReportParameters
 
         EMailTo = GetField("ScheduleID", ItemID, "EMailTo", "")
         EMailCC = GetField("ScheduleID", ItemID, "EMailCC", "")
@@ -778,7 +774,6 @@ Public Class clsScheduleDoc
         Dim EMailAttach As String
         Dim XTagFile As String
         Dim Timezone As String
-        Dim oITValue As New clsReportParameters
 
         EMailTo = GetField("ScheduleID", ItemID, "EMailTo", "")
         EMailCC = GetField("ScheduleID", ItemID, "EMailCC", "")

@@ -187,7 +187,7 @@ Public Class frmDiagnosis
         Dim sFile As String
         Dim sTempData As String
         Dim sSaveData As String
-        Dim clsSetting As clsSettingDoc
+        Dim TestSettings As clsSettingDoc
 
         ' This checks Shared Folder to check:
         ' We can save a XML file into the Shared Folder
@@ -197,16 +197,16 @@ Public Class frmDiagnosis
 
         sFile = SharedFolder() & "test.xml"  ' File to test
         sSaveData = Now.ToString("dd-MMM-yyyy HH:mm")
-        clsSetting = New clsSettingDoc
+        TestSettings = New clsSettingDoc
         Try
-            clsSetting.ClearXML("TestDoc")
-            clsSetting.AddElement("TestDoc", "TestDate", sSaveData)
+            TestSettings.ClearXML("TestDoc")
+            TestSettings.AddElement("TestDoc", "TestDate", sSaveData)
             AppendResult("Saved " & sSaveData & " into TestDate tag")
-            clsSetting.SaveFile(sFile)
+            TestSettings.SaveFile(sFile)
             AppendResult(sFile & " saved in shared folder")
             ' The object is dropped and a new one is loaded later, so the read-back comes from
             ' disk and not from memory.
-            clsSetting = Nothing
+            TestSettings = Nothing
 
         Catch ex As Exception
             AppendResult("Error saving test file into shared folder: " & ex.Message)
@@ -226,15 +226,15 @@ Public Class frmDiagnosis
         End Try
 
         ' Now try and reload the file
-        clsSetting = New clsSettingDoc
+        TestSettings = New clsSettingDoc
         Try
-            clsSetting.LoadDoc(sFile, "TestDoc")
-            sTempData = clsSetting.GetSettingNode("TestDate", "")
+            TestSettings.LoadDoc(sFile, "TestDoc")
+            sTempData = TestSettings.GetSettingNode("TestDate", "")
             AppendResult("Retrieved Date Tag and it says " & sTempData)
             ' Saving a second time checks that an existing file in the shared folder can be
             ' overwritten.
-            clsSetting.SaveSettingNode("Action", "Confirmed")
-            clsSetting.SaveFile(sFile)
+            TestSettings.SaveSettingNode("Action", "Confirmed")
+            TestSettings.SaveFile(sFile)
             AppendResult("New tag and value saved")
 
         Catch ex As Exception
@@ -242,7 +242,7 @@ Public Class frmDiagnosis
         End Try
 
 
-        clsSetting = Nothing
+        TestSettings = Nothing
         ' Delete Test File
         Try
             ' The Exists check below confirms the result, because Delete raises no error when the

@@ -22,29 +22,29 @@ Public Class frmHistorySettings
     End Sub
 
     Private Sub LoadFileList(ByVal StartMessage As String)
-        Dim sThis As New System.Text.StringBuilder
+        Dim FileList As New System.Text.StringBuilder
 
-        sThis.Append(StartMessage & vbCrLf)
+        FileList.Append(StartMessage & vbCrLf)
 
-        sThis.Append("History Files Present [" & AlraTro.AlraTroShared.SharedFolder & "]" & vbCrLf)
+        FileList.Append("History Files Present [" & AlraTro.AlraTroShared.SharedFolder & "]" & vbCrLf)
         For Each sFile As String In AlraTro.clsHistoryProcessing.HistoryFiles()
-            sThis.Append(vbCrLf & Path.GetFileName(sFile))
+            FileList.Append(vbCrLf & Path.GetFileName(sFile))
         Next
-        lLogFiles.Text = sThis.ToString
+        lLogFiles.Text = FileList.ToString
     End Sub
 
     Private Sub LoadSettings()
-        Dim LoadIt As AlraTro.clsHistoryProcessing = New AlraTro.clsHistoryProcessing
-        Dim sThis As New System.Text.StringBuilder
+        Dim HistorySettings As AlraTro.clsHistoryProcessing = New AlraTro.clsHistoryProcessing
+        Dim StartMessage As New System.Text.StringBuilder
 
-        LoadIt.LoadSettings(AlraTro.AlraTroShared.SharedFolder & "HistorySettings.xml")
+        HistorySettings.LoadSettings(AlraTro.AlraTroShared.SharedFolder & "HistorySettings.xml")
         ' An empty password means unlocked. Keeping it in FormLockPassword lets SaveSettings write
         ' it back.
-        If LoadIt.LockPassword <> "" Then
-            FormLockPassword = LoadIt.LockPassword
+        If HistorySettings.LockPassword <> "" Then
+            FormLockPassword = HistorySettings.LockPassword
             Dim sPass As String = InputBox("Enter the Password for the History Settings", "History Settings Security")
 
-            If sPass <> LoadIt.LockPassword Then
+            If sPass <> HistorySettings.LockPassword Then
                 MsgBox("Invalid Password")
                 Me.Close()
             End If
@@ -52,23 +52,23 @@ Public Class frmHistorySettings
         ' The cut-off for removal defaults to 1 January of the current year, whatever today's date
         ' is.
         dtRemove.Value = DateSerial(Today.Year, 1, 1)
-        dtNext.Value = LoadIt.NextRun
+        dtNext.Value = HistorySettings.NextRun
         ' Only exact list text such as "Weekly" or "Move" gets selected; any other stored value
         ' leaves the combo empty.
-        cmbFrequency.SelectedItem = LoadIt.Frequency
-        cmbAction.SelectedItem = LoadIt.Action
-        txtEmail.Text = LoadIt.EmailTo
-        txtArchive.Text = LoadIt.ArchiveFile
-        txtMerge.Text = LoadIt.MergeFile
+        cmbFrequency.SelectedItem = HistorySettings.Frequency
+        cmbAction.SelectedItem = HistorySettings.Action
+        txtEmail.Text = HistorySettings.EmailTo
+        txtArchive.Text = HistorySettings.ArchiveFile
+        txtMerge.Text = HistorySettings.MergeFile
         CheckServer()
         ' A LastRun dated in a later year than today is shown as never processed.
-        If LoadIt.LastRun.Year > Today.Year Then
-            sThis.Append("No Previous Processing of History Files" & vbCrLf)
+        If HistorySettings.LastRun.Year > Today.Year Then
+            StartMessage.Append("No Previous Processing of History Files" & vbCrLf)
         Else
-            sThis.Append("Previous Processing of History Files: " & LoadIt.LastRun.ToString("dd-MMM-yyyy HH:mm") & vbCrLf)
+            StartMessage.Append("Previous Processing of History Files: " & HistorySettings.LastRun.ToString("dd-MMM-yyyy HH:mm") & vbCrLf)
         End If
 
-        LoadFileList(sThis.ToString)
+        LoadFileList(StartMessage.ToString)
 
         lUser.Text = "Current User: " & Environment.UserName
     End Sub
@@ -108,18 +108,18 @@ Public Class frmHistorySettings
     ''' A new object is filled from the screen, so only the fields set here are saved.
     ''' </summary>
     Private Sub SaveSettings()
-        Dim SoThis As AlraTro.clsHistoryProcessing = New AlraTro.clsHistoryProcessing
+        Dim HistorySettings As AlraTro.clsHistoryProcessing = New AlraTro.clsHistoryProcessing
 
         If FormLockPassword <> "" Then
-            SoThis.LockPassword = FormLockPassword
+            HistorySettings.LockPassword = FormLockPassword
         End If
-        SoThis.Action = cmbAction.Text
-        SoThis.NextRun = dtNext.Value
-        SoThis.Frequency = cmbFrequency.Text
-        SoThis.EmailTo = txtEmail.Text
-        SoThis.ArchiveFile = txtArchive.Text
-        SoThis.MergeFile = txtMerge.Text
-        SoThis.SaveSettings()
+        HistorySettings.Action = cmbAction.Text
+        HistorySettings.NextRun = dtNext.Value
+        HistorySettings.Frequency = cmbFrequency.Text
+        HistorySettings.EmailTo = txtEmail.Text
+        HistorySettings.ArchiveFile = txtArchive.Text
+        HistorySettings.MergeFile = txtMerge.Text
+        HistorySettings.SaveSettings()
 
     End Sub
     Private Sub btnClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClose.Click

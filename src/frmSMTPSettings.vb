@@ -25,35 +25,35 @@ Public Class frmSMTPSettings
     End Sub
 
     Private Sub LoadForm()
-        Dim skk As New AlraTro.clsSMTPSettings
-        skk.LoadFile(AlraTroShared.SharedFolder + "SMTPSetting.xml")
+        Dim SMTPSettings As New AlraTro.clsSMTPSettings
+        SMTPSettings.LoadFile(AlraTroShared.SharedFolder + "SMTPSetting.xml")
         ' The mode as it was when the window opened; the history entry below compares against it.
-        OrigProcessing = skk.Processing
+        OrigProcessing = SMTPSettings.Processing
         ' LoadCombos must run first so this value can match an item. A stored value not in the
         ' list leaves index 0, "SMTP Server", selected, and a later save writes that.
-        cmbProcessing.SelectedItem = skk.Processing
-        txtSMTPServer.Text = skk.SMTPServer
-        txtFrom.Text = skk.SMTPFrom
-        If skk.SMTPAuthentication Then
+        cmbProcessing.SelectedItem = SMTPSettings.Processing
+        txtSMTPServer.Text = SMTPSettings.SMTPServer
+        txtFrom.Text = SMTPSettings.SMTPFrom
+        If SMTPSettings.SMTPAuthentication Then
             chkRequiresAuthentication.Checked = True
             frAuthentication.Visible = True
-            txtUser.Text = skk.SMTPUser
-            txtPassword.Text = skk.SMTPPassword
+            txtUser.Text = SMTPSettings.SMTPUser
+            txtPassword.Text = SMTPSettings.SMTPPassword
         Else
             chkRequiresAuthentication.Checked = False
             frAuthentication.Visible = False
         End If
-        If skk.SMTPEncryptPassword Then
+        If SMTPSettings.SMTPEncryptPassword Then
             chkEncrypt.Checked = True
         Else
             chkEncrypt.Checked = False
         End If
-        txtShadowCopy.Text = skk.ShadowCopy
-        txtTestMessage.Text = skk.TestAddress
-        txtErrorMessage.Text = skk.ErrorAddress
-        txtPause.Text = skk.MessagePause.ToString
-        txtPort.Text = skk.SMTPPort.ToString
-        If skk.SSL Then
+        txtShadowCopy.Text = SMTPSettings.ShadowCopy
+        txtTestMessage.Text = SMTPSettings.TestAddress
+        txtErrorMessage.Text = SMTPSettings.ErrorAddress
+        txtPause.Text = SMTPSettings.MessagePause.ToString
+        txtPort.Text = SMTPSettings.SMTPPort.ToString
+        If SMTPSettings.SSL Then
             chkSSL.Checked = True
         Else
             chkSSL.Checked = False
@@ -62,7 +62,7 @@ Public Class frmSMTPSettings
 
     Private Function SaveForm(ByVal CloseAfterSave As Boolean) As Boolean
         ' False when an address is refused and nothing is saved.
-        Dim skk As New AlraTro.clsSMTPSettings
+        Dim SMTPSettings As New AlraTro.clsSMTPSettings
         If AlraTroShared.InvalidEmail(txtFrom.Text, False) Then
             MsgBox("Invalid From Address", , "From Address")
             Return False
@@ -84,56 +84,56 @@ Public Class frmSMTPSettings
 
         ' The file is read again here rather than reusing the copy read at load. Fields are only
         ' assigned where the box differs from the file.
-        skk.LoadFile(AlraTroShared.SharedFolder + "SMTPSetting.xml")
-        If cmbProcessing.Text <> skk.Processing Then
-            skk.Processing = cmbProcessing.Text
+        SMTPSettings.LoadFile(AlraTroShared.SharedFolder + "SMTPSetting.xml")
+        If cmbProcessing.Text <> SMTPSettings.Processing Then
+            SMTPSettings.Processing = cmbProcessing.Text
         End If
-        If txtSMTPServer.Text <> skk.SMTPServer Then
-            skk.SMTPServer = txtSMTPServer.Text
+        If txtSMTPServer.Text <> SMTPSettings.SMTPServer Then
+            SMTPSettings.SMTPServer = txtSMTPServer.Text
         End If
-        If txtFrom.Text <> skk.SMTPFrom Then
-            skk.SMTPFrom = txtFrom.Text
+        If txtFrom.Text <> SMTPSettings.SMTPFrom Then
+            SMTPSettings.SMTPFrom = txtFrom.Text
         End If
-        If skk.SMTPAuthentication <> chkRequiresAuthentication.Checked Then
-            skk.SMTPAuthentication = chkRequiresAuthentication.Checked
+        If SMTPSettings.SMTPAuthentication <> chkRequiresAuthentication.Checked Then
+            SMTPSettings.SMTPAuthentication = chkRequiresAuthentication.Checked
         End If
-        If txtUser.Text <> skk.SMTPUser Then
-            skk.SMTPUser = txtUser.Text
+        If txtUser.Text <> SMTPSettings.SMTPUser Then
+            SMTPSettings.SMTPUser = txtUser.Text
         End If
         If chkEncrypt.Checked Then
-            skk.SMTPEncryptPassword = True
+            SMTPSettings.SMTPEncryptPassword = True
         Else
-            skk.SMTPEncryptPassword = False
+            SMTPSettings.SMTPEncryptPassword = False
         End If
-        If txtPassword.Text <> skk.SMTPPassword Then
-            skk.SMTPPassword = txtPassword.Text
+        If txtPassword.Text <> SMTPSettings.SMTPPassword Then
+            SMTPSettings.SMTPPassword = txtPassword.Text
         End If
-        If txtShadowCopy.Text <> skk.ShadowCopy Then
-            skk.ShadowCopy = txtShadowCopy.Text
+        If txtShadowCopy.Text <> SMTPSettings.ShadowCopy Then
+            SMTPSettings.ShadowCopy = txtShadowCopy.Text
         End If
-        If txtTestMessage.Text <> skk.TestAddress Then
-            skk.TestAddress = txtTestMessage.Text
+        If txtTestMessage.Text <> SMTPSettings.TestAddress Then
+            SMTPSettings.TestAddress = txtTestMessage.Text
         End If
-        If txtErrorMessage.Text <> skk.ErrorAddress Then
-            skk.ErrorAddress = txtErrorMessage.Text
+        If txtErrorMessage.Text <> SMTPSettings.ErrorAddress Then
+            SMTPSettings.ErrorAddress = txtErrorMessage.Text
         End If
         ' An empty or non-numeric box makes CInt throw before SaveNodes, so nothing is written.
         ' From Test this shows as "Error Sending Test Message". Pause is in tenths of a second, so
         ' 15 means 1.5 seconds.
-        If txtPause.Text <> skk.MessagePause.ToString Then
-            skk.MessagePause = CInt(txtPause.Text)
+        If txtPause.Text <> SMTPSettings.MessagePause.ToString Then
+            SMTPSettings.MessagePause = CInt(txtPause.Text)
         End If
 
-        If txtPort.Text <> skk.SMTPPort.ToString Then
-            skk.SMTPPort = CInt(txtPort.Text)
+        If txtPort.Text <> SMTPSettings.SMTPPort.ToString Then
+            SMTPSettings.SMTPPort = CInt(txtPort.Text)
         End If
         If chkSSL.Checked Then
-            skk.SSL = True
+            SMTPSettings.SSL = True
         Else
-            skk.SSL = False
+            SMTPSettings.SSL = False
         End If
 
-        skk.SaveNodes(AlraTroShared.SharedFolder + "SMTPSetting.xml")
+        SMTPSettings.SaveNodes(AlraTroShared.SharedFolder + "SMTPSetting.xml")
         ' The history entry is written only when the processing mode differs from the one shown at
         ' load.
         If cmbProcessing.Text <> OrigProcessing Then

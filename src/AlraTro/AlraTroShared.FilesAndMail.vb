@@ -271,22 +271,22 @@ Partial Public Class AlraTroShared
         Dim UserId As String
         Dim UserPassword As String
 
-        Dim Imconfig As New clsSMTPSettings()
+        Dim SMTPSettings As New clsSMTPSettings()
         ' Settings are read from the file again on every call, so changes apply to the next
         ' message.
-        Imconfig.LoadFile(SharedFolder() & "SMTPSetting.xml")
+        SMTPSettings.LoadFile(SharedFolder() & "SMTPSetting.xml")
 
-        If Not Imconfig.Processing = "Suspended" Then
+        If Not SMTPSettings.Processing = "Suspended" Then
             'Get the SMTP server address
-            SmtpServer = Imconfig.SMTPServer
+            SmtpServer = SMTPSettings.SMTPServer
             ' An empty sender falls back to the configured sender. If both are empty, nothing is
             ' sent and the pause below is skipped.
             If MsgFrom = "" Then
-                MsgFrom = Imconfig.SMTPFrom
+                MsgFrom = SMTPSettings.SMTPFrom
             End If
-            UserPWD = Imconfig.SMTPAuthentication
-            UserId = Imconfig.SMTPUser
-            UserPassword = Imconfig.SMTPPassword
+            UserPWD = SMTPSettings.SMTPAuthentication
+            UserId = SMTPSettings.SMTPUser
+            UserPassword = SMTPSettings.SMTPPassword
 
             'check for the existence of the smtp server
             If SmtpServer = "" Then Exit Sub
@@ -304,10 +304,10 @@ Partial Public Class AlraTroShared
             ' MailAddress throws on a malformed sender address, and that exception is not caught
             ' in this method.
             mail.From() = New MailAddress(MsgFrom)
-            If Imconfig.Processing = "Use Test Address" Then
+            If SMTPSettings.Processing = "Use Test Address" Then
                 ' In test mode every recipient, CC and BCC is dropped in favour of the single test
                 ' address.
-                mail.[To].Add(Imconfig.TestAddress)
+                mail.[To].Add(SMTPSettings.TestAddress)
             Else
                 For Each strAttach In Split(MsgTo, ";")
                     mail.[To].Add(strAttach)
@@ -330,10 +330,10 @@ Partial Public Class AlraTroShared
             'make a new instance of the SMTP class and connect to the Smtp mail server
             Dim smtp As New SmtpClient
             smtp.Host = SmtpServer
-            If Not Imconfig.SMTPPort = 25 Then
-                smtp.Port = Imconfig.SMTPPort
+            If Not SMTPSettings.SMTPPort = 25 Then
+                smtp.Port = SMTPSettings.SMTPPort
             End If
-            If Imconfig.SSL = True Then
+            If SMTPSettings.SSL = True Then
                 smtp.EnableSsl = True
             Else
                 smtp.EnableSsl = False
@@ -371,10 +371,10 @@ Partial Public Class AlraTroShared
             End Try
 
             'Shadow copy email
-            If Not Imconfig.ShadowCopy = "" And Not Imconfig.Processing = "Use Test Address" Then
+            If Not SMTPSettings.ShadowCopy = "" And Not SMTPSettings.Processing = "Use Test Address" Then
                 mail = New MailMessage
                 mail.From() = New MailAddress(MsgFrom)
-                mail.[To].Add(Imconfig.ShadowCopy)
+                mail.[To].Add(SMTPSettings.ShadowCopy)
                 mail.Subject = Subject & " (Sent to " & MsgTo & ")"
                 mail.Body = Body
 
@@ -386,10 +386,10 @@ Partial Public Class AlraTroShared
                     smtp.UseDefaultCredentials = False
                     smtp.Credentials = ntcd
                 End If
-                If Not Imconfig.SMTPPort = 25 Then
-                    smtp.Port = Imconfig.SMTPPort
+                If Not SMTPSettings.SMTPPort = 25 Then
+                    smtp.Port = SMTPSettings.SMTPPort
                 End If
-                smtp.EnableSsl = Imconfig.SSL
+                smtp.EnableSsl = SMTPSettings.SSL
 
                 mail.Attachments.Clear()
                 'Add the attachment
@@ -408,13 +408,13 @@ Partial Public Class AlraTroShared
             End If
         End If
 
-        If Imconfig.MessagePause > 0 Then
+        If SMTPSettings.MessagePause > 0 Then
             ' The pause is in tenths of a second, e.g. 5 gives 500 ms. It also applies when
             ' processing is suspended.
-            Threading.Thread.Sleep(Imconfig.MessagePause * 100)
+            Threading.Thread.Sleep(SMTPSettings.MessagePause * 100)
         End If
 
-        Imconfig = Nothing
+        SMTPSettings = Nothing
 
     End Sub
 

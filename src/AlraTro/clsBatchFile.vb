@@ -181,18 +181,18 @@ Namespace AlraTro
             Dim PrintResults As String
             Dim ExportResults As String
             Dim StartTime As DateTime = Now
-            Dim myDatabases As New clsSMTPSettings
+            Dim SMTPSettings As New clsSMTPSettings
             Dim LogEmail As String = ""
             Dim HistoryFile As String = SharedFolder() & "ViewerHistory-" & Environment.UserName & ".xml"
             Dim myParameters As clsReportParameters
             LogString = New Text.StringBuilder(2000)
             LogString.AppendLine(Now.ToString("dd-MMM-yyyy HH:mm") & " Batch Processing started with " & Me.BatchFile)
-            myDatabases.LoadFile(SharedFolder() & "SMTPSetting.xml")
-            LogEmail = myDatabases.ErrorAddress
+            SMTPSettings.LoadFile(SharedFolder() & "SMTPSetting.xml")
+            LogEmail = SMTPSettings.ErrorAddress
             If InvalidEmail(LogEmail, True) Then
                 LogString.AppendLine(Now.ToString("dd-MMM-yyyy HH:mm") & " Error Email address is invalid- cannot process command line")
             Else
-                myDatabases = Nothing
+                SMTPSettings = Nothing
                 newDoc.Load(Me.ReportFile)
                 LogString.AppendLine(Now.ToString("dd-MMM-yyyy HH:mm") & " " & Me.ReportFile & " Loaded into Crystal Report Document")
                 LogString.AppendLine(Now.ToString("dd-MMM-yyyy HH:mm") & " Record Selection Formula=" & newDoc.DataDefinition.RecordSelectionFormula)

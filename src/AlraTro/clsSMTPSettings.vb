@@ -54,8 +54,8 @@ Public Class clsSMTPSettings
         SMTPServer = GetNodeValue("SMTPSettingsDoc", "SMTPServer", "")
         SMTPFrom = GetNodeValue("SMTPSettingsDoc", "SMTPFrom", "")
         'Default value for Authentication is False
-        Dim fs = Not (GetNodeValue("SMTPSettingsDoc", "SMTPUseAuthentication", "") = "Set")
-        If fs = True Then
+        Dim AuthenticationNotSet = Not (GetNodeValue("SMTPSettingsDoc", "SMTPUseAuthentication", "") = "Set")
+        If AuthenticationNotSet = True Then
             SMTPAuthentication = False
         Else
             SMTPAuthentication = True

@@ -228,7 +228,7 @@ Public Class clsSettingDoc
         Dim xNode As XmlNode
         Dim xatt As XmlAttribute
         Dim xChild As XmlElement
-        Dim xsai As XmlAttribute
+        Dim xNewAttribute As XmlAttribute
         If xElement Is Nothing Then
             Throw New clsKiwiError("Missing Base Document=" + RootNode)
         End If
@@ -245,9 +245,9 @@ Public Class clsSettingDoc
         Next
         If bElementMissing Then
             xChild = xmlDoc.CreateElement(sElement)
-            xsai = xmlDoc.CreateAttribute(AttributeCode)
-            xsai.Value = AttributeValue
-            xChild.SetAttributeNode(xsai)
+            xNewAttribute = xmlDoc.CreateAttribute(AttributeCode)
+            xNewAttribute.Value = AttributeValue
+            xChild.SetAttributeNode(xNewAttribute)
             xChild.InnerText = sValue
             xElement.AppendChild(xChild)
         End If
@@ -304,13 +304,11 @@ Public Class clsRecordDoc
         Dim xKeys As XmlNode = Nothing
         Dim xKeylist As XmlNodeList
         Dim xNode As XmlNode
-        Dim xListCount As Integer
         Dim xNew As XmlElement
         Dim xChild As XmlElement
         xRoot = xmlDoc.SelectSingleNode(Root)
 
         xKeylist = xmlDoc.GetElementsByTagName(KeyField)
-        xListCount = xKeylist.Count
 
         If xKeylist Is Nothing Then
             Throw New clsKiwiError("Missing Base Document=" + Root)
@@ -482,16 +480,16 @@ Public Class clsRecordDoc
     ''' throw.
     ''' </summary>
     Public Function GetNextIndex(ByVal KeyField As String) As String
-        Dim myDelimiter As Integer
+        Dim KeyValue As Integer
         Dim myIndex As Integer
         Dim I As Integer
         myIndex = 0
         GetIndex(KeyField)
         For I = 0 To VB.UBound(CurrentIndex, 1)
             If IsNumeric(CurrentIndex(I)) Then
-                myDelimiter = CInt(CurrentIndex(I))
-                If myDelimiter > myIndex Then
-                    myIndex = myDelimiter
+                KeyValue = CInt(CurrentIndex(I))
+                If KeyValue > myIndex Then
+                    myIndex = KeyValue
                 End If
             End If
         Next

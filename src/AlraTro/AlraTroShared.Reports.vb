@@ -498,11 +498,10 @@ Partial Public Class AlraTroShared
     End Function
     Public Shared Function GetWorkGroupMembers(ByVal GroupName As String) As String()
 
-        Dim xdoc As New XDocument
+        Dim xdoc As XDocument
         Dim iCount As Integer
 
         Dim path As String = SharedFolder() & "schedule.xml"
-        xdoc = New XDocument
         ' A blank group, a missing schedule file or no matching records all return a one-item
         ' array holding "", never an empty array.
         If GroupName = "" Then
@@ -519,30 +518,30 @@ Partial Public Class AlraTroShared
             Return myArray
         End If
 
-        Dim xCount = From x2 In xdoc.Descendants("ScheduleRecord") _
+        Dim Members = From x2 In xdoc.Descendants("ScheduleRecord") _
                     Where x2.Elements("WorkGroup").Value() = GroupName _
                     Select New With {.ID = x2.Element("ScheduleID").Value()}
 
-        If xCount.Count < 1 Then
+        If Members.Count < 1 Then
             Dim myArray(0) As String
             myArray(0) = ""
             Return myArray
         End If
 
-        Dim dayArray(xCount.Count - 1) As String
+        Dim MemberIDs(Members.Count - 1) As String
 
-        For iCount = 0 To xCount.Count - 1
+        For iCount = 0 To Members.Count - 1
             ' Each entry is the ScheduleID of a schedule record whose WorkGroup element equals
             ' the group name exactly.
-            dayArray(iCount) = xCount.ElementAtOrDefault(iCount).ID
+            MemberIDs(iCount) = Members.ElementAtOrDefault(iCount).ID
         Next
 
-        Return dayArray
+        Return MemberIDs
 
     End Function
-    Public Shared Sub ApplyWorkGroupField(ByVal WorgroupName As String, ByVal FieldName As String, ByVal FieldValue As String)
+    Public Shared Sub ApplyWorkGroupField(ByVal WorkGroupName As String, ByVal FieldName As String, ByVal FieldValue As String)
 
-        Dim mySchedules() As String = GetWorkGroupMembers(WorgroupName)
+        Dim mySchedules() As String = GetWorkGroupMembers(WorkGroupName)
         Dim sSchedule As String
         Dim ScheduleDoc As New clsRecordDoc
 

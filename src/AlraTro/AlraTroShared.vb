@@ -591,12 +591,12 @@ Partial Public Class AlraTroShared
         Dim aryFiles() As String
         Dim sPlainFile As String
         Dim sFolder As String
-        Dim sWindCardPart As String
+        Dim sWildCardPart As String
 
         aryParts = Split(sFind, Seperator)
         FileWildCardNames = ""
-        For Each sWindCardPart In aryParts
-            sPlainFile = sWindCardPart.Trim()
+        For Each sWildCardPart In aryParts
+            sPlainFile = sWildCardPart.Trim()
             If Not sPlainFile = "" Then
                 sFolder = Path.GetDirectoryName(sPlainFile)
                 sPlainFile = Path.GetFileName(sPlainFile)
@@ -614,7 +614,7 @@ Partial Public Class AlraTroShared
                     FileWildCardNames = FileWildCardNames & Seperator & Join(aryFiles, Seperator)
                 End If
             End If
-        Next sWindCardPart
+        Next sWildCardPart
     End Function
 
 End Class

@@ -110,13 +110,13 @@ Public Class clsReportNextRun
     Public Function CalcReportNewRunTime(ByVal dtPreviousRun As Date, ByVal ControlString As String) As Date
         Dim dt As Date
         Dim dtp As Date
-        Dim dBasefile As Date
+        Dim dBaseDate As Date
         Dim iy As Integer
         Dim im As Integer
         Dim sBus As clsBusinessCalendar
 
         sBus = New clsBusinessCalendar
-        dBasefile = Now
+        dBaseDate = Now
         sBus.LoadDoc(SharedFolder() & "businesscalendar.xml", "BusinessCalendarDoc")
         sBus.ParseFields()
 
@@ -124,7 +124,7 @@ Public Class clsReportNextRun
 
         Try
 
-            If dBasefile < dtPreviousRun Then dBasefile = dtPreviousRun
+            If dBaseDate < dtPreviousRun Then dBaseDate = dtPreviousRun
 
             dt = dtPreviousRun
             ' Forced to at least 1 so each pass moves dt forward; this also changes the stored
@@ -132,7 +132,7 @@ Public Class clsReportNextRun
             If FreqTimes < 1 Then FreqTimes = 1
 
             ' Any branch that sets the 1500 sentinel ends the loop through the year test.
-            Do Until dt > dBasefile Or dt.Year < 2000
+            Do Until dt > dBaseDate Or dt.Year < 2000
 
                 Select Case ReportFrequency.ToLower
 

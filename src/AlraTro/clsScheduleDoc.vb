@@ -356,9 +356,9 @@ Public Class clsScheduleDoc
     Private Sub ProcessNotify(ByVal ItemID As String, ByVal StartTime As Date, ByVal StatusMsg As String)
         ' Add history detail and send out notify messages
         Dim ScheduleName As String
-        Dim NotifyType As String
-        Dim NotifySuccess As String
-        Dim NotifyFailure As String
+        Dim NotifyFailureTo As String
+        Dim NotifySuccessTo As String
+        Dim NotifyMessage As String
 
         ScheduleName = GetField("ScheduleID", ItemID, "ScheduleName", "")
         ' History is written for every run, before and regardless of any notification.
@@ -369,25 +369,25 @@ Public Class clsScheduleDoc
         ' ProcessFile does not.
         If StatusMsg.Substring(0, 3).ToUpper = "ERR" Then
             'Send Notification on Failure
-            NotifyType = GetField("ScheduleID", ItemID, "Notify-Fail", "")
+            NotifyFailureTo = GetField("ScheduleID", ItemID, "Notify-Fail", "")
             ' On failure the address list goes through field substitution but the message text
             ' does not.
-            NotifyType = ProcessFields(NotifyType, ItemID, xParms, "", "")
-            If NotifyType <> "" Then
-                NotifyFailure = GetField("ScheduleID", ItemID, "Notify-FailMessage", "")
+            NotifyFailureTo = ProcessFields(NotifyFailureTo, ItemID, xParms, "", "")
+            If NotifyFailureTo <> "" Then
+                NotifyMessage = GetField("ScheduleID", ItemID, "Notify-FailMessage", "")
                 'email
-                SendMessage("", NotifyType, "", "", "Notify Failure Message for Schedule Item:" & ItemID, NotifyFailure, "", False)
+                SendMessage("", NotifyFailureTo, "", "", "Notify Failure Message for Schedule Item:" & ItemID, NotifyMessage, "", False)
             End If
         Else
             'Send Notification on Successful run
-            NotifySuccess = GetField("ScheduleID", ItemID, "Notify-Success", "")
-            If NotifySuccess <> "" Then
-                NotifyFailure = GetField("ScheduleID", ItemID, "Notify-SuccessMessage", "")
+            NotifySuccessTo = GetField("ScheduleID", ItemID, "Notify-Success", "")
+            If NotifySuccessTo <> "" Then
+                NotifyMessage = GetField("ScheduleID", ItemID, "Notify-SuccessMessage", "")
                 ' On success the message text goes through field substitution but the address does
                 ' not.
-                NotifyFailure = ProcessFields(NotifyFailure, ItemID, xParms, "", "")
+                NotifyMessage = ProcessFields(NotifyMessage, ItemID, xParms, "", "")
                 'email
-                SendMessage("", NotifySuccess, "", "", "Notify Success Message for Schedule Item:" & ItemID, NotifyFailure, "", False)
+                SendMessage("", NotifySuccessTo, "", "", "Notify Success Message for Schedule Item:" & ItemID, NotifyMessage, "", False)
             End If
         End If
 
@@ -405,7 +405,7 @@ Public Class clsScheduleDoc
 
         '1. Load report definition file
         Dim ScheduleFile As String
-        Dim oItInfo As New clsReportParameters
+        Dim ItemParameters As New clsReportParameters
         Dim Destination As String = ""
         Dim SaveRetainedData As Boolean
         Dim OutputFile As String
@@ -510,9 +510,9 @@ Public Class clsScheduleDoc
                 End If
 
                 '   2b. Set report parameters
-                oItInfo.LoadNamesFromDoc(crDoc)
-                oItInfo.LoadValuesFromXML(SharedFolder() & "parameters.xml", "ScheduleParameterDoc", ItemID)
-                LoadParameter(crDoc, ItemID, oItInfo, XTagFile, Timezone)
+                ItemParameters.LoadNamesFromDoc(crDoc)
+                ItemParameters.LoadValuesFromXML(SharedFolder() & "parameters.xml", "ScheduleParameterDoc", ItemID)
+                LoadParameter(crDoc, ItemID, ItemParameters, XTagFile, Timezone)
 
                 If TraceCommon = "Service" Then
                     TraceSave("Parameter Load Completed")
@@ -539,7 +539,7 @@ Public Class clsScheduleDoc
 
                     ' Field substitution runs before BuildFolder, so folders are created for the
                     ' resolved path.
-                    OutputFile = ProcessFields(OutputFile, ItemID, oItInfo, XTagFile, Timezone)
+                    OutputFile = ProcessFields(OutputFile, ItemID, ItemParameters, XTagFile, Timezone)
                     BuildFolder(OutputFile)
 
                     'Must create image folder is HTML
@@ -605,11 +605,11 @@ Public Class clsScheduleDoc
                                     EMailisHTML = False
                                 End If
 
-                                SendMessage(EMailFrom, EMailTo, EMailCC, EMailBCC, ProcessFields(EMailSubject, ItemID, oItInfo, XTagFile, Timezone), EMailHTMLFiles, EMailAttach, EMailisHTML)
+                                SendMessage(EMailFrom, EMailTo, EMailCC, EMailBCC, ProcessFields(EMailSubject, ItemID, ItemParameters, XTagFile, Timezone), EMailHTMLFiles, EMailAttach, EMailisHTML)
                             Else
 
                                 'Plain Text
-                                SendMessage(EMailFrom, EMailTo, EMailCC, EMailBCC, ProcessFields(EMailSubject, ItemID, oItInfo, XTagFile, Timezone), ProcessFields(EMailMessage, ItemID, oItInfo, XTagFile, Timezone), OutputFile, False)
+                                SendMessage(EMailFrom, EMailTo, EMailCC, EMailBCC, ProcessFields(EMailSubject, ItemID, ItemParameters, XTagFile, Timezone), ProcessFields(EMailMessage, ItemID, ItemParameters, XTagFile, Timezone), OutputFile, False)
 
                             End If
                             ' This replaces the export result message from ExportReportToDisk.
@@ -624,7 +624,7 @@ Public Class clsScheduleDoc
                                 EMailMessage = ProcessFields(EMailMessage, ItemID, xParms, XTagFile, Timezone)
                                 ' The no-records notice uses the item's sender and subject, with
                                 ' no CC, BCC or attachment.
-                                SendMessage(EMailFrom, EMailTo, "", "", ProcessFields(EMailSubject, ItemID, oItInfo, XTagFile, Timezone), EMailMessage, "", False)
+                                SendMessage(EMailFrom, EMailTo, "", "", ProcessFields(EMailSubject, ItemID, ItemParameters, XTagFile, Timezone), EMailMessage, "", False)
                                 Msg = " - No Records, Notify Message Sent to " & EMailTo
                                 LastDestination = "No Records, Notify Message Sent to " & EMailTo
                             Else
@@ -674,7 +674,7 @@ Public Class clsScheduleDoc
                     End If
 
                     oBurst.TagFile = XTagFile
-                    oBurst.xReportParameters = oItInfo
+                    oBurst.xReportParameters = ItemParameters
                     oBurst.BurstParameter = GetField("ScheduleID", ItemID, "BurstParameter", "")
                     oBurst.EMailFile = GetField("ScheduleID", ItemID, "BurstExportFile", "")
                     oBurst.EMailMsg = GetField("ScheduleID", ItemID, "BurstMessage", "")
@@ -796,26 +796,26 @@ Public Class clsScheduleDoc
         EMailSubject = ProcessFields(EMailSubject, ItemID, xParms, XTagFile, Timezone)
         EMailAttach = ProcessFields(EMailAttach, ItemID, xParms, XTagFile, Timezone)
 
-        Dim EMailAddresses As String
-        Dim EMailAddress As String() = File.ReadAllLines(EMailTo)
+        Dim EMailAddress As String
+        Dim EMailAddresses As String() = File.ReadAllLines(EMailTo)
 
-        For Each element As String In EMailAddress
-            EMailAddresses = element
+        For Each element As String In EMailAddresses
+            EMailAddress = element
 
             ' Each address line goes through field substitution before it is validated.
-            EMailAddresses = ProcessFields(EMailAddresses, ItemID, xParms, XTagFile, Timezone)
+            EMailAddress = ProcessFields(EMailAddress, ItemID, xParms, XTagFile, Timezone)
 
-            If InvalidEmail(EMailAddresses, False) Then
+            If InvalidEmail(EMailAddress, False) Then
                 ' Invalid lines are written to history but are not added to CountFailure.
-                SaveHistory(SharedFolder() & "ScheduleHistory.xml", "AlraTro Scheduler", "Schedule", ItemID, EMailSubject, Now, Now, "Error Sending Message to  " & EMailAddresses, LineCounter.ToString, LineMeasure)
+                SaveHistory(SharedFolder() & "ScheduleHistory.xml", "AlraTro Scheduler", "Schedule", ItemID, EMailSubject, Now, Now, "Error Sending Message to  " & EMailAddress, LineCounter.ToString, LineMeasure)
             Else
                 Try
-                    SendMessage(EMailFrom, EMailAddresses, EMailCC, EMailBCC, EMailSubject, EMailMessage, EMailAttach, False)
-                    SaveHistory(SharedFolder() & "ScheduleHistory.xml", "AlraTro Scheduler", "Schedule", ItemID, EMailSubject, Now, Now, "Message Sent to " & EMailAddresses, "", "")
+                    SendMessage(EMailFrom, EMailAddress, EMailCC, EMailBCC, EMailSubject, EMailMessage, EMailAttach, False)
+                    SaveHistory(SharedFolder() & "ScheduleHistory.xml", "AlraTro Scheduler", "Schedule", ItemID, EMailSubject, Now, Now, "Message Sent to " & EMailAddress, "", "")
                     CountSuccess = CountSuccess + 1
                 Catch ex As Exception
                     CountFailure = CountFailure + 1
-                    SaveHistory(SharedFolder() & "ScheduleHistory.xml", "AlraTro Scheduler", "Schedule", ItemID, EMailSubject, Now, Now, "Error Sending Message to  " & EMailAddresses & " " & ex.Message, LineCounter.ToString, LineMeasure)
+                    SaveHistory(SharedFolder() & "ScheduleHistory.xml", "AlraTro Scheduler", "Schedule", ItemID, EMailSubject, Now, Now, "Error Sending Message to  " & EMailAddress & " " & ex.Message, LineCounter.ToString, LineMeasure)
                 End Try
             End If
         Next
@@ -901,19 +901,19 @@ Public Class clsScheduleDoc
     ' Clusters 
     Private Sub ClusterNotify(ByVal ItemID As String, ByVal StartTime As Date, ByVal StatusMsg As String)
         Dim ScheduleName As String
-        Dim NotifyType As String
+        Dim NotifyTo As String
         Dim NotifyMsg As String
 
         ScheduleName = GetField("ScheduleID", ItemID, "ScheduleName", "")
 
         ' Just use the Notify-Burst option, for the moment
 
-        NotifyType = GetField("ScheduleID", ItemID, "Notify-Burst", "")
-        If NotifyType = "" Then Exit Sub
+        NotifyTo = GetField("ScheduleID", ItemID, "Notify-Burst", "")
+        If NotifyTo = "" Then Exit Sub
         ' Send Notification
         SaveHistory(SharedFolder() & "ScheduleHistory.xml", "AlraTro Scheduler", "Schedule", ItemID, ScheduleName, StartTime, Now, StatusMsg, LineCounter.ToString, LineMeasure)
         NotifyMsg = GetField("ScheduleID", ItemID, "Notify-BurstMessage", "")
-        SendMessage("", NotifyType, "", "", "Notify Cluster Message for Schedule Item: " & ItemID, NotifyMsg, "", False)
+        SendMessage("", NotifyTo, "", "", "Notify Cluster Message for Schedule Item: " & ItemID, NotifyMsg, "", False)
 
     End Sub
 

@@ -90,7 +90,7 @@ Public Class clsScheduleEngine
 
     Private Sub ProcessEvent(EventName As String)
         Dim SD As New clsScheduleDoc
-        Dim stmp As String
+        Dim ItemID As String
         Dim xList As XmlNodeList
         Dim xItem As XmlNode
 
@@ -103,9 +103,9 @@ Public Class clsScheduleEngine
             ' Items whose ScheduleFrequency text is exactly the event name run here. Their NextRun
             ' is not recalculated.
             If xItem.InnerText = EventName Then
-                stmp = SearchForTag(xItem.ParentNode, "ScheduleID")
-                If stmp <> "" Then
-                    ProcessScheduleItem(crDoc, stmp)
+                ItemID = SearchForTag(xItem.ParentNode, "ScheduleID")
+                If ItemID <> "" Then
+                    ProcessScheduleItem(crDoc, ItemID)
                     SaveScheduleWebPage("Processing Event: " & EventName)
                 End If
             End If

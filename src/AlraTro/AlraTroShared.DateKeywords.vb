@@ -40,7 +40,7 @@ Partial Public Class AlraTroShared
         iThisDay = Weekday(Today)
         ' This moves Today back or forward to the weekday numbered WeekStart. Example: WeekStart 1
         ' on a Wednesday (Weekday 4) gives 1 + 1 - 4 = -2, which is Monday.
-        Dim dStart As Date = (Today).AddDays(ocalendar.WeekStart + 1 - iThisDay)
+        Dim dStart As Date = Today.AddDays(ocalendar.WeekStart + 1 - iThisDay)
         ' On days before WeekStart in the week the formula lands ahead of Today. Stepping back
         ' seven days keeps dStart on or before Today. Example: WeekStart 1 on a Sunday gives +1,
         ' so the result moves back to the previous Monday.
@@ -53,31 +53,31 @@ Partial Public Class AlraTroShared
         ' spellings for the same date.
         Select Case GetDateField(DateField).ToLower
             Case "today", "today thisyear"
-                oDate = (Today).AddDays(iDateValue)
+                oDate = Today.AddDays(iDateValue)
             Case "today lastyear"
-                oDate = (Today).AddYears(-1).AddDays(iDateValue)
+                oDate = Today.AddYears(-1).AddDays(iDateValue)
             Case "today nextyear"
-                oDate = (Today).AddYears(1).AddDays(iDateValue)
+                oDate = Today.AddYears(1).AddDays(iDateValue)
             Case "week start", "week start thisyear"
-                oDate = (dStart).AddDays(iDateValue)
+                oDate = dStart.AddDays(iDateValue)
             Case "week start lastyear"
-                oDate = (dStart).AddYears(-1).AddDays(iDateValue)
+                oDate = dStart.AddYears(-1).AddDays(iDateValue)
             Case "week start nextyear"
-                oDate = (dStart).AddYears(1).AddDays(iDateValue)
+                oDate = dStart.AddYears(1).AddDays(iDateValue)
             Case "week end", "week end thisyear"
                 ' Week end is the sixth day after dStart, the last day of a seven-day week.
-                oDate = (dStart).AddDays(6).AddDays(iDateValue)
+                oDate = dStart.AddDays(6).AddDays(iDateValue)
             Case "week end lastyear"
-                oDate = (dStart).AddDays(6).AddYears(-1).AddDays(iDateValue)
+                oDate = dStart.AddDays(6).AddYears(-1).AddDays(iDateValue)
             Case "week end nextyear"
-                oDate = (dStart).AddDays(6).AddYears(1).AddDays(iDateValue)
+                oDate = dStart.AddDays(6).AddYears(1).AddDays(iDateValue)
             ' For "Full Month" calendars the month cases use calendar months. Any other
             ' AccountingPeriod value uses the period walk below. Only "4-4-5 Weeks" ever takes
             ' 35-day steps; every other value steps 28 days.
             Case "month start", "month start thisyear"
                 'if not full month period then we need to do some different calcs here
                 If ocalendar.AccountingPeriod = "Full Month" Then
-                    dSerial = DateSerial((Today).Year, (Today).Month, 1)
+                    dSerial = DateSerial(Today.Year, Today.Month, 1)
                     dThisMonth = dSerial
                     ' A MonthStart of 0 means plain calendar months. Any other value takes the
                     ' month boundaries from ThisMonthStart and ThisMonthEnd of the calendar.
@@ -94,7 +94,7 @@ Partial Public Class AlraTroShared
 
                         ' The walk begins at period two, which starts the day after PeriodOne. The
                         ' counter therefore starts at 2.
-                        Dim lPerCount = 2
+                        Dim iPeriodCount = 2
 
                         ' While Today is on or before PeriodOne, Today still falls in the first
                         ' period of the financial year. That period starts at YearStart.
@@ -108,27 +108,27 @@ Partial Public Class AlraTroShared
                             ' Here Today is past PeriodOne, so dSerial starts on or before Today
                             ' and the loop runs at least once.
                             dSerial = FirstPeriodDate.AddDays(1)
-                            Dim sPerDate As Date = dSerial
-                            ' Each pass records the period start in sPerDate and moves dSerial to
-                            ' the next period start. The loop ends with sPerDate at the start of
+                            Dim dPeriodStart As Date = dSerial
+                            ' Each pass records the period start in dPeriodStart and moves dSerial to
+                            ' the next period start. The loop ends with dPeriodStart at the start of
                             ' the period holding Today and dSerial at the first period start after
                             ' Today.
                             Do While dSerial <= Today
                                 'increment the offset and initiate the loop again
-                                lPerCount = lPerCount + 1
-                                sPerDate = dSerial
+                                iPeriodCount = iPeriodCount + 1
+                                dPeriodStart = dSerial
                                 ' For 4-4-5 the steps from period two run 28, 35, 28, 28, 35 and
                                 ' so on. Period two is 4 weeks and period three is 5 weeks, then
                                 ' the pattern repeats. Example: if PeriodOne ends on day 28, the
                                 ' periods start on days 29, 57, 92, 120 and 148.
-                                If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                                    lPerCount = 1
+                                If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                                    iPeriodCount = 1
                                     dSerial = dSerial.AddDays(35)
                                 Else
                                     dSerial = dSerial.AddDays(28)
                                 End If
                             Loop
-                            oDate = sPerDate
+                            oDate = dPeriodStart
                             oDate = oDate.AddDays(iDateValue)
 
                         End If
@@ -142,7 +142,7 @@ Partial Public Class AlraTroShared
             Case "month start lastyear"
                 'if not full month period then we need to do some different calcs here
                 If ocalendar.AccountingPeriod = "Full Month" Then
-                    dSerial = DateSerial((Today).Year, (Today).Month, 1)
+                    dSerial = DateSerial(Today.Year, Today.Month, 1)
                     If ocalendar.MonthStart = 0 Then
                         dThisMonth = dSerial.AddYears(-1)
                         oDate = dThisMonth.AddDays(iDateValue)
@@ -155,7 +155,7 @@ Partial Public Class AlraTroShared
                 Else
                     If ocalendar.AccountingPeriod <> "Full Month" Then
 
-                        Dim lPerCount = 2
+                        Dim iPeriodCount = 2
 
                         If Today <= ocalendar.PeriodOne Then
                             'last year
@@ -166,19 +166,19 @@ Partial Public Class AlraTroShared
                             'start from period one
                             FirstPeriodDate = ocalendar.PeriodOne
                             dSerial = FirstPeriodDate.AddDays(1)
-                            Dim sPerDate As Date = dSerial
+                            Dim dPeriodStart As Date = dSerial
                             Do While dSerial <= Today
                                 'increment the offset and initiate the loop again
-                                lPerCount = lPerCount + 1
-                                sPerDate = dSerial
-                                If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                                    lPerCount = 1
+                                iPeriodCount = iPeriodCount + 1
+                                dPeriodStart = dSerial
+                                If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                                    iPeriodCount = 1
                                     dSerial = dSerial.AddDays(35)
                                 Else
                                     dSerial = dSerial.AddDays(28)
                                 End If
                             Loop
-                            oDate = sPerDate
+                            oDate = dPeriodStart
                             oDate = oDate.AddYears(-1).AddDays(iDateValue)
 
                         End If
@@ -193,7 +193,7 @@ Partial Public Class AlraTroShared
             Case "month start nextyear"
                 'if not full month period then we need to do some different calcs here
                 If ocalendar.AccountingPeriod = "Full Month" Then
-                    dSerial = DateSerial((Today).Year, (Today).Month, 1)
+                    dSerial = DateSerial(Today.Year, Today.Month, 1)
                     If ocalendar.MonthStart = 0 Then
                         dThisMonth = dSerial.AddYears(1)
                         oDate = dThisMonth.AddDays(iDateValue)
@@ -206,7 +206,7 @@ Partial Public Class AlraTroShared
                 Else
                     If ocalendar.AccountingPeriod <> "Full Month" Then
 
-                        Dim lPerCount = 2
+                        Dim iPeriodCount = 2
 
                         If Today <= ocalendar.PeriodOne Then
                             'last year
@@ -217,19 +217,19 @@ Partial Public Class AlraTroShared
                             'start from period one
                             FirstPeriodDate = ocalendar.PeriodOne
                             dSerial = FirstPeriodDate.AddDays(1)
-                            Dim sPerDate As Date = dSerial
+                            Dim dPeriodStart As Date = dSerial
                             Do While dSerial <= Today
                                 'increment the offset and initiate the loop again
-                                lPerCount = lPerCount + 1
-                                sPerDate = dSerial
-                                If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                                    lPerCount = 1
+                                iPeriodCount = iPeriodCount + 1
+                                dPeriodStart = dSerial
+                                If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                                    iPeriodCount = 1
                                     dSerial = dSerial.AddDays(35)
                                 Else
                                     dSerial = dSerial.AddDays(28)
                                 End If
                             Loop
-                            oDate = sPerDate
+                            oDate = dPeriodStart
                             oDate = oDate.AddYears(1).AddDays(iDateValue)
 
                         End If
@@ -244,7 +244,7 @@ Partial Public Class AlraTroShared
             Case "month end", "month end thisyear"
                 'if not full month period then we need to do some different calcs here
                 If ocalendar.AccountingPeriod = "Full Month" Then
-                    dSerial = DateSerial((Today).Year, (Today).Month, 1)
+                    dSerial = DateSerial(Today.Year, Today.Month, 1)
                     dSerial = dSerial.AddMonths(1)
                     If ocalendar.MonthStart = 0 Then
                         dThisMonth = dSerial.AddDays(-1)
@@ -256,7 +256,7 @@ Partial Public Class AlraTroShared
                     End If
                 Else
                     If ocalendar.AccountingPeriod <> "Full Month" Then
-                        Dim lPerCount = 2
+                        Dim iPeriodCount = 2
 
                         If Today <= ocalendar.PeriodOne Then
                             'last year
@@ -266,13 +266,13 @@ Partial Public Class AlraTroShared
                             'start from period one
                             FirstPeriodDate = ocalendar.PeriodOne
                             dSerial = FirstPeriodDate.AddDays(1)
-                            Dim sPerDate As Date = dSerial
+                            Dim dPeriodStart As Date = dSerial
                             Do While dSerial <= Today
                                 'increment the offset and initiate the loop again
-                                lPerCount = lPerCount + 1
-                                sPerDate = dSerial
-                                If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                                    lPerCount = 1
+                                iPeriodCount = iPeriodCount + 1
+                                dPeriodStart = dSerial
+                                If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                                    iPeriodCount = 1
                                     dSerial = dSerial.AddDays(35)
                                 Else
                                     dSerial = dSerial.AddDays(28)
@@ -292,7 +292,7 @@ Partial Public Class AlraTroShared
             Case "month end lastyear"
                 'if not full month period then we need to do some different calcs here
                 If ocalendar.AccountingPeriod = "Full Month" Then
-                    dSerial = DateSerial((Today).Year, (Today).Month, 1) 'find today's month
+                    dSerial = DateSerial(Today.Year, Today.Month, 1) 'find today's month
                     dSerial = dSerial.AddMonths(1)        'add one more month
                     dSerial = dSerial.AddDays(-1) 'this is a full month of today's selection
                     If ocalendar.MonthStart = 0 Then
@@ -307,7 +307,7 @@ Partial Public Class AlraTroShared
                 Else
 
                     If ocalendar.AccountingPeriod <> "Full Month" Then
-                        Dim lPerCount = 2
+                        Dim iPeriodCount = 2
 
                         If Today <= ocalendar.PeriodOne Then
                             'last year
@@ -317,15 +317,15 @@ Partial Public Class AlraTroShared
                             'start from period one
                             FirstPeriodDate = ocalendar.PeriodOneLY
                             dSerial = FirstPeriodDate.AddDays(1)
-                            Dim sPerDate As Date = dSerial
+                            Dim dPeriodStart As Date = dSerial
                             ' The last-year walk runs through last year's periods, from
                             ' PeriodOneLY, against the same day one year back.
                             Do While dSerial <= Today.AddYears(-1)
                                 'increment the offset and initiate the loop again
-                                lPerCount = lPerCount + 1
-                                sPerDate = dSerial
-                                If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                                    lPerCount = 1
+                                iPeriodCount = iPeriodCount + 1
+                                dPeriodStart = dSerial
+                                If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                                    iPeriodCount = 1
                                     dSerial = dSerial.AddDays(35)
                                 Else
                                     dSerial = dSerial.AddDays(28)
@@ -344,7 +344,7 @@ Partial Public Class AlraTroShared
             Case "month end nextyear"
                 'if not full month period then we need to do some different calcs here
                 If ocalendar.AccountingPeriod = "Full Month" Then
-                    dSerial = DateSerial((Today).Year, (Today).Month, 1)
+                    dSerial = DateSerial(Today.Year, Today.Month, 1)
                     dSerial = dSerial.AddMonths(1)
                     dSerial = dSerial.AddDays(-1)
                     If ocalendar.MonthStart = 0 Then
@@ -360,7 +360,7 @@ Partial Public Class AlraTroShared
 
                     If ocalendar.AccountingPeriod <> "Full Month" Then
 
-                        Dim lPerCount = 2
+                        Dim iPeriodCount = 2
 
                         If Today <= ocalendar.PeriodOne Then
                             'last year
@@ -370,13 +370,13 @@ Partial Public Class AlraTroShared
                             'start from period one
                             FirstPeriodDate = ocalendar.PeriodOneNY
                             dSerial = FirstPeriodDate.AddDays(1)
-                            Dim sPerDate As Date = dSerial
+                            Dim dPeriodStart As Date = dSerial
                             Do While dSerial <= Today.AddYears(1)
                                 'increment the offset and initiate the loop again
-                                lPerCount = lPerCount + 1
-                                sPerDate = dSerial
-                                If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                                    lPerCount = 1
+                                iPeriodCount = iPeriodCount + 1
+                                dPeriodStart = dSerial
+                                If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                                    iPeriodCount = 1
                                     dSerial = dSerial.AddDays(35)
                                 Else
                                     dSerial = dSerial.AddDays(28)
@@ -397,7 +397,7 @@ Partial Public Class AlraTroShared
                     ' AddMonths clamps the day (31 Mar goes to 28 or 29 Feb) but never skips a
                     ' month. Taking day 1 of the result therefore always gives the first of the
                     ' previous month.
-                    dSerial = (Today).AddMonths(-1)
+                    dSerial = Today.AddMonths(-1)
                     If ocalendar.MonthStart = 0 Then
                         dThisMonth = DateSerial(dSerial.Year, dSerial.Month, 1)
                         oDate = dThisMonth.AddDays(iDateValue)
@@ -410,7 +410,7 @@ Partial Public Class AlraTroShared
 
                     If ocalendar.AccountingPeriod <> "Full Month" Then
 
-                        Dim lPerCount = 2
+                        Dim iPeriodCount = 2
 
                         If Today <= ocalendar.PeriodOne Then
                             'last year
@@ -433,11 +433,11 @@ Partial Public Class AlraTroShared
                             ' period two, there is only one pass, so sPrevious stays at YearStart.
                             Do While dSerial <= Today
                                 'increment the offset and initiate the loop again
-                                lPerCount = lPerCount + 1
+                                iPeriodCount = iPeriodCount + 1
                                 sPrevious = dPerEnd
                                 dPerEnd = dSerial
-                                If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                                    lPerCount = 1
+                                If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                                    iPeriodCount = 1
                                     dSerial = dSerial.AddDays(35)
                                 Else
                                     dSerial = dSerial.AddDays(28)
@@ -470,11 +470,11 @@ Partial Public Class AlraTroShared
                 Else
                     If ocalendar.AccountingPeriod <> "Full Month" Then
 
-                        Dim lPerCount = 2
+                        Dim iPeriodCount = 2
 
                         ' The last-year variants compare Today moved back a year with last year's
                         ' PeriodOne, keeping the same position in last year's calendar.
-                        If (Today).AddYears(-1) <= ocalendar.PeriodOneLY Then
+                        If Today.AddYears(-1) <= ocalendar.PeriodOneLY Then
                             'last year
                             If ocalendar.AccountingPeriod = "4 Weeks" Then
                                 dFirstDay = ocalendar.PeriodOneLY
@@ -497,11 +497,11 @@ Partial Public Class AlraTroShared
                             ' one holding the same day last year.
                             Do While dSerial <= Today.AddYears(-1)
                                 'increment the offset and initiate the loop again
-                                lPerCount = lPerCount + 1
+                                iPeriodCount = iPeriodCount + 1
                                 sPrevious = dPerEnd
                                 dPerEnd = dSerial
-                                If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                                    lPerCount = 1
+                                If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                                    iPeriodCount = 1
                                     dSerial = dSerial.AddDays(35)
                                 Else
                                     dSerial = dSerial.AddDays(28)
@@ -534,9 +534,9 @@ Partial Public Class AlraTroShared
                 Else
                     If ocalendar.AccountingPeriod <> "Full Month" Then
 
-                        Dim lPerCount = 2
+                        Dim iPeriodCount = 2
 
-                        If (Today).AddYears(1) <= ocalendar.PeriodOneNY Then
+                        If Today.AddYears(1) <= ocalendar.PeriodOneNY Then
                             'last year
                             If ocalendar.AccountingPeriod = "4 Weeks" Then
                                 dFirstDay = ocalendar.PeriodOneNY
@@ -555,11 +555,11 @@ Partial Public Class AlraTroShared
                             dPerEnd = ocalendar.YearStart.AddYears(1)
                             Do While dSerial <= Today.AddYears(1)
                                 'increment the offset and initiate the loop again
-                                lPerCount = lPerCount + 1
+                                iPeriodCount = iPeriodCount + 1
                                 sPrevious = dPerEnd
                                 dPerEnd = dSerial
-                                If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                                    lPerCount = 1
+                                If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                                    iPeriodCount = 1
                                     dSerial = dSerial.AddDays(35)
                                 Else
                                     dSerial = dSerial.AddDays(28)
@@ -578,7 +578,7 @@ Partial Public Class AlraTroShared
             Case "previousmonth end", "previousmonth end thisyear"
                 'if not full month period then we need to do some different calcs here
                 If ocalendar.AccountingPeriod = "Full Month" Then
-                    dFirstDayMonth = DateSerial((Today).Year, (Today).Month, 1)
+                    dFirstDayMonth = DateSerial(Today.Year, Today.Month, 1)
                     ' If today's day of the month is on or past MonthStart, the previous month
                     ' ends the day before this calendar month's first day. Otherwise it ends the
                     ' day before last month's first day. A MonthStart of 0 always takes the first
@@ -588,14 +588,14 @@ Partial Public Class AlraTroShared
                     Else
                         dFirstDayMonth = dFirstDayMonth.AddMonths(-1)
 
-                        dSerial = DateSerial((dFirstDayMonth).Year, (dFirstDayMonth).Month, 1)
+                        dSerial = DateSerial(dFirstDayMonth.Year, dFirstDayMonth.Month, 1)
                         oDate = dSerial.AddDays(iDateValue - 1)
                     End If
 
                 Else
 
                     If ocalendar.AccountingPeriod <> "Full Month" Then
-                        Dim lPerCount = 2
+                        Dim iPeriodCount = 2
 
                         If (Today) <= ocalendar.PeriodOne Then
                             'last year
@@ -607,10 +607,10 @@ Partial Public Class AlraTroShared
                             Dim dThisDate As Date = dSerial
                             Do While dSerial <= Today
                                 'increment the offset and initiate the loop again
-                                lPerCount = lPerCount + 1
+                                iPeriodCount = iPeriodCount + 1
                                 dThisDate = dSerial
-                                If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                                    lPerCount = 1
+                                If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                                    iPeriodCount = 1
                                     dSerial = dSerial.AddDays(35)
                                 Else
                                     dSerial = dSerial.AddDays(28)
@@ -632,22 +632,22 @@ Partial Public Class AlraTroShared
             Case "previousmonth end lastyear"
                 'if not full month period then we need to do some different calcs here
                 If ocalendar.AccountingPeriod = "Full Month" Then
-                    dFirstDayMonth = DateSerial((Today).Year - 1, (Today).Month, 1)
+                    dFirstDayMonth = DateSerial(Today.Year - 1, Today.Month, 1)
                     If DateTime.Now.Day >= ocalendar.MonthStart Then
                         oDate = dFirstDayMonth.AddDays(iDateValue - 1)
                     Else
                         dFirstDayMonth = dFirstDayMonth.AddMonths(-1)
 
-                        dSerial = DateSerial((dFirstDayMonth).Year, (dFirstDayMonth).Month, 1)
+                        dSerial = DateSerial(dFirstDayMonth.Year, dFirstDayMonth.Month, 1)
                         oDate = dSerial.AddDays(iDateValue - 1)
                     End If
 
                 Else
                     If ocalendar.AccountingPeriod <> "Full Month" Then
 
-                        Dim lPerCount = 2
+                        Dim iPeriodCount = 2
 
-                        If (Today).AddYears(-1) <= ocalendar.PeriodOneLY Then
+                        If Today.AddYears(-1) <= ocalendar.PeriodOneLY Then
                             'last year
                             dFirstDay = ocalendar.YearStart.AddYears(-1)
                             oDate = dFirstDay.AddDays(iDateValue - 1)
@@ -655,19 +655,19 @@ Partial Public Class AlraTroShared
                             'start from period one
                             FirstPeriodDate = ocalendar.PeriodOneLY
                             dSerial = FirstPeriodDate.AddDays(1)
-                            Dim sPerDate As Date = dSerial
+                            Dim dPeriodStart As Date = dSerial
                             Do While dSerial <= Today.AddYears(-1)
                                 'increment the offset and initiate the loop again
-                                lPerCount = lPerCount + 1
-                                sPerDate = dSerial
-                                If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                                    lPerCount = 1
+                                iPeriodCount = iPeriodCount + 1
+                                dPeriodStart = dSerial
+                                If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                                    iPeriodCount = 1
                                     dSerial = dSerial.AddDays(35)
                                 Else
                                     dSerial = dSerial.AddDays(28)
                                 End If
                             Loop
-                            oDate = sPerDate.AddDays(iDateValue - 1)
+                            oDate = dPeriodStart.AddDays(iDateValue - 1)
 
                         End If
                     Else
@@ -680,21 +680,21 @@ Partial Public Class AlraTroShared
             Case "previousmonth end nextyear"
                 'if not full month period then we need to do some different calcs here
                 If ocalendar.AccountingPeriod = "Full Month" Then
-                    dFirstDayMonth = DateSerial((Today).Year + 1, (Today).Month, 1)
+                    dFirstDayMonth = DateSerial(Today.Year + 1, Today.Month, 1)
                     If DateTime.Now.Day >= ocalendar.MonthStart Then
                         oDate = dFirstDayMonth.AddDays(iDateValue - 1)
                     Else
                         dFirstDayMonth = dFirstDayMonth.AddMonths(-1)
 
-                        dSerial = DateSerial((dFirstDayMonth).Year, (dFirstDayMonth).Month, 1)
+                        dSerial = DateSerial(dFirstDayMonth.Year, dFirstDayMonth.Month, 1)
                         oDate = dSerial.AddDays(iDateValue - 1)
                     End If
 
                 Else
                     If ocalendar.AccountingPeriod <> "Full Month" Then
-                        Dim lPerCount = 2
+                        Dim iPeriodCount = 2
 
-                        If (Today).AddYears(1) <= ocalendar.PeriodOneNY Then
+                        If Today.AddYears(1) <= ocalendar.PeriodOneNY Then
                             'last year
                             dFirstDay = ocalendar.YearStart.AddYears(1)
                             oDate = dFirstDay.AddDays(iDateValue - 1)
@@ -702,19 +702,19 @@ Partial Public Class AlraTroShared
                             'start from period one
                             FirstPeriodDate = ocalendar.PeriodOneNY
                             dSerial = FirstPeriodDate.AddDays(1)
-                            Dim sPerDate As Date = dSerial
+                            Dim dPeriodStart As Date = dSerial
                             Do While dSerial <= Today.AddYears(1)
                                 'increment the offset and initiate the loop again
-                                lPerCount = lPerCount + 1
-                                sPerDate = dSerial
-                                If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                                    lPerCount = 1
+                                iPeriodCount = iPeriodCount + 1
+                                dPeriodStart = dSerial
+                                If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                                    iPeriodCount = 1
                                     dSerial = dSerial.AddDays(35)
                                 Else
                                     dSerial = dSerial.AddDays(28)
                                 End If
                             Loop
-                            oDate = sPerDate.AddDays(iDateValue - 1)
+                            oDate = dPeriodStart.AddDays(iDateValue - 1)
 
                         End If
                     Else
@@ -729,7 +729,7 @@ Partial Public Class AlraTroShared
                 If ocalendar.AccountingPeriod = "Full Month" Then
                     ' Like AddMonths(-1), this clamps the day without skipping a month. Example:
                     ' 31 Jan becomes 28 or 29 Feb, and day 1 gives 1 Feb.
-                    dSerial = (Today).AddMonths(1)
+                    dSerial = Today.AddMonths(1)
                     If ocalendar.MonthStart = 0 Then
                         dThisMonth = DateSerial(dSerial.Year, dSerial.Month, 1)
                         oDate = dThisMonth.AddDays(iDateValue)
@@ -741,7 +741,7 @@ Partial Public Class AlraTroShared
                 Else
 
                     'start from period two
-                    Dim lPerCount As Integer = 2
+                    Dim iPeriodCount As Integer = 2
                     ' There is no PeriodOne check here. If Today is on or before PeriodOne, the
                     ' loop never runs and dSerial stays at period two's start, which is still the
                     ' next period start.
@@ -751,9 +751,9 @@ Partial Public Class AlraTroShared
                     ' the start of the next period.
                     Do While dSerial <= Today
                         'increment the offset and initiate the loop again
-                        lPerCount = lPerCount + 1
-                        If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                            lPerCount = 1
+                        iPeriodCount = iPeriodCount + 1
+                        If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                            iPeriodCount = 1
                             dSerial = dSerial.AddDays(35)
                         Else
                             dSerial = dSerial.AddDays(28)
@@ -766,7 +766,7 @@ Partial Public Class AlraTroShared
                 'if not full month period then we need to do some different calcs here
                 If ocalendar.AccountingPeriod = "Full Month" Then
                     'let's get first day of next month
-                    dSerial = (Today).AddMonths(1)
+                    dSerial = Today.AddMonths(1)
                     If ocalendar.MonthStart = 0 Then
                         dThisMonth = DateSerial(dSerial.Year - 1, dSerial.Month, 1)
                         oDate = dThisMonth.AddDays(iDateValue)
@@ -781,16 +781,16 @@ Partial Public Class AlraTroShared
                     'start from period two
 
                     'second period begins day after 1st period
-                    Dim lPerCount As Integer = 2
+                    Dim iPeriodCount As Integer = 2
                     dSerial = ocalendar.PeriodOneLY
                     dSerial = dSerial.AddDays(1)
                     ' This walks last year's periods and stops at the first period start after the
                     ' same day last year.
                     Do While dSerial <= Today.AddYears(-1)
                         'increment the offset and initiate the loop again
-                        lPerCount = lPerCount + 1
-                        If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                            lPerCount = 1
+                        iPeriodCount = iPeriodCount + 1
+                        If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                            iPeriodCount = 1
                             dSerial = dSerial.AddDays(35)
                         Else
                             dSerial = dSerial.AddDays(28)
@@ -802,7 +802,7 @@ Partial Public Class AlraTroShared
             Case "nextmonth start nextyear"
                 'if not full month period then we need to do some different calcs here
                 If ocalendar.AccountingPeriod = "Full Month" Then
-                    dSerial = (Today).AddMonths(1)
+                    dSerial = Today.AddMonths(1)
                     If ocalendar.MonthStart = 0 Then
                         dThisMonth = DateSerial(dSerial.Year + 1, dSerial.Month, 1)
                         oDate = dThisMonth.AddDays(iDateValue)
@@ -815,16 +815,16 @@ Partial Public Class AlraTroShared
                 Else
                     'start from period two
                     'second period begins day after 1st period
-                    Dim lPerCount As Integer = 2
+                    Dim iPeriodCount As Integer = 2
                     dSerial = ocalendar.PeriodOneNY
                     dSerial = dSerial.AddDays(1)
                     ' This walks next year's periods and stops at the first period start after the
                     ' same day next year.
                     Do While dSerial <= Today.AddYears(1)
                         'increment the offset and initiate the loop again
-                        lPerCount = lPerCount + 1
-                        If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                            lPerCount = 1
+                        iPeriodCount = iPeriodCount + 1
+                        If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                            iPeriodCount = 1
                             dSerial = dSerial.AddDays(35)
                         Else
                             dSerial = dSerial.AddDays(28)
@@ -836,7 +836,7 @@ Partial Public Class AlraTroShared
             Case "nextmonth end", "nextmonth end thisyear"
                 'if not full month period then we need to do some different calcs here
                 If ocalendar.AccountingPeriod = "Full Month" Then
-                    dSerial = DateSerial((Today).Year, (Today).Month, 1)
+                    dSerial = DateSerial(Today.Year, Today.Month, 1)
                     ' The first of this month plus two months, less one day, is the last day of
                     ' next month. Example: in January this gives 1 Mar minus one day, the last day
                     ' of February in both leap and common years.
@@ -851,7 +851,7 @@ Partial Public Class AlraTroShared
                     End If
                 Else
                     If ocalendar.AccountingPeriod <> "Full Month" Then
-                        Dim lPerCount = 2
+                        Dim iPeriodCount = 2
 
                         If Today <= ocalendar.PeriodOne Then
                             ' The next period is period two, four weeks from PeriodOne.
@@ -861,16 +861,16 @@ Partial Public Class AlraTroShared
                             'start from period one
                             FirstPeriodDate = ocalendar.PeriodOne
                             dSerial = FirstPeriodDate.AddDays(1)
-                            Dim sPerDate As Date = dSerial
-                            ' This loop tests sPerDate, not dSerial, so it runs one more pass than
-                            ' the other walks. It ends with sPerDate at the next period start and
+                            Dim dPeriodStart As Date = dSerial
+                            ' This loop tests dPeriodStart, not dSerial, so it runs one more pass than
+                            ' the other walks. It ends with dPeriodStart at the next period start and
                             ' dSerial at the start of the period after that.
-                            Do While sPerDate <= Today
+                            Do While dPeriodStart <= Today
                                 'increment the offset and initiate the loop again
-                                lPerCount = lPerCount + 1
-                                sPerDate = dSerial
-                                If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                                    lPerCount = 1
+                                iPeriodCount = iPeriodCount + 1
+                                dPeriodStart = dSerial
+                                If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                                    iPeriodCount = 1
                                     dSerial = dSerial.AddDays(35)
                                 Else
                                     dSerial = dSerial.AddDays(28)
@@ -893,7 +893,7 @@ Partial Public Class AlraTroShared
             Case "nextmonth end lastyear"
                 'if not full month period then we need to do some different calcs here
                 If ocalendar.AccountingPeriod = "Full Month" Then
-                    dSerial = DateSerial((Today).Year - 1, (Today).Month, 1)
+                    dSerial = DateSerial(Today.Year - 1, Today.Month, 1)
                     dSerial = dSerial.AddMonths(2)
                     If ocalendar.MonthStart = 0 Then
                         oDate = dSerial.AddDays(iDateValue - 1)
@@ -907,7 +907,7 @@ Partial Public Class AlraTroShared
                 Else
                     If ocalendar.AccountingPeriod <> "Full Month" Then
 
-                        Dim lPerCount = 2
+                        Dim iPeriodCount = 2
 
                         If Today.AddYears(-1) <= ocalendar.PeriodOneLY Then
                             'last year
@@ -917,13 +917,13 @@ Partial Public Class AlraTroShared
                             'start from period one
                             FirstPeriodDate = ocalendar.PeriodOneLY
                             dSerial = FirstPeriodDate.AddDays(1)
-                            Dim sPerDate As Date = dSerial
-                            Do While sPerDate <= Today.AddYears(-1)
+                            Dim dPeriodStart As Date = dSerial
+                            Do While dPeriodStart <= Today.AddYears(-1)
                                 'increment the offset and initiate the loop again
-                                lPerCount = lPerCount + 1
-                                sPerDate = dSerial
-                                If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                                    lPerCount = 1
+                                iPeriodCount = iPeriodCount + 1
+                                dPeriodStart = dSerial
+                                If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                                    iPeriodCount = 1
                                     dSerial = dSerial.AddDays(35)
                                 Else
                                     dSerial = dSerial.AddDays(28)
@@ -942,7 +942,7 @@ Partial Public Class AlraTroShared
             Case "nextmonth end nextyear"
                 'if not full month period then we need to do some different calcs here
                 If ocalendar.AccountingPeriod = "Full Month" Then
-                    dSerial = DateSerial((Today).Year + 1, (Today).Month, 1)
+                    dSerial = DateSerial(Today.Year + 1, Today.Month, 1)
                     dSerial = dSerial.AddMonths(2)
                     If ocalendar.MonthStart = 0 Then
                         oDate = dSerial.AddDays(iDateValue - 1)
@@ -956,7 +956,7 @@ Partial Public Class AlraTroShared
                 Else
                     If ocalendar.AccountingPeriod <> "Full Month" Then
 
-                        Dim lPerCount = 2
+                        Dim iPeriodCount = 2
 
                         'check for period one next year
                         If Today.AddYears(1) <= ocalendar.PeriodOneNY Then
@@ -967,13 +967,13 @@ Partial Public Class AlraTroShared
 
                             FirstPeriodDate = ocalendar.PeriodOneNY
                             dSerial = FirstPeriodDate.AddDays(1)
-                            Dim sPerDate As Date = dSerial
-                            Do While sPerDate <= Today.AddYears(1)
+                            Dim dPeriodStart As Date = dSerial
+                            Do While dPeriodStart <= Today.AddYears(1)
                                 'increment the offset and initiate the loop again
-                                lPerCount = lPerCount + 1
-                                sPerDate = dSerial
-                                If lPerCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
-                                    lPerCount = 1
+                                iPeriodCount = iPeriodCount + 1
+                                dPeriodStart = dSerial
+                                If iPeriodCount > 3 And ocalendar.AccountingPeriod = "4-4-5 Weeks" Then
+                                    iPeriodCount = 1
                                     dSerial = dSerial.AddDays(35)
                                 Else
                                     dSerial = dSerial.AddDays(28)
@@ -1004,24 +1004,24 @@ Partial Public Class AlraTroShared
                 ' one is this quarter's end. In Q4 the month is 13, which DateSerial rolls into 1
                 ' Jan of next year, so the result is 31 Dec. Example: November gives 10 \ 3 + 1 =
                 ' 4, then month 13, then 31 Dec.
-                oDate = (DateSerial(Year(Today), iOffset * 3 + 1, 1).AddDays(-1)).AddDays(iDateValue)
+                oDate = DateSerial(Year(Today), iOffset * 3 + 1, 1).AddDays(-1).AddDays(iDateValue)
 
             Case "quarter start lastyear"
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3
-                oDate = (DateSerial(Year(Today) - 1, iOffset * 3 + 1, 1)).AddDays(iDateValue)
+                oDate = DateSerial(Year(Today) - 1, iOffset * 3 + 1, 1).AddDays(iDateValue)
             Case "quarter end lastyear"
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3 + 1  '0=1,2,3; 1=4,5,6; 2=7,8,9; 3=10,11,12
-                oDate = (DateSerial(Year(Today) - 1, iOffset * 3 + 1, 1)).AddDays(iDateValue - 1)
+                oDate = DateSerial(Year(Today) - 1, iOffset * 3 + 1, 1).AddDays(iDateValue - 1)
             Case "quarter start nextyear"
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3
-                oDate = (DateSerial(Year(Today) + 1, iOffset * 3 + 1, 1)).AddDays(iDateValue)
+                oDate = DateSerial(Year(Today) + 1, iOffset * 3 + 1, 1).AddDays(iDateValue)
             Case "quarter end nextyear"
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3 + 1  '0=1,2,3; 1=4,5,6; 2=7,8,9; 3=10,11,12
-                oDate = (DateSerial(Year(Today) + 1, iOffset * 3 + 1, 1)).AddDays(iDateValue - 1)
+                oDate = DateSerial(Year(Today) + 1, iOffset * 3 + 1, 1).AddDays(iDateValue - 1)
             Case "previousquarter start", "previousquarter start thisyear"
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3  '0=1,2,3; 1=4,5,6; 2=7,8,9; 3=10,11,12
@@ -1042,15 +1042,15 @@ Partial Public Class AlraTroShared
                 Else
                     ' The previous quarter ends the day before this quarter's first day. Example:
                     ' May gives iOffset 1, then 1 Apr, then 31 Mar.
-                    oDate = (DateSerial(Year(Today), iOffset * 3 + 1, 1).AddDays(-1)).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today), iOffset * 3 + 1, 1).AddDays(-1).AddDays(iDateValue)
                 End If
             Case "previousquarter start lastyear"
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3  '0=1,2,3; 1=4,5,6; 2=7,8,9; 3=10,11,12
                 If iOffset = 0 Then
-                    oDate = (DateSerial(Year(Today) - 2, 10, 1)).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today) - 2, 10, 1).AddDays(iDateValue)
                 Else
-                    oDate = (DateSerial(Year(Today) - 1, iOffset * 3 - 2, 1)).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today) - 1, iOffset * 3 - 2, 1).AddDays(iDateValue)
                 End If
             Case "previousquarter end lastyear"
                 'try for a calendar quarter
@@ -1058,24 +1058,24 @@ Partial Public Class AlraTroShared
                 If iOffset = 0 Then
                     oDate = DateSerial(Year(Today) - 2, 12, 31).AddDays(iDateValue)
                 Else
-                    oDate = (DateSerial(Year(Today) - 1, iOffset * 3 + 1, 1)).AddDays(iDateValue - 1)
+                    oDate = DateSerial(Year(Today) - 1, iOffset * 3 + 1, 1).AddDays(iDateValue - 1)
                 End If
 
             Case "previousquarter start nextyear"
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3  '0=1,2,3; 1=4,5,6; 2=7,8,9; 3=10,11,12
                 If iOffset = 0 Then
-                    oDate = (DateSerial(Year(Today), 10, 1)).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today), 10, 1).AddDays(iDateValue)
                 Else
-                    oDate = (DateSerial(Year(Today) + 1, iOffset * 3 - 2, 1)).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today) + 1, iOffset * 3 - 2, 1).AddDays(iDateValue)
                 End If
             Case "previousquarter end nextyear"
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3 '0=1,2,3; 1=4,5,6; 2=7,8,9; 3=10,11,12
                 If iOffset = 0 Then
-                    oDate = (DateSerial(Year(Today), 12, 31)).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today), 12, 31).AddDays(iDateValue)
                 Else
-                    oDate = (DateSerial(Year(Today) + 1, iOffset * 3 + 1, 1)).AddDays(iDateValue - 1)
+                    oDate = DateSerial(Year(Today) + 1, iOffset * 3 + 1, 1).AddDays(iDateValue - 1)
                 End If
 
 
@@ -1084,7 +1084,7 @@ Partial Public Class AlraTroShared
                 iOffset = (Month(Today) - 1) \ 3  '0=1,2,3; 1=4,5,6; 2=7,8,9; 3=10,11,12
                 If iOffset = 3 Then
                     ' In Q4 the next quarter begins on 1 Jan of the following year.
-                    oDate = (DateSerial(Year(Today) + 1, 1, 1)).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today) + 1, 1, 1).AddDays(iDateValue)
                 Else
                     oDate = DateSerial(Year(Today), (iOffset + 1) * 3 + 1, 1).AddDays(iDateValue)
                 End If
@@ -1093,30 +1093,30 @@ Partial Public Class AlraTroShared
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3  '0=1,2,3; 1=4,5,6; 2=7,8,9; 3=10,11,12
                 If iOffset = 3 Then
-                    oDate = (DateSerial(Year(Today) + 1, 3, 31)).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today) + 1, 3, 31).AddDays(iDateValue)
                 Else
                     ' (iOffset + 1) * 3 + 4 is the first month of the quarter after next, and one
                     ' day before that is the last day of next quarter. Example: February gives
                     ' iOffset 0, then 1 Jul, then 30 Jun. Month 13 rolls over to 1 Jan of next
                     ' year.
-                    oDate = (DateSerial(Year(Today), (iOffset + 1) * 3 + 4, 1).AddDays(-1)).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today), (iOffset + 1) * 3 + 4, 1).AddDays(-1).AddDays(iDateValue)
                 End If
 
             Case "nextquarter start lastyear"
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3  '0=1,2,3; 1=4,5,6; 2=7,8,9; 3=10,11,12
                 If iOffset = 3 Then
-                    oDate = (DateSerial(Year(Today), 1, 1)).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today), 1, 1).AddDays(iDateValue)
                 Else
-                    oDate = (DateSerial(Year(Today) - 1, (iOffset + 1) * 3 + 1, 1)).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today) - 1, (iOffset + 1) * 3 + 1, 1).AddDays(iDateValue)
                 End If
             Case "nextquarter end lastyear"
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3  '0=1,2,3; 1=4,5,6; 2=7,8,9; 3=10,11,12
                 If iOffset = 3 Then
-                    oDate = (DateSerial(Year(Today), 3, 31)).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today), 3, 31).AddDays(iDateValue)
                 Else
-                    oDate = (DateSerial(Year(Today) - 1, (iOffset + 1) * 3 + 4, 1).AddDays(-1)).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today) - 1, (iOffset + 1) * 3 + 4, 1).AddDays(-1).AddDays(iDateValue)
                 End If
 
 
@@ -1124,54 +1124,54 @@ Partial Public Class AlraTroShared
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3  '0=1,2,3; 1=4,5,6; 2=7,8,9; 3=10,11,12
                 If iOffset = 3 Then
-                    oDate = (DateSerial(Year(Today) + 2, 1, 1)).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today) + 2, 1, 1).AddDays(iDateValue)
                 Else
-                    oDate = (DateSerial(Year(Today) + 1, (iOffset + 1) * 3 + 1, 1)).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today) + 1, (iOffset + 1) * 3 + 1, 1).AddDays(iDateValue)
                 End If
             Case "nextquarter end nextyear"
                 'try for a calendar quarter
                 iOffset = (Month(Today) - 1) \ 3  '0=1,2,3; 1=4,5,6; 2=7,8,9; 3=10,11,12
                 If iOffset = 3 Then
-                    oDate = (DateSerial(Year(Today) + 2, 3, 31)).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today) + 2, 3, 31).AddDays(iDateValue)
                 Else
-                    oDate = (DateSerial(Year(Today) + 1, (iOffset + 1) * 3 + 4, 1)).AddDays(-1).AddDays(iDateValue)
+                    oDate = DateSerial(Year(Today) + 1, (iOffset + 1) * 3 + 4, 1).AddDays(-1).AddDays(iDateValue)
                 End If
 
             Case "firstquarter start", "firstquarter start thisyear"
-                oDate = (DateSerial(Year(Today), 1, 1)).AddDays(iDateValue)
+                oDate = DateSerial(Year(Today), 1, 1).AddDays(iDateValue)
             Case "firstquarter end", "firstquarter end thisyear"
-                oDate = (DateSerial(Year(Today), 3, 31)).AddDays(iDateValue)
+                oDate = DateSerial(Year(Today), 3, 31).AddDays(iDateValue)
             Case "secondquarter start", "secondquarter start thisyear"
-                oDate = (DateSerial(Year(Today), 4, 1)).AddDays(iDateValue)
+                oDate = DateSerial(Year(Today), 4, 1).AddDays(iDateValue)
             Case "secondquarter end", "secondquarter end thisyear"
-                oDate = (DateSerial(Year(Today), 6, 30)).AddDays(iDateValue)
+                oDate = DateSerial(Year(Today), 6, 30).AddDays(iDateValue)
             Case "thirdquarter start", "thirdquarter start thisyear"
-                oDate = (DateSerial(Year(Today), 7, 1)).AddDays(iDateValue)
+                oDate = DateSerial(Year(Today), 7, 1).AddDays(iDateValue)
             Case "thirdquarter end", "thirdquarter end thisyear"
-                oDate = (DateSerial(Year(Today), 9, 30)).AddDays(iDateValue)
+                oDate = DateSerial(Year(Today), 9, 30).AddDays(iDateValue)
             Case "fourthquarter start", "fourthquarter start thisyear"
-                oDate = (DateSerial(Year(Today), 10, 1)).AddDays(iDateValue)
+                oDate = DateSerial(Year(Today), 10, 1).AddDays(iDateValue)
             Case "fourthquarter end", "fourthquarter end thisyear"
-                oDate = (DateSerial(Year(Today), 12, 31)).AddDays(iDateValue)
+                oDate = DateSerial(Year(Today), 12, 31).AddDays(iDateValue)
 
             ' The "calendar year" and plain "year" keywords always use 1 Jan to 31 Dec. They do
             ' not use the financial YearStart.
             Case "calendar year start", "year start", "calendar year start thisyear", "year start thisyear"
-                oDate = (DateSerial(Year(Today), 1, 1)).AddDays(iDateValue)
+                oDate = DateSerial(Year(Today), 1, 1).AddDays(iDateValue)
             Case "calendar year end", "year end", "calendar year end thisyear", "year end thisyear"
                 ' The year end is one day before 1 Jan of the next year, so the offset applies to
                 ' 31 Dec.
-                oDate = (DateSerial(Year(Today), 1, 1)).AddYears(1).AddDays(iDateValue - 1)
+                oDate = DateSerial(Year(Today), 1, 1).AddYears(1).AddDays(iDateValue - 1)
             Case "calendar year start lastyear", "year start lastyear"
-                oDate = (DateSerial(Year(Today) - 1, 1, 1)).AddDays(iDateValue)
+                oDate = DateSerial(Year(Today) - 1, 1, 1).AddDays(iDateValue)
             Case "calendar year end lastyear", "year end lastyear"
                 ' Last year's end is the day before 1 Jan of this year.
-                oDate = (DateSerial(Year(Today), 1, 1)).AddDays(iDateValue - 1)
+                oDate = DateSerial(Year(Today), 1, 1).AddDays(iDateValue - 1)
             Case "calendar year start nextyear", "year start nextyear"
-                oDate = (DateSerial(Year(Today) + 1, 1, 1)).AddDays(iDateValue)
+                oDate = DateSerial(Year(Today) + 1, 1, 1).AddDays(iDateValue)
             Case "calendar year end nextyear", "year end nextyear"
                 ' Next year's end is the day before 1 Jan two years ahead.
-                oDate = (DateSerial(Year(Today) + 2, 1, 1)).AddDays(iDateValue - 1)
+                oDate = DateSerial(Year(Today) + 2, 1, 1).AddDays(iDateValue - 1)
             Case "financial year start", "financial year start thisyear"
                 dSerial = ocalendar.YearStart
                 oDate = dSerial.AddDays(iDateValue)
@@ -1200,39 +1200,39 @@ Partial Public Class AlraTroShared
             ' Only the suffixed forms are listed here. A bare "periodone end" matches no case and
             ' returns the 1900 default.
             Case "periodone end thisyear"
-                oDate = (ocalendar.PeriodOne).AddDays(iDateValue)
+                oDate = ocalendar.PeriodOne.AddDays(iDateValue)
             Case "periodone end lastyear"
-                oDate = (ocalendar.PeriodOneLY).AddDays(iDateValue)
+                oDate = ocalendar.PeriodOneLY.AddDays(iDateValue)
             Case "periodone end nextyear"
-                oDate = (ocalendar.PeriodOneNY).AddDays(iDateValue)
+                oDate = ocalendar.PeriodOneNY.AddDays(iDateValue)
             Case "previousrunningqtr start"
                 ' Running quarters are three calendar months anchored on the first of the current
                 ' month. The previous one starts three months back. Example: in May it runs 1 Feb
                 ' to 30 Apr.
-                dSerial = DateSerial((Today).Year, (Today).Month, 1).AddMonths(-3)
+                dSerial = DateSerial(Today.Year, Today.Month, 1).AddMonths(-3)
                 oDate = dSerial.AddDays(iDateValue)
             Case "previousrunningqtr end"
-                dSerial = DateSerial((Today).Year, (Today).Month, 1)
+                dSerial = DateSerial(Today.Year, Today.Month, 1)
                 ' The previous running quarter ends the day before this month's first day.
                 oDate = dSerial.AddDays(iDateValue - 1)
             ' The current running quarter starts on the first of this month. Example: in May it
             ' runs 1 May to 31 Jul.
             Case "currentrunningqtr start"
-                dSerial = DateSerial((Today).Year, (Today).Month, 1)
+                dSerial = DateSerial(Today.Year, Today.Month, 1)
                 oDate = dSerial.AddDays(iDateValue)
             Case "currentrunningqtr end"
-                dSerial = DateSerial((Today).Year, (Today).Month, 1)
-                dSerial = DateSerial((Today).Year, (Today).Month, 1).AddMonths(3)
+                dSerial = DateSerial(Today.Year, Today.Month, 1)
+                dSerial = DateSerial(Today.Year, Today.Month, 1).AddMonths(3)
                 ' Three months on from this month's first day, less one day, is the last day of
                 ' the current running quarter.
                 oDate = dSerial.AddDays(iDateValue - 1)
             ' The next running quarter starts three months after this month's first day. Example:
             ' in May it runs 1 Aug to 31 Oct.
             Case "nextrunningqtr start"
-                dSerial = DateSerial((Today).Year, (Today).Month, 1).AddMonths(3)
+                dSerial = DateSerial(Today.Year, Today.Month, 1).AddMonths(3)
                 oDate = dSerial.AddDays(iDateValue)
             Case "nextrunningqtr end"
-                dSerial = DateSerial((Today).Year, (Today).Month, 1).AddMonths(6)
+                dSerial = DateSerial(Today.Year, Today.Month, 1).AddMonths(6)
                 ' Six months on from this month's first day, less one day, is the last day of the
                 ' next running quarter.
                 oDate = dSerial.AddDays(iDateValue - 1)

@@ -40,31 +40,31 @@ Public Class clsBurstDoc
 
     ' ProcessBursting handles the whole running of the Burst file. It invokes other routines to set the report setup, send the reports and handle outputs
     Public Function ProcessBursting(ByVal crdoc As ReportDocument, ByVal xmlScheduleFile As String, ByVal ItemID As String) As String
-        Dim BurstParam As String ' Burst Parameter File
-        Dim BurstDetail As String  ' Data Input/Output File
+        Dim BurstHistoryFile As String
+        Dim BurstDetailFile As String
         Dim RunCount As Integer
         Dim ProcessParameters As String
         Dim DiskFile As String
         Dim HasRecords As Boolean
         Dim ImageList As String = ""
-        Dim appPath As String
-        Dim SendEmptyReport As Boolean
+        Dim AttachFolder As String
+        Dim SendInBody As Boolean
         Dim CurrentItem As String
         Dim EmailMessage As String
-        Dim AttachList As String
+        Dim ParameterValue As String
         Dim BurstFields() As String
         Dim DestinationField As String
-        Dim FieldParams As String
-        Dim ExportFile As String
+        Dim ParameterName As String
+        Dim ExportResult As String
         Dim ExportType As String
         Dim EMailTo As String
         Dim EMailFrom As String
         Dim AttachFile As String
         Dim sMessage As String
         Dim RealAttach As String
-        Dim isValid As Boolean
+        Dim isInvalid As Boolean
         Dim IsHTML As Boolean
-        Dim EmailBurst As String
+        Dim BurstSubject As String
         Dim BurstBody As String = ""
         Dim EmptyOptions As String = "Send Empty Report"
         Dim HTMLOptions As String = "One Page"
@@ -90,14 +90,14 @@ Public Class clsBurstDoc
         LineCounter = 0
         BurstTrace = New System.Text.StringBuilder
         EmptyBurstFolder()
-        BurstParam = SharedFolder() + "BurstHistory.xml"
-        BurstDetail = SharedFolder() + "BurstDetail.xml"
+        BurstHistoryFile = SharedFolder() + "BurstHistory.xml"
+        BurstDetailFile = SharedFolder() + "BurstDetail.xml"
         ' Count of burst lines in the range. For example, SelectFrom 3 and SelectTo 7 gives 5
         ' items.
         RunCount = (SelectTo - SelectFrom) + 1
         TimeStarted = Now
         BurstTrace.AppendLine("Bursting Run Trace for Item:" & ItemID)
-        SaveHistory(BurstParam, "AlraTro Bursting", "Processing", ItemID, ReportName, _
+        SaveHistory(BurstHistoryFile, "AlraTro Bursting", "Processing", ItemID, ReportName, _
             TimeStarted, Now, "Report Bursting Run Started (" & SelectFrom.ToString & " to " & SelectTo.ToString & ")", RunCount.ToString, _
             "Items")
 
@@ -160,18 +160,18 @@ Public Class clsBurstDoc
                 ' destination, 3 export type, 4 file name, address or printer, 5 e-mail subject.
                 If BurstFields.Count = 6 Then
                     'Get the Destination and Format
-                    FieldParams = StripQuotes(BurstFields(0))
-                    AttachList = StripQuotes(BurstFields(1))
-                    BurstTrace.AppendLine("Burst Parameter " & FieldParams & "=" & AttachList & "</br>")
+                    ParameterName = StripQuotes(BurstFields(0))
+                    ParameterValue = StripQuotes(BurstFields(1))
+                    BurstTrace.AppendLine("Burst Parameter " & ParameterName & "=" & ParameterValue & "</br>")
                     ' *ALL* means field 1 carries several parameter values in one string.
                     ' Otherwise field 0 names the single parameter that field 1 sets.
-                    If FieldParams = "*ALL*" Then
-                        xReportParameters.LoadValuesFromBurstString(AttachList)
+                    If ParameterName = "*ALL*" Then
+                        xReportParameters.LoadValuesFromBurstString(ParameterValue)
                         ' LoadParameter runs a second time so the burst values replace the
                         ' schedule values loaded into the report a few lines above.
                         ProcessParameters = LoadParameter(crdoc, ItemID, xReportParameters, "", "")
                     Else
-                        xReportParameters.LoadValueByName(FieldParams, AttachList)
+                        xReportParameters.LoadValueByName(ParameterName, ParameterValue)
                         ProcessParameters = LoadParameter(crdoc, ItemID, xReportParameters, "", "")
                     End If
                     BurstTrace.AppendLine("Burst Parameters Loaded into Report</br>")
@@ -188,10 +188,10 @@ Public Class clsBurstDoc
                             ' the folders actually exist. Check them
                             ' out and create them if they are not there... 
                             BuildFolder(DiskFile)
-                            ExportFile = ExportReportToDisk(crdoc, DiskFile, ExportType)
-                            BurstTrace.AppendLine("Report sent to Disk=" & ExportFile & "</br>")
-                            SaveHistory(BurstDetail, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
-                                            TimeWaited, Now, ExportFile & " Burst for {?" & BurstParameter & "}=" & StripQuotes(BurstFields(1)), _
+                            ExportResult = ExportReportToDisk(crdoc, DiskFile, ExportType)
+                            BurstTrace.AppendLine("Report sent to Disk=" & ExportResult & "</br>")
+                            SaveHistory(BurstDetailFile, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
+                                            TimeWaited, Now, ExportResult & " Burst for {?" & BurstParameter & "}=" & StripQuotes(BurstFields(1)), _
                                             crdoc.Rows.Count.ToString, "Records")
 
                         Case Is = "EMail"
@@ -207,9 +207,9 @@ Public Class clsBurstDoc
                             BuildFolder(AttachFile)
                             ' A True result is handled as a bad address. The message is redirected
                             ' to ErrorAddress, which starts out empty.
-                            isValid = InvalidEmail(EMailTo, False)
-                            If isValid = True Then
-                                SaveHistory(BurstDetail, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
+                            isInvalid = InvalidEmail(EMailTo, False)
+                            If isInvalid = True Then
+                                SaveHistory(BurstDetailFile, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
                                             TimeWaited, Now, "ERROR- " & sMessage & " so redirecting to " & ErrorAddress, _
                                             "", "")
                                 EMailTo = ErrorAddress
@@ -218,7 +218,7 @@ Public Class clsBurstDoc
                             ' set, or from an empty field 4. In that case nothing is exported or
                             ' sent; the line is only logged.
                             If EMailTo = "" Then
-                                SaveHistory(BurstDetail, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
+                                SaveHistory(BurstDetailFile, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
                                             TimeWaited, Now, "ERROR- " & sMessage, _
                                             "", "")
                             Else
@@ -231,8 +231,8 @@ Public Class clsBurstDoc
                                     RealAttach = AttachFile & ";" & ProcessTagField(BurstAttach, TagFile)
                                 End If
 
-                                ExportFile = ExportReportToDisk(crdoc, AttachFile, ExportType)
-                                BurstTrace.AppendLine("Report sent to Disk=" & ExportFile & "</br>")
+                                ExportResult = ExportReportToDisk(crdoc, AttachFile, ExportType)
+                                BurstTrace.AppendLine("Report sent to Disk=" & ExportResult & "</br>")
 
                                 'Get Sender for email message if supplied
                                 If Not BurstSender = "" And Not TagFile = "" Then
@@ -242,9 +242,9 @@ Public Class clsBurstDoc
                                 End If
                                 ' A sender that fails the check is cleared, so the message goes
                                 ' out with an empty sender.
-                                isValid = InvalidEmail(EMailFrom, True)
-                                If isValid Then EMailFrom = ""
-                                EmailBurst = ProcessFields(StripQuotes(BurstFields(5)), ItemID, xReportParameters, TagFile, "")
+                                isInvalid = InvalidEmail(EMailFrom, True)
+                                If isInvalid Then EMailFrom = ""
+                                BurstSubject = ProcessFields(StripQuotes(BurstFields(5)), ItemID, xReportParameters, TagFile, "")
 
                                 ' An error while reading HasRecords is treated as an empty report
                                 ' rather than ending the run.
@@ -258,15 +258,15 @@ Public Class clsBurstDoc
                                 If HasRecords Or EmptyOptions = "Send Empty Report" Then
                                     ' True means the exported file becomes the message body
                                     ' instead of being attached.
-                                    SendEmptyReport = ApplyInBody(InBody, ExportType)
-                                    If SendEmptyReport Then
+                                    SendInBody = ApplyInBody(InBody, ExportType)
+                                    If SendInBody Then
                                         BurstBody = File.ReadAllText(AttachFile)
                                         If ExportType.IndexOf("HTML") >= 0 Then
                                             IsHTML = True
-                                            appPath = System.IO.Path.GetDirectoryName(AttachFile)
+                                            AttachFolder = System.IO.Path.GetDirectoryName(AttachFile)
                                             ' The exported file goes first in the attachment list,
                                             ' followed by the images the HTML refers to.
-                                            ImageList = AttachFile & GetHTMLImages(BurstBody, appPath)
+                                            ImageList = AttachFile & GetHTMLImages(BurstBody, AttachFolder)
                                             BurstBody = ModHTMLFile(BurstBody)
                                             ' The changed HTML is written back so the file on disk
                                             ' matches the body that is sent.
@@ -275,24 +275,24 @@ Public Class clsBurstDoc
                                             IsHTML = False
                                             ImageList = ""
                                         End If
-                                        SendMessage(EMailFrom, EMailTo, "", "", EmailBurst, BurstBody, ImageList, IsHTML)
+                                        SendMessage(EMailFrom, EMailTo, "", "", BurstSubject, BurstBody, ImageList, IsHTML)
                                         BurstTrace.AppendLine("Message sent to EMail=" & EMailTo & "</br>")
-                                        SaveHistory(BurstDetail, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
+                                        SaveHistory(BurstDetailFile, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
                                             TimeWaited, Now, sMessage & " as message " & AttachFile, _
                                             crdoc.Rows.Count.ToString, "Records")
                                     Else
-                                        SendMessage(EMailFrom, EMailTo, "", "", EmailBurst, ProcessFields(EMailMsg, ItemID, xReportParameters, TagFile, ""), RealAttach, False)
+                                        SendMessage(EMailFrom, EMailTo, "", "", BurstSubject, ProcessFields(EMailMsg, ItemID, xReportParameters, TagFile, ""), RealAttach, False)
                                         BurstTrace.AppendLine("Message sent to EMail=" & EMailTo & "</br>")
-                                        SaveHistory(BurstDetail, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
+                                        SaveHistory(BurstDetailFile, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
                                             TimeWaited, Now, sMessage & " with attachment " & AttachFile, _
                                             crdoc.Rows.Count.ToString, "Records")
                                     End If
                                 Else
                                     If EmptyOptions = "Send Notify Message" Then
                                         EMailTo = ProcessFields(NoRecordsNotifyTo, ItemID, xReportParameters, TagFile, "")
-                                        isValid = InvalidEmail(EMailTo, False)
-                                        If isValid Then
-                                            SaveHistory(BurstDetail, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
+                                        isInvalid = InvalidEmail(EMailTo, False)
+                                        If isInvalid Then
+                                            SaveHistory(BurstDetailFile, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
                                                 TimeWaited, Now, sMessage & ". NO RECORDS-Cant send notify message to " & EMailTo, _
                                                 "", "")
                                             BurstTrace.AppendLine("No Records - Cant send notify message to " & EMailTo & "</br>")
@@ -300,14 +300,14 @@ Public Class clsBurstDoc
                                             EmailMessage = ProcessFields(NoRecordsNotifyMessage, ItemID, xReportParameters, TagFile, "")
                                             ' The notify message is sent with no attachment, using
                                             ' the subject from field 5.
-                                            SendMessage(EMailFrom, EMailTo, "", "", EmailBurst, EmailMessage, "", False)
-                                            SaveHistory(BurstDetail, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
+                                            SendMessage(EMailFrom, EMailTo, "", "", BurstSubject, EmailMessage, "", False)
+                                            SaveHistory(BurstDetailFile, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
                                                 TimeWaited, Now, sMessage & ". NO RECORDS-send notify message to " & EMailTo, _
                                                 "", "")
                                             BurstTrace.AppendLine("No Records - Send notify message to " & EMailTo & "</br>")
                                         End If
                                     Else
-                                        SaveHistory(BurstDetail, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
+                                        SaveHistory(BurstDetailFile, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
                                             TimeWaited, Now, sMessage & ". NO RECORDS-Ignored", _
                                             "", "")
                                         BurstTrace.AppendLine("No Records - Ignored</br>")
@@ -321,17 +321,17 @@ Public Class clsBurstDoc
                             'Output report - Print the report
                             DiskFile = PrintReport(crdoc, StripQuotes(BurstFields(4)), "")
                             BurstTrace.AppendLine("Report sent to Printer=" & DiskFile & "</br>")
-                            SaveHistory(BurstDetail, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
+                            SaveHistory(BurstDetailFile, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
                                     TimeWaited, Now, DiskFile & " Burst Print for {?" & BurstParameter & "}=" & StripQuotes(BurstFields(1)), _
                                     crdoc.Rows.Count.ToString, "Records")
                             Threading.Thread.Sleep(200)
                         Case Else
-                            SaveHistory(BurstDetail, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
+                            SaveHistory(BurstDetailFile, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
                                     TimeWaited, Now, "ERROR: Report Burst Invalid Destination=" & StripQuotes(BurstFields(2)), _
                                     "", "")
                     End Select
                 Else
-                    SaveHistory(BurstDetail, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
+                    SaveHistory(BurstDetailFile, "AlraTro Bursting", "Processing", CurrentItem, ReportName, _
                             TimeWaited, Now, "ERROR: Line is incorrect format", _
                             "", "")
                 End If
@@ -342,14 +342,14 @@ Public Class clsBurstDoc
                 ' the run goes on.
                 SaveWebPage("Bursting.html", "Bursting Trace Run", BurstTrace.ToString, False)
             Next
-            SaveHistory(BurstParam, "AlraTro Bursting", "Completed", ItemID, ReportName, _
+            SaveHistory(BurstHistoryFile, "AlraTro Bursting", "Completed", ItemID, ReportName, _
                         TimeStarted, Now, "Report Bursting Run Completed", LineCounter.ToString, "Items")
         Catch ex As Exception
             File.WriteAllText(SharedFolder() & "Diagnostics\CallStack.txt", ex.StackTrace.ToString)
             ErrorMessage = "Error during burst processing: " & ex.Message
             BurstTrace.AppendLine("Error in Report " & ex.Message & "</br>")
             SaveWebPage("Bursting.html", "Bursting Trace Run", BurstTrace.ToString, False)
-            SaveHistory(BurstParam, "AlraTro Bursting", "ERROR", ItemID, ReportName, _
+            SaveHistory(BurstHistoryFile, "AlraTro Bursting", "ERROR", ItemID, ReportName, _
                         TimeStarted, Now, "Report Bursting Error: " & ex.Message, _
                         BurstCount.ToString, "Items")
             RaiseEvent RecordError(Me, EventArgs.Empty)

@@ -13,7 +13,6 @@ Public Class clsRemoteDoc : Inherits clsSettingDoc
 
     Public Sub ProcessFolder(ByRef crDoc As ReportDocument, ByVal myRemoteFolder As String)
 
-        Dim DocChanged As Boolean = False
         If Not System.IO.Directory.Exists(myRemoteFolder) Then Exit Sub
 
         Dim remoteFiles() As String = Directory.GetFiles(myRemoteFolder, "*.xml")
@@ -25,7 +24,6 @@ Public Class clsRemoteDoc : Inherits clsSettingDoc
         For Each myFileName As String In remoteFiles
             RemoteLog.Append("Processing File " & myFileName & "</br>")
             ProcessRemoteFile(crDoc, myFileName)
-            DocChanged = True
             'delete each file once processed, so a later failure does not run it again
             File.Delete(myFileName)
         Next

@@ -25,8 +25,6 @@ Public Class frmParameters
         Dim xDoc As New AlraTro.clsScheduleDoc
         xDoc.LoadDoc(AlraTro.AlraTroShared.SharedFolder() & "schedule.xml", "Schedule")
         lScheduleID.Text = ItemId
-
-        lScheduleID.Text = ItemId
         lScheduleName.Text = xDoc.GetField("ScheduleID", ItemId, "ScheduleName", "")
         lFileName.Text = xDoc.GetField("ScheduleID", ItemId, "ScheduleFile", "")
         lWorkGroup.Text = xDoc.GetField("ScheduleID", ItemId, "WorkGroup", "")
@@ -135,7 +133,6 @@ Public Class frmParameters
         RefreshForm()
     End Sub
     Private Sub RefreshForm()
-        Dim count As Integer = 0
         ' A new parameter object each time drops any unsaved edits. Names come from the report,
         ' and values come from the shared parameters file for this schedule ID.
         xParm = New AlraTro.clsReportParameters
@@ -158,7 +155,6 @@ Public Class frmParameters
             ' Only parameters whose GetParameterReport value is empty are listed.
             If xParm.GetParameterReport(i) = "" Then
                 lbParameters.Items.Add(xParm.GetParameterName(i))
-                count = count + 1
             End If
         Next
         Me.Cursor = Cursors.Default

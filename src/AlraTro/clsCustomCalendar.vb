@@ -7,7 +7,7 @@ Public Class clsCustomCalendar
 
     Dim sCustom() As String ' detail fields of the file
     Dim dtList() As Date    ' resolved date formatted fields into actual dates
-    Dim sFile As String     ' raw text loaded from text file with no interpretation
+    Dim sFileText As String     ' raw text loaded from text file with no interpretation
 
     Private Function CalcDateField(ByVal sField As String, ByVal sDay As String, ByVal iOffset As Integer, ByVal dtNow As Date) As String
 
@@ -16,7 +16,7 @@ Public Class clsCustomCalendar
         Dim dtMonday As Date = dtNow.AddDays(0 - dtNow.DayOfWeek - 1)
         dtMonday = DateSerial(dtMonday.Year, dtMonday.Month, dtMonday.Day) ' clear the time component before firing this baby off
         Dim dt As Date
-        Dim it As Integer
+        Dim iPos As Integer
         Dim iHour As Integer
         Dim iMinute As Integer
         Dim sHour As String
@@ -24,19 +24,19 @@ Public Class clsCustomCalendar
 
         Dim s As String = LCase(sField)
 
-        it = s.IndexOf(sDay)
-        If it >= 0 Then
+        iPos = s.IndexOf(sDay)
+        If iPos >= 0 Then
             ' Expects the day name, one separator, then "HH:MM", as in "monday 09:30".
-            If Mid(s, it + sDay.Length + 4, 1) = ":" Then
+            If Mid(s, iPos + sDay.Length + 4, 1) = ":" Then
 
                 ' we may have to add a time!
-                sHour = s.Substring(it + sDay.Length + 1, 2)
+                sHour = s.Substring(iPos + sDay.Length + 1, 2)
                 If IsNumeric(sHour) Then
                     iHour = CInt(sHour)
                 Else
                     iHour = 0
                 End If
-                sMinute = Mid(s, it + sDay.Length + 5, 2)
+                sMinute = Mid(s, iPos + sDay.Length + 5, 2)
                 If IsNumeric(sMinute) Then
                     iMinute = CInt(sMinute)
                 Else
@@ -50,7 +50,7 @@ Public Class clsCustomCalendar
                 ' Monday.
                 If dt <= dtNow Then dt = dt.AddDays(7)
 
-                s = s.Substring(0, it) & InternalDateFormat(dt) & s.Substring(it + sDay.Length)
+                s = s.Substring(0, iPos) & InternalDateFormat(dt) & s.Substring(iPos + sDay.Length)
 
             Else
                 ' A day name without a time empties the field, so CheckDateField returns the 1500
@@ -183,10 +183,10 @@ Public Class clsCustomCalendar
         Try
 
             sr = New IO.StreamReader(sCustomFile)
-            sFile = sr.ReadToEnd
+            sFileText = sr.ReadToEnd
             sr.Close()
             ' Only CRLF splits lines; a file with bare LF line ends reads as a single entry.
-            sCustom = Split(sFile, vbCrLf)
+            sCustom = Split(sFileText, vbCrLf)
             ReDim dtList(UBound(sCustom))
 
             For i As Integer = 0 To UBound(sCustom)

@@ -113,12 +113,12 @@ Public Class clsReportNextRun
         Dim dBaseDate As Date
         Dim iy As Integer
         Dim im As Integer
-        Dim sBus As clsBusinessCalendar
+        Dim oCalendar As clsBusinessCalendar
 
-        sBus = New clsBusinessCalendar
+        oCalendar = New clsBusinessCalendar
         dBaseDate = Now
-        sBus.LoadDoc(SharedFolder() & "businesscalendar.xml", "BusinessCalendarDoc")
-        sBus.ParseFields()
+        oCalendar.LoadDoc(SharedFolder() & "businesscalendar.xml", "BusinessCalendarDoc")
+        oCalendar.ParseFields()
 
         ' a problem could be cause where nested finish before being enabled.
 
@@ -142,28 +142,28 @@ Public Class clsReportNextRun
 
                     Case "d", "day(s)" : dt = dt.AddDays(FreqTimes)
 
-                    Case "business minute" : dt = sBus.GetNextBusMin(dt, FreqTimes)
+                    Case "business minute" : dt = oCalendar.GetNextBusMin(dt, FreqTimes)
 
                     Case "b", "business day"
 
                         ' move the business day, but resolve time...
                         dtp = dt
-                        Dim dt1 As Date = sBus.GetNextBusDay(dt, FreqTimes)
+                        Dim dt1 As Date = oCalendar.GetNextBusDay(dt, FreqTimes)
                         Dim dt2 As Date = dt1.AddHours(dtp.Hour)
                         dt = dt2.AddMinutes(dtp.Minute)
 
-                    Case "business hour" : dt = sBus.GetNextBusHr(dt, FreqTimes)
+                    Case "business hour" : dt = oCalendar.GetNextBusHr(dt, FreqTimes)
 
                     Case "custom calendar"
 
-                        Dim cc As New clsCustomCalendar
+                        Dim oCustom As New clsCustomCalendar
                         ' set next run time to Now if it is earlier
                         If dt < Now Then dt = Now
                         ' Returning here skips the FinalRun check below.
                         If CustomCalendarFile = "" Then Return DateSerial(1500, 1, 1)
 
-                        cc.LoadCustomCalendarfile(CustomCalendarFile)
-                        dt = cc.NextCustomDate(dt, CustomCalendarFile)
+                        oCustom.LoadCustomCalendarfile(CustomCalendarFile)
+                        dt = oCustom.NextCustomDate(dt, CustomCalendarFile)
 
                     Case "w", "week(s)" : dt = dt.AddDays(FreqTimes * 7)
 

@@ -346,20 +346,7 @@ Partial Public Class AlraTroShared
 
             mail.Attachments.Clear()
             'Add the attachment
-            If Not Attachments = "" Then
-                Dim strAttachments() = Split(Attachments, ";")
-                For Each sAtch In strAttachments
-                    Dim sFolder = Path.GetDirectoryName(sAtch)
-                    Dim sFile = Path.GetFileName(sAtch)
-                    ' Each entry is split into folder and name pattern, so wildcards in an entry
-                    ' attach every matching file.
-                    For Each sFileName As String In Directory.EnumerateFiles(sFolder, sFile)
-                        Dim attachment As Attachment
-                        attachment = New Attachment(sFileName)
-                        mail.Attachments.Add(attachment)
-                    Next
-                Next
-            End If
+            AddAttachments(mail, Attachments)
             'send the message
             Try
                 smtp.Send(mail)
@@ -378,30 +365,10 @@ Partial Public Class AlraTroShared
                 mail.Subject = Subject & " (Sent to " & MsgTo & ")"
                 mail.Body = Body
 
-
-                smtp = New SmtpClient
-                smtp.Host = SmtpServer
-                If UserPWD = True Then
-                    Dim ntcd As New System.Net.NetworkCredential(UserId, UserPassword)
-                    smtp.UseDefaultCredentials = False
-                    smtp.Credentials = ntcd
-                End If
-                If Not SMTPSettings.SMTPPort = 25 Then
-                    smtp.Port = SMTPSettings.SMTPPort
-                End If
-                smtp.EnableSsl = SMTPSettings.SSL
-
+                ' The shadow copy goes through the same server, port, SSL and logon as the message.
                 mail.Attachments.Clear()
                 'Add the attachment
-                If Not Attachments = "" Then
-                    Dim strAttachments() = Split(Attachments, ";")
-                    For Each sAtch In strAttachments
-                        ' Wildcards are expanded as for the main message.
-                        For Each sFileName As String In Directory.EnumerateFiles(Path.GetDirectoryName(sAtch), Path.GetFileName(sAtch))
-                            mail.Attachments.Add(New Attachment(sFileName))
-                        Next
-                    Next
-                End If
+                AddAttachments(mail, Attachments)
                 'send the message
                 smtp.Send(mail)
                 mail.Dispose()
@@ -416,6 +383,19 @@ Partial Public Class AlraTroShared
 
         SMTPSettings = Nothing
 
+    End Sub
+
+    ''' <summary>
+    ''' Each entry of the ";" list is split into folder and name pattern, so wildcards in an entry
+    ''' attach every matching file.
+    ''' </summary>
+    Private Shared Sub AddAttachments(ByVal mail As MailMessage, ByVal Attachments As String)
+        If Attachments = "" Then Exit Sub
+        For Each sAtch In Split(Attachments, ";")
+            For Each sFileName As String In Directory.EnumerateFiles(Path.GetDirectoryName(sAtch), Path.GetFileName(sAtch))
+                mail.Attachments.Add(New Attachment(sFileName))
+            Next
+        Next
     End Sub
 
     Public Shared Function NSLookup(sDomain As String) As String

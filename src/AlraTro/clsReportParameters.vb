@@ -139,10 +139,11 @@ Public Class clsReportParameters
             Dim rangeParameters As CrystalDecisions.Shared.ParameterRangeValue
             Dim currentValues As CrystalDecisions.Shared.ParameterValues
             Dim sValue As String
+            ' Slot i holds the i-th main-report field; subreport fields are not packed.
+            Dim MainReportFields = crDoc.ParameterFields.Cast(Of CrystalDecisions.Shared.ParameterField).Where(Function(f) f.ReportName = "").ToList
 
             For i = 0 To ParameterCount - 1
-                ' Slot i holds the i-th main-report field; subreport fields are not packed.
-                currentValues = crDoc.ParameterFields.Cast(Of CrystalDecisions.Shared.ParameterField).Where(Function(f) f.ReportName = "").ElementAt(i).CurrentValues
+                currentValues = MainReportFields(i).CurrentValues
                 ' A discrete-and-range field goes through both loops, ranges first.
                 If isRange(i) <> "DiscreteValue" Then
                     ' Values are appended to what ParameterValue(i) already holds. Nothing

@@ -65,7 +65,7 @@ Public Class clsBusinessCalendar
                 Case "HolidayListFile"
                     HolidayListFile = xNode.InnerText
                     ' A bare file name is looked for in the shared List folder, as LoadHolidays reads it.
-                    If Not IO.File.Exists(HolidayListFile) And Not IO.File.Exists(SharedFolder() & "List\" & HolidayListFile) Then HolidayListFile = "" 'the file not found
+                    If Not IO.File.Exists(HolidayListFile) And Not IO.File.Exists(ApplyFolder(HolidayListFile, ListFolder())) Then HolidayListFile = "" 'the file not found
                 Case "FinancialYearStart"
                     YearStart = DateExtract(xNode.InnerText)
                     Dim OldDate = YearStart.AddYears(1).AddDays(-1)
@@ -129,9 +129,8 @@ Public Class clsBusinessCalendar
         ' file is re-read on every IsBusDay and GetNextBusDay call.
         HolidayList = ""
         If HolidayListFile = "" Then Exit Sub
-        Dim sFile As String = HolidayListFile
         ' A bare file name is looked up under the shared List folder.
-        If InStr(sFile, "\") = 0 Then sFile = SharedFolder() & "List\" & sFile
+        Dim sFile As String = ApplyFolder(HolidayListFile, ListFolder())
         If Not File.Exists(sFile) Then Exit Sub
         'Get the holidays - delimited by ctrl ^M;
         HolidayList = File.ReadAllText(sFile)

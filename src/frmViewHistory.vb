@@ -183,52 +183,50 @@ Public Class frmViewHistory
         Dim OutLine As String
         Dim nx As Integer
 
-        Dim sw As StreamWriter = Nothing
         Try
-            sw = New StreamWriter(FileName)
-            ' AllowUserToAddRows is False, so every row is data and there is no placeholder new
-            ' row to skip. No header line is written.
-            For ny As Integer = 0 To dgHistory.Rows.Count - 1
-                OutLine = ""
-                For nx = 0 To dgHistory.ColumnCount - 1
-                    Dim s As String
-                    If dgHistory(nx, ny).Value Is Nothing Then
-                        s = ""
-                    Else
-                        s = dgHistory(nx, ny).Value.ToString
-                    End If
+            ' The file is closed at End Using, before the box that says the export is complete.
+            Using sw As New StreamWriter(FileName)
+                ' AllowUserToAddRows is False, so every row is data and there is no placeholder new
+                ' row to skip. No header line is written.
+                For ny As Integer = 0 To dgHistory.Rows.Count - 1
+                    OutLine = ""
+                    For nx = 0 To dgHistory.ColumnCount - 1
+                        Dim s As String
+                        If dgHistory(nx, ny).Value Is Nothing Then
+                            s = ""
+                        Else
+                            s = dgHistory(nx, ny).Value.ToString
+                        End If
 
-                    ' Cells still in the internal date format are rewritten as dd-MMM-yyyy HH:mm
-                    ' so they are readable in the export.
-                    If IsInternalDateTimeFormat(s) = True Then
-                        Dim d As Date
-                        d = DateTimeExtract(s)
-                        s = d.ToString("dd-MMM-yyyy HH:mm")
-                    End If
+                        ' Cells still in the internal date format are rewritten as dd-MMM-yyyy HH:mm
+                        ' so they are readable in the export.
+                        If IsInternalDateTimeFormat(s) = True Then
+                            Dim d As Date
+                            d = DateTimeExtract(s)
+                            s = d.ToString("dd-MMM-yyyy HH:mm")
+                        End If
 
-                    ' Values that contain a comma, a quote or a line break are wrapped in quotes, and
-                    ' their quotes are doubled.
-                    If s.IndexOfAny({","c, Chr(34), vbCr(0), vbLf(0)}) >= 0 Then
-                        'if quotes are needed then add them
-                        s = Chr(34) & s.Replace(Chr(34), Chr(34) & Chr(34)) & Chr(34)
-                    End If
+                        ' Values that contain a comma, a quote or a line break are wrapped in quotes, and
+                        ' their quotes are doubled.
+                        If s.IndexOfAny({","c, Chr(34), vbCr(0), vbLf(0)}) >= 0 Then
+                            'if quotes are needed then add them
+                            s = Chr(34) & s.Replace(Chr(34), Chr(34) & Chr(34)) & Chr(34)
+                        End If
 
 
-                    If OutLine = "" Then
-                        OutLine = s
-                    Else
-                        OutLine = OutLine & "," & s
-                    End If
+                        If OutLine = "" Then
+                            OutLine = s
+                        Else
+                            OutLine = OutLine & "," & s
+                        End If
+                    Next
+                    sw.WriteLine(OutLine)
                 Next
-                sw.WriteLine(OutLine)
-            Next
-            sw.Close()
+            End Using
             MsgBox("Export Completed to " & FileName, vbOKOnly, "History Export")
         Catch ex As Exception
             WriteEventError("AlraTro Explorer", "Error writing file=" & FileName & " Error=" & ex.Message)
             MsgBox("Export to " & FileName & " failed: " & ex.Message, vbOKOnly, "History Export Failed")
-        Finally
-            If sw IsNot Nothing Then sw.Close()
         End Try
     End Sub
 
